@@ -26,6 +26,8 @@ Partial Class frmMain
     Me.mnuCorpusRecent1 = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTrans = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
@@ -58,7 +60,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -98,6 +100,16 @@ Partial Class frmMain
     Me.mnuTransSection.CheckOnClick = True
     Me.mnuTransSection.Name = "mnuTransSection"
     Me.mnuTransSection.Text = "Current &section only"
+    '
+    'mnuLemma
+    '
+    Me.mnuLemma.Name = "mnuLemma"
+    Me.mnuLemma.Text = "&Lemma"
+    '
+    'mnuAdapt
+    '
+    Me.mnuAdapt.Name = "mnuAdapt"
+    Me.mnuAdapt.Text = "&Adapt"
     '
     'StatusStrip1
     '
@@ -246,6 +258,8 @@ Partial Class frmMain
   Friend WithEvents mnuCorpusRecent1 As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTrans As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar
