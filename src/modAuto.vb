@@ -3449,8 +3449,13 @@ linkCreated:
         Throw New NotImplementedException()
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CorefAttr
+    ' Goal:   The value of feature [strAttr] (e.g. RefType) of the coreference feature set
+    '           <fs type='coref'> of the node, or ""
+    ' ------------------------------------------------------------------------------------
     Public Function CorefAttr(ByRef ndxThis As XmlNode, ByVal strAttr As String) As String
-        Throw New NotImplementedException()
+        Return GetFeature(ndxThis, "coref", strAttr)
     End Function
 
     Public Function HasCoref(ByRef ndxThis As XmlNode) As Boolean
