@@ -2558,8 +2558,35 @@ NextForest:
         Throw New NotImplementedException()
     End Function
 
-    Public Function GetPeriod(ByRef pdxThis As XmlDocument, ByVal bAsk As Boolean) As String
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetPeriod
+  ' Goal:   The period of the text, from the period definitions: the PeriodFile row of its
+  '           file title (or of its TextId); with [bAsk], the user is asked when there is none
+  '           (AskUserPeriod, which stores the answer)
+  ' ------------------------------------------------------------------------------------
+  Public Function GetPeriod(ByRef pdxThis As XmlDocument, ByVal bAsk As Boolean) As String
+    Dim strFile As String = ""
+    Dim strPeriod As String = ""
+    Dim ndxRows() As DataRow
+
+    Try
+      If pdxThis Is Nothing OrElse tdlPeriods Is Nothing Then Return ""
+      If pdxThis Is pdxCurrentFile Then strFile = strCurrentFile
+      If strFile = "" AndAlso pdxThis.BaseURI <> "" Then strFile = New Uri(pdxThis.BaseURI).LocalPath
+      ndxRows = tdlPeriods.Tables("PeriodFile").Select("Name='" & LCase(Path.GetFileNameWithoutExtension(strFile)).Replace("'", "''") & "'")
+      If ndxRows.Length = 0 Then
+        ndxRows = tdlPeriods.Tables("PeriodFile").Select("Search='" & GetAttrValue(pdxThis.SelectSingleNode("//forest[string-length(@TextId)>0]"), "TextId").Replace("'", "''") & "'")
+      End If
+      If ndxRows.Length > 0 Then
+        ndxRows = tdlPeriods.Tables("Period").Select("PeriodId=" & ndxRows(0).Item("PeriodId"))
+        If ndxRows.Length > 0 Then Return ndxRows(0).Item("Name").ToString
+      End If
+      If bAsk AndAlso strFile <> "" AndAlso AskUserPeriod(strFile, strPeriod) Then Return strPeriod
+      Return ""
+    Catch ex As Exception
+      HandleErr("modAdapt/GetPeriod error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
 
 End Module

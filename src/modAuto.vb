@@ -3433,20 +3433,54 @@ linkCreated:
         Throw New NotImplementedException()
     End Function
 
-    Public Function CorefFromTo(ByRef ndxSrc As XmlNode, ByRef ndxDst As XmlNode, ByVal strRefType As String, ByVal bFlag As Boolean) As Boolean
-        Throw New NotImplementedException()
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CorefFromTo
+    ' Goal:   Link [ndxSrc] to its antecedent [ndxDst] with reference type [strRefType]:
+    '           <fs type='coref'> gets RefType and Ref (the antecedent's Id). Without
+    '           [bReplace] an existing link stays and False is returned.
+    ' ------------------------------------------------------------------------------------
+    Public Function CorefFromTo(ByRef ndxSrc As XmlNode, ByRef ndxDst As XmlNode, ByVal strRefType As String, ByVal bReplace As Boolean) As Boolean
+        Try
+            If ndxSrc Is Nothing OrElse ndxDst Is Nothing Then Return False
+            If Not bReplace AndAlso CorefDstId(ndxSrc) > 0 Then Return False
+            If Not AddFeature(ndxSrc.OwnerDocument, ndxSrc, "coref", "RefType", strRefType) Then Return False
+            Return CorefDstSetRef(ndxSrc, ndxDst.Attributes("Id").Value)
+        Catch ex As Exception
+            HandleErr("modAuto/CorefFromTo error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CorefDst
+    ' Goal:   The antecedent that the coreference link of the node points to, or Nothing
+    ' ------------------------------------------------------------------------------------
     Public Function CorefDst(ByRef ndxThis As XmlNode) As XmlNode
-        Throw New NotImplementedException()
+        Dim intId As Integer = CorefDstId(ndxThis)
+
+        If intId <= 0 Then Return Nothing
+        Return ndxThis.OwnerDocument.SelectSingleNode("//eTree[@Id=" & intId & "]")
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CorefDstId
+    ' Goal:   The Id of the antecedent of the node's coreference link (the feature Ref of its
+    '           <fs type='coref'>), or -1 when it has none
+    ' ------------------------------------------------------------------------------------
     Public Function CorefDstId(ByRef ndxThis As XmlNode) As Integer
-        Throw New NotImplementedException()
+        Dim strRef As String = CorefAttr(ndxThis, "Ref")
+
+        If IsNumeric(strRef) Then Return CInt(strRef)
+        Return -1
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CorefDstSetRef
+    ' Goal:   Let the node's coreference link point to the eTree with Id [intRef]
+    ' ------------------------------------------------------------------------------------
     Public Function CorefDstSetRef(ByRef ndxThis As XmlNode, ByVal intRef As Integer) As Boolean
-        Throw New NotImplementedException()
+        If ndxThis Is Nothing Then Return False
+        Return AddFeature(ndxThis.OwnerDocument, ndxThis, "coref", "Ref", CStr(intRef))
     End Function
 
     ' ------------------------------------------------------------------------------------
@@ -3458,16 +3492,50 @@ linkCreated:
         Return GetFeature(ndxThis, "coref", strAttr)
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   HasCoref
+    ' Goal:   Whether the node has a referential status (a RefType in <fs type='coref'>)
+    ' ------------------------------------------------------------------------------------
     Public Function HasCoref(ByRef ndxThis As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Return CorefAttr(ndxThis, "RefType") <> ""
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CopyFeaturesNode
+    ' Goal:   Two nodes with an identity link (Identity, CrossSpeech) share their referent,
+    '           so the referent's NP features (PGN, anim) of [ndxSrc] go to [ndxDst] where it
+    '           has none
+    ' ------------------------------------------------------------------------------------
     Public Function CopyFeaturesNode(ByRef ndxSrc As XmlNode, ByRef ndxDst As XmlNode, ByVal strRefType As String) As Boolean
-        Throw New NotImplementedException()
+        Dim strValue As String
+
+        Try
+            If ndxSrc Is Nothing OrElse ndxDst Is Nothing Then Return False
+            If strRefType <> strRefIdentity AndAlso strRefType <> strRefCross Then Return True
+            For Each strName As String In {"PGN", "anim"}
+                strValue = GetFeature(ndxSrc, "NP", strName)
+                If strValue <> "" AndAlso GetFeature(ndxDst, "NP", strName) = "" Then
+                    If Not AddFeature(ndxDst.OwnerDocument, ndxDst, "NP", strName, strValue) Then Return False
+                End If
+            Next
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/CopyFeaturesNode error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CopyChainId
+    ' Goal:   Give [ndxDst] the ChainId of [ndxSrc] (in <fs type='coref'>), overwriting its own
+    ' ------------------------------------------------------------------------------------
     Public Function CopyChainId(ByRef ndxSrc As XmlNode, ByRef ndxDst As XmlNode, ByVal strRefType As String) As Boolean
-        Throw New NotImplementedException()
+        Dim strChain As String
+
+        If ndxSrc Is Nothing OrElse ndxDst Is Nothing Then Return False
+        strChain = CorefAttr(ndxSrc, "ChainId")
+        If strChain = "" Then Return True
+        Return AddFeature(ndxDst.OwnerDocument, ndxDst, "coref", "ChainId", strChain)
     End Function
 
     Public Sub AutoReport(ByVal strLine As String)

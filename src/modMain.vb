@@ -6229,16 +6229,54 @@ Partial Module modMain
     Throw New NotImplementedException()
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetIpAncestor
+  ' Goal:   The nearest clause (eTree labelled IP*) above the node, or Nothing
+  ' ------------------------------------------------------------------------------------
   Public Function GetIpAncestor(ByRef ndxThis As XmlNode) As XmlNode
-    Throw New NotImplementedException()
+    If (ndxThis Is Nothing) Then Return Nothing
+    Return ndxThis.SelectSingleNode("./ancestor::eTree[starts-with(@Label,'IP')][1]")
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   SplitAgree
+  ' Goal:   Split an agreement value such as "3ms" into person ("3"), gender ("m", which may
+  '           be more letters) and number ("s"); a part that is not there is "unknown", and
+  '           "unknown" or "empty" as a whole gives that value for all three parts
+  ' ------------------------------------------------------------------------------------
   Public Function SplitAgree(ByVal strPGN As String, ByRef strPerson As String, ByRef strGender As String, ByRef strNumber As String) As Boolean
-    Throw New NotImplementedException()
+    Try
+      strPGN = Trim(strPGN)
+      If (strPGN = "") OrElse (strPGN = "unknown") OrElse (strPGN = "empty") Then
+        strPerson = If(strPGN = "empty", "empty", "unknown")
+        strGender = strPerson
+        strNumber = strPerson
+        Return True
+      End If
+      strPerson = "unknown"
+      strNumber = "unknown"
+      If (Left(strPGN, 1) Like "[123]") Then strPerson = Left(strPGN, 1) : strPGN = Mid(strPGN, 2)
+      If (Right(strPGN, 1) Like "[sp]") Then strNumber = Right(strPGN, 1) : strPGN = Left(strPGN, Len(strPGN) - 1)
+      strGender = If(strPGN = "", "unknown", strPGN)
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/SplitAgree error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   AddHistory
+  ' Goal:   Add who changed the node, and when, to the History feature of its feature set
+  '           [strCat] (e.g. coref); entries are separated by "|"
+  ' ------------------------------------------------------------------------------------
   Public Function AddHistory(ByRef ndxThis As XmlNode, ByVal strCat As String, ByVal strWho As String) As Boolean
-    Throw New NotImplementedException()
+    Dim strHistory As String
+
+    If (ndxThis Is Nothing) Then Return False
+    strHistory = GetFeature(ndxThis, strCat, "History")
+    AddSemiStack(strHistory, strWho & " " & Format(Now, "s"), False, "|")
+    Return AddFeature(ndxThis.OwnerDocument, ndxThis, strCat, "History", strHistory)
   End Function
 
   Public Function HasPeriod(ByVal strFile As String, ByRef strPeriod As String, ByVal bAsk As Boolean) As Boolean
@@ -6297,8 +6335,13 @@ Partial Module modMain
     Throw New NotImplementedException()
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetLocation
+  ' Goal:   The Location of the forest that holds the node
+  ' ------------------------------------------------------------------------------------
   Public Function GetLocation(ByRef ndxThis As XmlNode) As String
-    Throw New NotImplementedException()
+    If (ndxThis Is Nothing) Then Return ""
+    Return GetAttrValue(ndxThis.SelectSingleNode("./ancestor-or-self::forest[1]"), "Location")
   End Function
 
   Public Function LabelCategory(ByRef ndxThis As XmlNode, ByVal strKind As String) As String
