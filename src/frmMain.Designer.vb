@@ -28,6 +28,13 @@ Partial Class frmMain
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChains = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsText = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsSummary = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsOverlap = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsAnimacy = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
@@ -60,7 +67,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuChains})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -110,6 +117,42 @@ Partial Class frmMain
     '
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
+    '
+    'mnuChains
+    '
+    Me.mnuChains.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuChainsReport, Me.mnuChainsSave, Me.mnuChainsText, Me.mnuChainsSummary, Me.mnuChainsOverlap, Me.mnuChainsAnimacy})
+    Me.mnuChains.Name = "mnuChains"
+    Me.mnuChains.Text = "C&hains"
+    '
+    'mnuChainsReport
+    '
+    Me.mnuChainsReport.Name = "mnuChainsReport"
+    Me.mnuChainsReport.Text = "Chain &report"
+    '
+    'mnuChainsSave
+    '
+    Me.mnuChainsSave.Name = "mnuChainsSave"
+    Me.mnuChainsSave.Text = "&Save chains"
+    '
+    'mnuChainsText
+    '
+    Me.mnuChainsText.Name = "mnuChainsText"
+    Me.mnuChainsText.Text = "Chain &text..."
+    '
+    'mnuChainsSummary
+    '
+    Me.mnuChainsSummary.Name = "mnuChainsSummary"
+    Me.mnuChainsSummary.Text = "S&ummary over texts..."
+    '
+    'mnuChainsOverlap
+    '
+    Me.mnuChainsOverlap.Name = "mnuChainsOverlap"
+    Me.mnuChainsOverlap.Text = "Check &overlap..."
+    '
+    'mnuChainsAnimacy
+    '
+    Me.mnuChainsAnimacy.Name = "mnuChainsAnimacy"
+    Me.mnuChainsAnimacy.Text = "&Animacy along a chain..."
     '
     'StatusStrip1
     '
@@ -260,6 +303,13 @@ Partial Class frmMain
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChains As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsText As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsSummary As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsOverlap As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsAnimacy As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar

@@ -4527,6 +4527,7 @@ Partial Module modMain
             intI = tdlThis.Tables("Item").Select("NPtype <> 'ZeroSbj' AND NPtype <> 'Trace' AND GrRole = 'Subject'").Length
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "Subject (not empty)", intI, intTotal, "Global") Then Return False
             'combination
+            If Not DoChainSbjSwitch(tdlThis, intI) Then Return False
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "SubjectChainSwitch", intI, intTotal, "Global") Then Return False
 
             'subject referent switch
@@ -4555,9 +4556,6 @@ Partial Module modMain
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "SubjectRefCount[ipmat3]", intI, intTotal, "Global") Then Return False
             If Not DoSbjRefSwitch(tdlThis, intI, "CountIpAll", intTotal) Then Return False
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "SubjectRefCount[all]", intI, intTotal, "Global") Then Return False
-
-            'chain subject switch
-            If Not DoChainSbjSwitch(tdlThis, intI) Then Return False
 
             'protagonist subject ratio
             Status("Protagonist subject ratio...")
@@ -4810,8 +4808,6 @@ Partial Module modMain
 
         lChainId = dtrChains(iTaken)("ChainId")
         lRootEtreeId = dtrChains(iTaken).Item("RootEtreeId")
-        ' A value of -1 means no main-chain item above the subordinate root has been found yet.
-        lOverlapId = (-1)
         dtrItems = tdlRefChain.Tables("Item").Select("ChainId=" & lChainId, "eTreeId ASC")
         ' Chains whose first item has PRN in its Syntax are skipped as main chains.
         If dtrItems.Length > 0 AndAlso Not (dtrItems(0).Item("Syntax") Like "*PRN*") Then
@@ -4830,6 +4826,8 @@ Partial Module modMain
                 'now get the corresponding node in the main chain: to be higher than the last copied chain item (lOverlapId) but lower than the lowest of the subordinate chain's root node
                 'get the item BELOW the current item (there MUST be a higher item with a higher eTreeId)
                 Dim iSub As Integer
+                ' A value of -1 means no main-chain item above the subordinate root has been found yet.
+                lOverlapId = (-1)
                 For iSub = 0 To dtrItems.Length - 1
                   ' Takes the first main-chain item whose eTreeId exceeds the subordinate root,
                   ' which needs dtrItems in eTreeId ascending order. For main items 3, 8, 15 and
@@ -5008,7 +5006,7 @@ Partial Module modMain
       ' Table of the top-10 protagonists
       arThis = tdlThis.Tables("Chain").Select("PGN='3s' OR PGN='3fs' OR PGN='3ms' OR PGN='3ns' OR PGN='3'", "Len DESC")
       ' When no third-person chain exists, the upper bound is -1 and no protagonist row is added.
-      For intC = 0 To Math.Min(10, arThis.Length - 1)
+      For intC = 0 To Math.Min(9, arThis.Length - 1)
         ' Get this row
         rowThis = arThis(intC)
         ' Create info
@@ -6221,12 +6219,144 @@ Partial Module modMain
     Throw New NotImplementedException()
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   TravEtreeBack
+  ' Goal:   Add the chains that start in forest [nodThis] to the chain dataset [tdlThis].
+  '           Its eTrees with a coreference status (RefType), last to first, that are not in
+  '           an earlier chain yet ([colNodes]) each start chain number intChainNum + 1. The
+  '           chain follows the identity links (Identity, CrossSpeech) back to the antecedent
+  '           and stops after a node with another kind of link, or before a node that is in
+  '           an earlier chain already (RootEtreeId still gives the root of the whole chain).
+  '           Every item gets the chain number as ChainId in its coref features, and
+  '           bNeedSaving is set when that changes the text.
+  ' ------------------------------------------------------------------------------------
   Public Function TravEtreeBack(ByRef nodThis As XmlNode, ByRef colNodes As NodeColl, ByRef tdlThis As DataSet) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxList As XmlNodeList  ' The eTrees of this forest with a coreference status
+    Dim ndxItem As XmlNode      ' The item of the chain that is being added
+    Dim ndxIp As XmlNode        ' Its clause
+    Dim dtrChain As DataRow     ' The new chain
+    Dim dtrItem As DataRow = Nothing  ' One item of it
+    Dim tblChainList As DataTable
+    Dim intI As Integer
+    Dim intItemId As Integer
+    Dim intLen As Integer       ' Number of items in the chain
+    Dim intNoTrace As Integer   ' Number of items that are no trace
+    Dim strAnim As String       ' Animacy of the chain
+
+    Try
+      If (nodThis Is Nothing) OrElse (colNodes Is Nothing) OrElse (tdlThis Is Nothing) Then Return False
+      tblChainList = tdlThis.Tables("ChainList")
+      ndxList = nodThis.SelectNodes(".//eTree[fs[@type='coref']/f[@name='RefType']]")
+      For intI = ndxList.Count - 1 To 0 Step -1
+        ndxItem = ndxList(intI)
+        If (Not colNodes.Exists(ndxItem)) Then
+          ' A new chain, below the chain list that RefListXML made last
+          intChainNum += 1
+          dtrChain = tdlThis.Tables("Chain").NewRow
+          dtrChain.Item("ChainId") = intChainNum
+          dtrChain.SetParentRow(tblChainList.Rows(tblChainList.Rows.Count - 1))
+          tdlThis.Tables("Chain").Rows.Add(dtrChain)
+          dtrChain.Item("RootEtreeId") = CInt(GetRootNode(ndxItem).Attributes("Id").Value)
+          intLen = 0 : intNoTrace = 0 : strAnim = "-"
+          Do While (ndxItem IsNot Nothing) AndAlso (Not colNodes.Exists(ndxItem))
+            colNodes.AddUnique(ndxItem)
+            ndxIp = GetIpAncestor(ndxItem)
+            If (Not CreateNewRow(tdlThis, "Item", "ItemId", intItemId, dtrItem)) Then Return False
+            With dtrItem
+              .SetParentRow(dtrChain)
+              .Item("ChainId") = intChainNum
+              .Item("eTreeId") = CInt(ndxItem.Attributes("Id").Value)
+              ' The clauses are counted anew at the first item of a run
+              .Item("IPnum") = ChainIpNum(ndxItem, (intChainNum = 1) AndAlso (intLen = 0))
+              If (ndxIp IsNot Nothing) Then
+                .Item("IPclsId") = CInt(ndxIp.Attributes("Id").Value)
+                .Item("IPclsLb") = GetAttrValue(ndxIp, "Label")
+              End If
+              ndxIp = ndxItem.SelectSingleNode("./ancestor::eTree[starts-with(@Label,'IP-MAT')][1]")
+              If (ndxIp IsNot Nothing) Then .Item("IPmatId") = CInt(ndxIp.Attributes("Id").Value)
+              .Item("forestId") = CInt(GetAttrValue(ndxItem.SelectSingleNode("./ancestor::forest[1]"), "forestId"))
+              .Item("Syntax") = GetAttrValue(ndxItem, "Label")
+              .Item("PGN") = GetFeature(ndxItem, CAT_NP, "PGN")
+              .Item(CAT_NPTYPE) = GetFeature(ndxItem, CAT_NP, CAT_NPTYPE)
+              .Item(CAT_GR) = GetFeature(ndxItem, CAT_NP, CAT_GR)
+              .Item("RefType") = CorefAttr(ndxItem, "RefType")
+              .Item("Loc") = GetLocation(ndxItem)
+              .Item("Node") = VernToEnglish(NodeText(ndxItem, False))
+              intLen += 1
+              If (.Item(CAT_NPTYPE) <> "Trace") Then intNoTrace += 1
+            End With
+            ' The animacy of the first item that has one is the chain's
+            If (strAnim = "-") AndAlso (DoLike(GetFeature(ndxItem, CAT_NP, "anim"), "a|i")) Then strAnim = GetFeature(ndxItem, CAT_NP, "anim")
+            ' The text keeps the chain number of its items
+            If (CorefAttr(ndxItem, "ChainId") <> CStr(intChainNum)) Then
+              If (Not AddFeature(pdxCurrentFile, ndxItem, "coref", "ChainId", CStr(intChainNum))) Then Return False
+              bNeedSaving = True
+            End If
+            ' Only an identity link goes on to the same referent
+            If (Not DoLike(CorefAttr(ndxItem, "RefType"), strRefIdentity & "|" & strRefCross)) Then Exit Do
+            ndxItem = CorefDst(ndxItem)
+          Loop
+          dtrChain.Item("Len") = intLen
+          dtrChain.Item("NoTraceLen") = intNoTrace
+          dtrChain.Item(CAT_ANIM) = strAnim
+        End If
+      Next intI
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/TravEtreeBack error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  Private loc_pdxIpNum As XmlDocument = Nothing  ' The text whose clauses ChainIpNum counted
+  Private loc_dicIpNum As Dictionary(Of XmlNode, Integer) = Nothing ' The number of each of its clauses
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   ChainIpNum
+  ' Goal:   The number of the clause of [ndxThis] (its nearest IP ancestor) among all the
+  '           clauses (eTrees labelled IP*) of its text, counted from 1 in the order of the
+  '           text; 0 without a clause. With [bRenew] the clauses are counted anew.
+  ' ------------------------------------------------------------------------------------
+  Private Function ChainIpNum(ByRef ndxThis As XmlNode, ByVal bRenew As Boolean) As Integer
+    Dim ndxIp As XmlNode = GetIpAncestor(ndxThis)
+    Dim intNum As Integer
+
+    If (bRenew) OrElse (loc_pdxIpNum IsNot ndxThis.OwnerDocument) OrElse
+       ((ndxIp IsNot Nothing) AndAlso (Not loc_dicIpNum.ContainsKey(ndxIp))) Then
+      loc_pdxIpNum = ndxThis.OwnerDocument
+      loc_dicIpNum = New Dictionary(Of XmlNode, Integer)
+      For Each ndxClause As XmlNode In loc_pdxIpNum.SelectNodes("//eTree[starts-with(@Label,'IP')]")
+        intNum += 1
+        loc_dicIpNum(ndxClause) = intNum
+      Next
+    End If
+    If (ndxIp Is Nothing) OrElse (Not loc_dicIpNum.ContainsKey(ndxIp)) Then Return 0
+    Return loc_dicIpNum(ndxIp)
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetRootNode
+  ' Goal:   The root of the chain of [ndxThis]: the first mention of its referent, reached
+  '           by following the identity links (Identity, CrossSpeech) back
+  ' ------------------------------------------------------------------------------------
   Public Function GetRootNode(ByRef ndxThis As XmlNode) As XmlNode
-    Throw New NotImplementedException()
+    Dim ndxRoot As XmlNode = ndxThis
+    Dim ndxNext As XmlNode
+    Dim colSeen As New NodeColl   ' Guards against a circle of links
+
+    Try
+      If (ndxThis Is Nothing) Then Return Nothing
+      Do While DoLike(CorefAttr(ndxRoot, "RefType"), strRefIdentity & "|" & strRefCross)
+        colSeen.AddUnique(ndxRoot)
+        ndxNext = CorefDst(ndxRoot)
+        If (ndxNext Is Nothing) OrElse (colSeen.Exists(ndxNext)) Then Exit Do
+        ndxRoot = ndxNext
+      Loop
+      Return ndxRoot
+    Catch ex As Exception
+      HandleErr("modMain/GetRootNode error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return Nothing
+    End Try
   End Function
 
   ' ------------------------------------------------------------------------------------
@@ -6279,12 +6409,55 @@ Partial Module modMain
     Return AddFeature(ndxThis.OwnerDocument, ndxThis, strCat, "History", strHistory)
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   HasPeriod
+  ' Goal:   The period of text [strFile] from the period definitions: the PeriodFile row of
+  '           its file title. With [bAsk] the user is asked when there is none
+  '           (AskUserPeriod, which stores the answer).
+  ' ------------------------------------------------------------------------------------
   Public Function HasPeriod(ByVal strFile As String, ByRef strPeriod As String, ByVal bAsk As Boolean) As Boolean
-    Throw New NotImplementedException()
+    Dim dtrFound() As DataRow
+
+    Try
+      If (strFile = "") OrElse (tdlPeriods Is Nothing) Then Return False
+      dtrFound = tdlPeriods.Tables("PeriodFile").Select("Name='" & LCase(Path.GetFileNameWithoutExtension(strFile)).Replace("'", "''") & "'")
+      If (dtrFound.Length > 0) Then
+        dtrFound = tdlPeriods.Tables("Period").Select("PeriodId=" & dtrFound(0).Item("PeriodId"))
+        If (dtrFound.Length > 0) Then
+          strPeriod = dtrFound(0).Item("Name").ToString
+          Return True
+        End If
+      End If
+      If (bAsk) Then Return AskUserPeriod(strFile, strPeriod)
+      Return False
+    Catch ex As Exception
+      HandleErr("modMain/HasPeriod error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetFileSubType
+  ' Goal:   The period of a text from its contents: the period of the PeriodFile row whose
+  '           Search is the TextId of its forests, or ""
+  ' ------------------------------------------------------------------------------------
   Public Function GetFileSubType(ByRef pdxThis As XmlDocument) As String
-    Throw New NotImplementedException()
+    Dim dtrFound() As DataRow
+    Dim strTextId As String
+
+    Try
+      If (pdxThis Is Nothing) OrElse (tdlPeriods Is Nothing) Then Return ""
+      strTextId = GetAttrValue(pdxThis.SelectSingleNode("//forest[string-length(@TextId)>0]"), "TextId")
+      If (strTextId = "") Then Return ""
+      dtrFound = tdlPeriods.Tables("PeriodFile").Select("Search='" & strTextId.Replace("'", "''") & "'")
+      If (dtrFound.Length = 0) Then Return ""
+      dtrFound = tdlPeriods.Tables("Period").Select("PeriodId=" & dtrFound(0).Item("PeriodId"))
+      If (dtrFound.Length = 0) Then Return ""
+      Return dtrFound(0).Item("Name").ToString
+    Catch ex As Exception
+      HandleErr("modMain/GetFileSubType error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
   Public Function GetParentNode(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByVal strStop As String) As XmlNode
@@ -6524,5 +6697,64 @@ Partial Module modMain
       Logging("Could not write to the log file: " & ex.Message, False)
     End Try
   End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   RefChainMake
+  ' Goal:   Fill the chain dataset tdlRefChain (schema RefChain.xsd) anew with the chains
+  '           of the open text [strFile] (RefListXML) and their statistics (RefListStat)
+  ' ------------------------------------------------------------------------------------
+  Public Function RefChainMake(ByVal strFile As String) As Boolean
+    Try
+      If (pdxCurrentFile Is Nothing) OrElse (strFile = "") Then Return False
+      If (Not CreateDataSet("RefChain.xsd", tdlRefChain)) Then Return False
+      If (Not RefListXML(tdlRefChain, strFile)) Then Return False
+      If (tdlRefChain.Tables("Chain").Rows.Count = 0) Then
+        Status("There are no referential chains in " & Path.GetFileName(strFile))
+        Return False
+      End If
+      Return RefListStat(tdlRefChain, strFile)
+    Catch ex As Exception
+      HandleErr("modMain/RefChainMake error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   RefListSummary
+  ' Goal:   Open each of the texts [arFiles] in turn, fill its chains and add it to the
+  '           summary tables of RefListGlobal; return those tables as an HTML page. A text
+  '           that cannot be opened or has no chains is only logged.
+  ' ------------------------------------------------------------------------------------
+  Public Function RefListSummary(ByRef arFiles() As String) As String
+    Dim colThis As New StringColl   ' One table per global statistic
+    Dim colProt As New StringColl   ' The table of protagonists
+    Dim colHtml As New StringColl
+    Dim intI As Integer
+
+    Try
+      For intI = 0 To arFiles.Length - 1
+        If (bInterrupt) Then Return ""
+        If (ReadXmlDoc(arFiles(intI), pdxCurrentFile, "")) Then
+          strCurrentFile = arFiles(intI)
+          If (RefChainMake(strCurrentFile)) Then
+            If (Not RefListGlobal(tdlRefChain, strCurrentFile, colThis, colProt)) Then Return ""
+            Continue For
+          End If
+        End If
+        Logging("No chains from " & arFiles(intI), False)
+      Next intI
+      colHtml.Add("<html><body><h3>Coreferential chains of " & arFiles.Length & " texts</h3>")
+      For intI = 0 To colThis.Count - 1
+        colHtml.Add(colThis(intI) & "</table>")
+      Next intI
+      If (colProt.Count > 0) Then colHtml.Add(colProt.Text & "</table>")
+      colHtml.Add("</body></html>")
+      Status("Summary ready")
+      Return colHtml.Text
+    Catch ex As Exception
+      HandleErr("modMain/RefListSummary error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
 
 End Module
