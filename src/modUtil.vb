@@ -9,6 +9,7 @@ Module modUtil
   Public Const SETTINGS_FILE As String = "CesaxSettings.xml"   ' Name of the user's settings file
   Public Const SETTINGS_DEFAULT As String = "CesaxDefault.xml" ' The default settings, beside the program
   Public Const SETTINGS_SCHEMA As String = "CesaxSettings.xsd" ' Schema of both
+  Friend strDocDir As String = ""   ' The documents folder, once GetDocDir has found it
   Private colProfile As New Dictionary(Of String, Stopwatch)
 
   ' ------------------------------------------------------------------------------------
@@ -32,10 +33,9 @@ Module modUtil
   ' Goal:   The program's folder in the user's documents (made when missing), without "\"
   ' ------------------------------------------------------------------------------------
   Public Function GetDocDir() As String
-    Dim strDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Cesax")
-
-    If (Not Directory.Exists(strDir)) Then Directory.CreateDirectory(strDir)
-    Return strDir
+    If (strDocDir = "") Then strDocDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Cesax")
+    If (Not Directory.Exists(strDocDir)) Then Directory.CreateDirectory(strDocDir)
+    Return strDocDir
   End Function
 
   ' ------------------------------------------------------------------------------------
