@@ -145,8 +145,9 @@ Public Class Timbl
         If File.Exists(strTrainfile) Then Call Delete(strTrainfile)
         For intD = 1 To 10
           If intD <> intC Then
-            ' Each training file gets the nine buckets other than its own test bucket.
-            Call AppendAllText(strTrainfile, String.Join(vbLf, arLines(intD - 1)), System.Text.Encoding.UTF8)
+            ' Each training file gets the nine buckets other than its own test bucket. Each line
+            ' of a bucket ends in LF, so the next bucket starts on a line of its own.
+            Call AppendAllText(strTrainfile, String.Join(vbLf, arLines(intD - 1)) & If(arLines(intD - 1).Count > 0, vbLf, ""), System.Text.Encoding.UTF8)
           End If
         Next intD
       Next intC

@@ -24,6 +24,13 @@ Partial Class frmMain
     Me.mnuFileExit = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorpus = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorpusRecent1 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorpusLoad = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorpusAdd = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorpusOrder = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorpusReOrder = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorpusSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorpusTimbl = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorpusSep1 = New System.Windows.Forms.ToolStripSeparator()
     Me.mnuTrans = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
@@ -79,9 +86,43 @@ Partial Class frmMain
     '
     'mnuCorpus
     '
-    Me.mnuCorpus.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorpusRecent1})
+    Me.mnuCorpus.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorpusLoad, Me.mnuCorpusAdd, Me.mnuCorpusOrder, Me.mnuCorpusReOrder, Me.mnuCorpusSave, Me.mnuCorpusTimbl, Me.mnuCorpusSep1, Me.mnuCorpusRecent1})
     Me.mnuCorpus.Name = "mnuCorpus"
     Me.mnuCorpus.Text = "&Corpus"
+    '
+    'mnuCorpusLoad
+    '
+    Me.mnuCorpusLoad.Name = "mnuCorpusLoad"
+    Me.mnuCorpusLoad.Text = "&Load..."
+    '
+    'mnuCorpusAdd
+    '
+    Me.mnuCorpusAdd.Name = "mnuCorpusAdd"
+    Me.mnuCorpusAdd.Text = "&Add results file..."
+    '
+    'mnuCorpusOrder
+    '
+    Me.mnuCorpusOrder.Name = "mnuCorpusOrder"
+    Me.mnuCorpusOrder.Text = "&Order by period, text and forest"
+    '
+    'mnuCorpusReOrder
+    '
+    Me.mnuCorpusReOrder.Name = "mnuCorpusReOrder"
+    Me.mnuCorpusReOrder.Text = "Re&number results file..."
+    '
+    'mnuCorpusSave
+    '
+    Me.mnuCorpusSave.Name = "mnuCorpusSave"
+    Me.mnuCorpusSave.Text = "&Save..."
+    '
+    'mnuCorpusTimbl
+    '
+    Me.mnuCorpusTimbl.Name = "mnuCorpusTimbl"
+    Me.mnuCorpusTimbl.Text = "Prepare &Timbl files..."
+    '
+    'mnuCorpusSep1
+    '
+    Me.mnuCorpusSep1.Name = "mnuCorpusSep1"
     '
     'mnuCorpusRecent1
     '
@@ -256,6 +297,13 @@ Partial Class frmMain
   Friend WithEvents mnuFileExit As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorpus As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorpusRecent1 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorpusLoad As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorpusAdd As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorpusOrder As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorpusReOrder As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorpusSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorpusTimbl As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorpusSep1 As System.Windows.Forms.ToolStripSeparator
   Friend WithEvents mnuTrans As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem

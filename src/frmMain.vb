@@ -17,6 +17,99 @@ Public Class frmMain
   End Sub
 
   ' ------------------------------------------------------------------------------------
+  ' Name:   mnuCorpus..._Click
+  ' Goal:   The Corpus menu: open, extend, order, renumber and save a corpus results
+  '           database, and prepare Timbl files from it
+  ' ------------------------------------------------------------------------------------
+  Private Const CRP_FILTER As String = "Corpus results database (*.xml)|*.xml|All files (*.*)|*.*"
+
+  Private Sub mnuCorpusLoad_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusLoad.Click
+    Dim strFile As String = ""
+
+    If (Not GetFileName(OpenFileDialog1, strCrpDir, strFile, CRP_FILTER)) Then Exit Sub
+    CorpusOpen(strFile)
+  End Sub
+
+  Private Sub mnuCorpusRecent1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusRecent1.Click
+    CorpusOpen(strCrpLast)
+  End Sub
+
+  Private Sub CorpusOpen(ByVal strFile As String)
+    If (Not CorpusLoad(strFile)) Then Exit Sub
+    mnuCorpusRecent1.Text = "&1 " & Path.GetFileName(strCrpLast)
+    mnuCorpusRecent1.Visible = True
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  ' The other corpus jobs work on the database opened with Corpus/Load
+  Private Function CorpusLoaded() As Boolean
+    If (tdlResults IsNot Nothing) Then Return True
+    Status("First use Corpus/Load to open a corpus results database")
+    Return False
+  End Function
+
+  Private Sub mnuCorpusAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusAdd.Click
+    Dim strFile As String = ""
+
+    If (Not CorpusLoaded()) OrElse (Not GetFileName(OpenFileDialog1, strCrpDir, strFile, CRP_FILTER)) Then Exit Sub
+    If (CorpusAddFile(strFile)) Then
+      Logging("Added " & strFile & ": the database now holds " & tdlResults.Tables("Result").Rows.Count & " results")
+    Else
+      Logging("Could not add " & strFile)
+    End If
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuCorpusOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusOrder.Click
+    If (Not CorpusLoaded()) Then Exit Sub
+    If (CorpusOrderBy()) Then Logging("The results are ordered by period, text and forest and renumbered")
+  End Sub
+
+  Private Sub mnuCorpusReOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusReOrder.Click
+    Dim strFile As String = ""
+
+    If (Not GetFileName(OpenFileDialog1, strCrpDir, strFile, CRP_FILTER)) Then Exit Sub
+    If (CorpusReOrder(strFile)) Then Logging("Renumbered the results in " & strFile)
+  End Sub
+
+  Private Sub mnuCorpusSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusSave.Click
+    If (Not CorpusLoaded()) Then Exit Sub
+    Using dlgSave As New SaveFileDialog
+      dlgSave.Filter = CRP_FILTER
+      dlgSave.InitialDirectory = Path.GetDirectoryName(strResultDb)
+      dlgSave.FileName = Path.GetFileName(strResultDb)
+      If (dlgSave.ShowDialog() <> DialogResult.OK) Then Exit Sub
+      If (TrySaveResDb(dlgSave.FileName)) Then Logging("Saved the results database as " & dlgSave.FileName)
+    End Using
+  End Sub
+
+  Private Sub mnuCorpusTimbl_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusTimbl.Click
+    Dim strMethod As String
+    Dim strTrain As String = "70"
+    Dim strPeriods As String
+    Dim strReport As String = ""
+
+    If (Not CorpusLoaded()) Then Exit Sub
+    strMethod = InputBox("one = split, ten = tenfold, pla = plain", "Timbl method", "ten")
+    If (strMethod = "") Then Exit Sub
+    If (strMethod = "one") Then
+      strTrain = InputBox("Percentage for the training set", "Timbl", strTrain)
+      If (Not IsNumeric(strTrain)) Then Exit Sub
+    End If
+    strPeriods = InputBox("Periods to take (separated by ;)", "Timbl",
+                          Join(GetResFieldValues(tdlResults.Tables("Result").Select(), "Period", True), ";"))
+    If (strPeriods = "") Then Exit Sub
+    Using dlgSave As New SaveFileDialog
+      dlgSave.Title = "Name of the Timbl files (.train, .test or .timbl are added)"
+      dlgSave.InitialDirectory = Path.GetDirectoryName(strResultDb)
+      If (dlgSave.ShowDialog() <> DialogResult.OK) Then Exit Sub
+      If (Not CorpusPrepareTimbl(dlgSave.FileName, strMethod, CInt(strTrain), Split(strPeriods, ";"), strReport)) Then Exit Sub
+    End Using
+    wbReport.DocumentText = strReport
+    TabControl1.SelectedTab = tpReport
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   SetDirty
   ' Goal:   Mark the open text as changed (or saved): the title shows a "*" while it is
   ' ------------------------------------------------------------------------------------

@@ -3981,7 +3981,11 @@ Partial Module modMain
     Try
       ' The check is on the DataSet, but what gets written is pdxCrpDbase.
       If tdlResults Is Nothing Then Return False
-      pdxCrpDbase.Save(strFile)
+      ' Rows added to the tables (CorpusAddFile) make the XmlDataDocument put a DataSet element
+      ' above CrpOview, so CrpOview is written as the root of the file.
+      Using wrThis As XmlWriter = XmlWriter.Create(strFile, New XmlWriterSettings With {.Indent = True})
+        pdxCrpDbase.SelectSingleNode("//CrpOview").WriteTo(wrThis)
+      End Using
       Status("Saved results database " & strFile & " at: " & Format(Now, "g"), -1)
       Return True
 
@@ -6305,8 +6309,128 @@ Partial Module modMain
     Throw New NotImplementedException()
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetResultsDbaseFeatures
+  ' Goal:   Put the [strAttr] values of the <Feature> children of the <Result> [ndxRes] in
+  '           [arPreds], in the order of the feature names in the ";"-list [strPreds]. An
+  '           empty [strPreds] gets the names of this Result's features, so that the next
+  '           Results give their values in the same columns; a feature a Result lacks gives ""
+  ' ------------------------------------------------------------------------------------
   Public Function GetResultsDbaseFeatures(ByRef strPreds As String, ByRef arPreds() As String, ByVal strAttr As String, ByRef ndxRes As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    Dim arName() As String  ' Names of the features, one per column
+    Dim intI As Integer     ' Counter
+
+    Try
+      If (ndxRes Is Nothing) Then Return False
+      If (strPreds = "") Then
+        For Each ndxFeat As XmlNode In ndxRes.SelectNodes("./Feature")
+          AddSemiStack(strPreds, GetAttrValue(ndxFeat, "Name"), True, ";")
+        Next
+      End If
+      arName = Split(strPreds, ";")
+      ReDim arPreds(arName.Length - 1)
+      For intI = 0 To arName.Length - 1
+        arPreds(intI) = ""
+        For Each ndxFeat As XmlNode In ndxRes.SelectNodes("./Feature")
+          If (GetAttrValue(ndxFeat, "Name") = arName(intI)) Then
+            arPreds(intI) = GetAttrValue(ndxFeat, strAttr)
+            Exit For
+          End If
+        Next
+      Next intI
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/GetResultsDbaseFeatures error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CorpusLoad
+  ' Goal:   Read the corpus results database [strFile] (root CrpOview) with its schema into
+  '           tdlResults, with pdxCrpDbase the same data as an XML document, and remember it
+  '           as the last corpus file (setting CrpLast)
+  ' ------------------------------------------------------------------------------------
+  Public Function CorpusLoad(ByVal strFile As String) As Boolean
+    Dim tdlThis As DataSet = Nothing      ' The results tables
+    Dim pdxThis As XmlDataDocument        ' The same data as XML
+
+    Try
+      If (strFile = "") OrElse (Not File.Exists(strFile)) Then
+        Status("Cannot find the corpus results database " & strFile)
+        Return False
+      End If
+      Status("Loading corpus results database " & strFile & "...")
+      If (Not CreateDataSet(strCrpResults, tdlThis)) Then Return False
+      ' The XmlDataDocument keeps the XML and the tables one; the XML may only be edited
+      ' (CorpusOrderBy) when the constraints are not enforced
+      tdlThis.EnforceConstraints = False
+      pdxThis = New XmlDataDocument(tdlThis)
+      pdxThis.Load(strFile)
+      If (pdxThis.DocumentElement Is Nothing) OrElse (pdxThis.DocumentElement.Name <> "CrpOview") Then
+        Status("Not a corpus results database: " & strFile)
+        Return False
+      End If
+      tdlResults = tdlThis
+      pdxResults = pdxThis
+      pdxCrpDbase = pdxThis
+      strResultDb = strFile
+      ' Remember it for the next start
+      strCrpLast = strFile
+      SetTableSetting(tdlSettings, "CrpLast", strCrpLast)
+      XmlSaveSettings(strSetFile)
+      Logging("Corpus results database " & strFile & " holds " & tdlResults.Tables("Result").Rows.Count & " results")
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/CorpusLoad error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CorpusPrepareTimbl
+  ' Goal:   Write Timbl training and test files [strFile]... from the Results of the
+  '           database of the periods [arPerSel], by method "one" (one split with [intTrain]
+  '           percent for training), "ten" (tenfold) or "pla" (plain); log the files written
+  ' ------------------------------------------------------------------------------------
+  Public Function CorpusPrepareTimbl(ByVal strFile As String, ByVal strMethod As String, ByVal intTrain As Integer,
+                                     ByRef arPerSel() As String, ByRef strReport As String) As Boolean
+    Dim objTimbl As New Timbl   ' The preparer
+    Dim ndxRes As XmlNode       ' First Result
+    Dim intNum As Integer       ' Number of nodes Prepare visits
+    Dim intI As Integer         ' Counter
+
+    Try
+      strReport = ""
+      If (pdxCrpDbase Is Nothing) OrElse (strFile = "") Then Return False
+      ndxRes = pdxCrpDbase.SelectSingleNode("//Result")
+      If (ndxRes Is Nothing) Then Return False
+      ' Prepare walks the siblings of the first Result
+      intNum = ndxRes.ParentNode.ChildNodes.Count
+      objTimbl.Method = strMethod
+      objTimbl.Train = intTrain
+      bInterrupt = False
+      If (Not objTimbl.Prepare(strFile, ndxRes, intNum, arPerSel, strReport)) Then
+        Status("Timbl preparation failed")
+        Return False
+      End If
+      ' Log the files written
+      Select Case strMethod
+        Case "one"
+          Logging("Timbl files written: " & strFile & ".train, " & strFile & ".test", False)
+        Case "ten"
+          For intI = 1 To 10
+            Logging("Timbl files written: " & strFile & "_" & intI & ".train, " & strFile & "_" & intI & ".test", False)
+          Next intI
+        Case "pla"
+          Logging("Timbl file written: " & strFile & ".timbl", False)
+      End Select
+      Status("Timbl files ready")
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/CorpusPrepareTimbl error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
   Public Function ClauseToHtml(ByRef ndxThis As XmlNode) As String
