@@ -8,13 +8,10 @@ Public Class ChainTests
 
   ' Start as the program does and open a copy of the test text as [strName] (its period is OE)
   Private Function OpenText(ByVal strName As String) As String
-    Dim strDir As String = Path.Combine(Path.GetTempPath(), "cesax-chains-" & Guid.NewGuid.ToString("N"))
-    Dim strFile As String = Path.Combine(strDir, strName & ".psdx")
+    Dim strFile As String = Path.Combine(TestEnv.NewDocDir(), strName & ".psdx")
     Dim dtrFile As DataRow
 
-    TestEnv.NewDocDir()
-    Directory.CreateDirectory(strDir)
-    If (Not File.Exists(modUtil.strSetFile)) OrElse (modMain.tdlPeriods Is Nothing) Then Assert.True(modUtil.InitSettings())
+    Assert.True(modUtil.InitSettings())
     File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "chains", "chains.psdx"), strFile)
     dtrFile = modMain.tdlPeriods.Tables("PeriodFile").NewRow
     dtrFile("Name") = strName : dtrFile("Search") = strName : dtrFile("PeriodId") = 1
