@@ -28,6 +28,13 @@ Partial Class frmMain
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDict = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictSfmToXml = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictMakeSfm = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictAnalyzer = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictWebster = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictMedExtend = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictMedVerbs = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
@@ -60,7 +67,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -110,6 +117,42 @@ Partial Class frmMain
     '
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
+    '
+    'mnuDict
+    '
+    Me.mnuDict.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuDictSfmToXml, Me.mnuDictMakeSfm, Me.mnuDictAnalyzer, Me.mnuDictWebster, Me.mnuDictMedExtend, Me.mnuDictMedVerbs})
+    Me.mnuDict.Name = "mnuDict"
+    Me.mnuDict.Text = "&Dictionary"
+    '
+    'mnuDictSfmToXml
+    '
+    Me.mnuDictSfmToXml.Name = "mnuDictSfmToXml"
+    Me.mnuDictSfmToXml.Text = "OE dictionary from &SFM to XML"
+    '
+    'mnuDictMakeSfm
+    '
+    Me.mnuDictMakeSfm.Name = "mnuDictMakeSfm"
+    Me.mnuDictMakeSfm.Text = "OE dictionary 2013 text to S&FM"
+    '
+    'mnuDictAnalyzer
+    '
+    Me.mnuDictAnalyzer.Name = "mnuDictAnalyzer"
+    Me.mnuDictAnalyzer.Text = "OE &analyzer SQL dump to XML and CSV"
+    '
+    'mnuDictWebster
+    '
+    Me.mnuDictWebster.Name = "mnuDictWebster"
+    Me.mnuDictWebster.Text = "&Webster (GCIDE) to modern English dictionary"
+    '
+    'mnuDictMedExtend
+    '
+    Me.mnuDictMedExtend.Name = "mnuDictMedExtend"
+    Me.mnuDictMedExtend.Text = "&Extend the MED lexicon"
+    '
+    'mnuDictMedVerbs
+    '
+    Me.mnuDictMedVerbs.Name = "mnuDictMedVerbs"
+    Me.mnuDictMedVerbs.Text = "MED &verbs into a MorphDict..."
     '
     'StatusStrip1
     '
@@ -260,6 +303,13 @@ Partial Class frmMain
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDict As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictSfmToXml As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictMakeSfm As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictAnalyzer As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictWebster As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictMedExtend As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictMedVerbs As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar

@@ -235,6 +235,8 @@ Partial Module modLemmatize
 
       ' Make a list of all the files that are there
       loc_arFiles = Directory.GetFiles(loc_strPathTdlData, "CIDE.?.txt", SearchOption.TopDirectoryOnly)
+      ' In letter order: the first file gets the header and the letters are combined as A, B, ...
+      Array.Sort(loc_arFiles)
       ' Visit all the files in there and transform them into an XML whole
       For iFile = 0 To loc_arFiles.Length - 1
         ' Get the filename
@@ -507,7 +509,10 @@ Partial Module modLemmatize
                   ' Get the first sibling [pos] before this [er]
                   loc_xPos = loc_xRd(idxSub).SelectSingleNode("./preceding-sibling::pos[1]")
                   If loc_xPos IsNot Nothing Then
-                    WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, loc_xPos.InnerText, loc_xRd(idxSub).InnerText)
+                    If Not DoWebsterPos(loc_xPos.InnerText, arTdlPos) Then Return False
+                    For idxPos = 0 To arTdlPos.Length - 1
+                      WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), loc_xRd(idxSub).InnerText)
+                    Next idxPos
                     If loc_xRd(idxSub).InnerText = "" Then Stop
                   End If
                 Next idxSub
@@ -524,6 +529,26 @@ Partial Module modLemmatize
               End If
             End If
           Loop
+          ' The last entry of the letter has no next <ent> to write it
+          If strMaster <> "" AndAlso strPos <> "" Then
+            If Not DoWebsterPos(strPos, arTdlPos) Then Return False
+            loc_colOutput.Add("  <Entry EntryId=""" & fLem & """ l=""" & strMaster & """ Pos=""" & arTdlPos(0) & """" & IIf(strFlect = "", "", " f=""" & strFlect & """") & ">", "")
+            For idxPos = 1 To arTdlPos.Length - 1
+              WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), strMaster)
+            Next idxPos
+            If strMasterPrev <> "" Then
+              arPos = Split(strMasterPrev, ";")
+              For idxRd = 0 To arPos.Length - 1
+                For idxPos = 0 To arTdlPos.Length - 1
+                  WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), arPos(idxRd))
+                Next idxPos
+              Next idxRd
+            End If
+            For idxPos = 0 To loc_colPosLemmaFun.Count - 1
+              loc_colOutput.Add(loc_colPosLemmaFun(idxPos), "")
+            Next
+            loc_colOutput.Add("  </Entry>", "")
+          End If
           ' The last file gets the closing tags
           If iFile = loc_arFiles.Length - 1 Then
             loc_colOutput.Add(" </EntryList>", "")
@@ -927,8 +952,8 @@ Partial Module modLemmatize
       strIn = strIn.Replace("æ", "ae")
       strIn = strIn.Replace("ð", "dh")
       strIn = strIn.Replace("þ", "th")
-      strIn = strIn.Replace("&eth", "dh")
-      strIn = strIn.Replace("&thorn", "th")
+      strIn = strIn.Replace("&eth;", "dh")
+      strIn = strIn.Replace("&thorn;", "th")
 
       ' Check if we have an alternative
       n1 = InStr(strIn, "(")
@@ -3653,32 +3678,261 @@ NextI:
     End Try
   End Function
 
+  ' ======================================= InitMEDpos ==================================================
+  ' Purpose:   Load the table that turns MED grammar labels into tags (MEDpos.txt beside the program)
+  '            Each line: word class of the headword (n, v, adj, adv...) TAB grammar label TAB tags
+  '            The tags are separated by ","; a tag carries its features after "|" (VBP|number=pl)
+  ' ======================================= InitMEDpos ==================================================
   Private Function InitMEDpos() As Boolean
-    Throw New NotImplementedException()
+    Dim strFile As String = SchemaPath("MEDpos.txt")
+    Dim arField() As String
+
+    Try
+      colMEDpos.Clear()
+      If Not File.Exists(strFile) Then
+        Logging("Could not find the MED grammar table: " & strFile, True)
+        Return False
+      End If
+      For Each strLine As String In File.ReadAllLines(strFile, Encoding.UTF8)
+        ' Skip empty lines and comments
+        If Trim(strLine) = "" OrElse Left(strLine, 1) = "#" Then Continue For
+        arField = Split(strLine, vbTab)
+        If arField.Length >= 3 Then
+          ' Key "class label", e.g. "v pt. pl.", with the tags as its example
+          colMEDpos.Add(Trim(arField(0)) & " " & MEDgrammar(arField(1)), Trim(arField(2)))
+        End If
+      Next
+      Return (colMEDpos.Count > 0)
+    Catch ex As Exception
+      HandleErr("modLemmatize/InitMEDpos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ======================================= GetMEDpos ===================================================
+  ' Purpose:   Turn MED grammar text (e.g. "pl.", "pt. & ppl.") of a headword of class [strEngP]
+  '            (e.g. "v.", "n.") into tags, one per array item, features after "|"
+  '            Labels that are not in the table go to the report [colMis]
+  '            No tags are given for a headword with a capital ([bAdd] True)
+  ' ======================================= GetMEDpos ===================================================
   Private Function GetMEDpos(ByVal strText As String, ByVal bAdd As Boolean, ByVal strEngP As String) As String()
-    Throw New NotImplementedException()
+    Dim colTag As New StringColl
+    Dim strClass As String
+    Dim strKey As String
+    Dim bFound As Boolean
+    Dim arTag() As String
+
+    Try
+      ' Headwords starting with a capital get no tags
+      If bAdd Then Return New String() {}
+      ' The class is the first abbreviation: "v." or "v.tr." gives "v"
+      strClass = LCase(Split(Trim(strEngP), ".")(0))
+      ' Several labels may share the forms that follow: "pt. & ppl.", "pt., ppl."
+      For Each strPart As String In Regex.Split(strText, "&|,| and ")
+        strPart = MEDgrammar(strPart)
+        If strPart = "" Then Continue For
+        strKey = strClass & " " & strPart
+        bFound = False
+        For intI As Integer = 0 To colMEDpos.Count - 1
+          If colMEDpos(intI) = strKey Then
+            For Each strTag As String In Split(colMEDpos.Exmp(intI), ",")
+              If Trim(strTag) <> "" Then colTag.AddUnique(Trim(strTag))
+            Next
+            bFound = True
+            Exit For
+          End If
+        Next
+        ' Report what cannot be placed
+        If Not bFound Then colMis.AddUnique(Trim(strEngP) & " " & strPart)
+      Next
+      ReDim arTag(colTag.Count - 1)
+      For intI As Integer = 0 To colTag.Count - 1
+        arTag(intI) = colTag(intI)
+      Next
+      Return arTag
+    Catch ex As Exception
+      HandleErr("modLemmatize/GetMEDpos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return New String() {}
+    End Try
   End Function
 
+  ' ======================================= MEDgrammar ==================================================
+  ' Purpose:   One way of writing a MED grammar label: lower case, one space after each ".",
+  '            no trailing ":" or ";" ("P.ppl.:" gives "p. ppl.")
+  ' ======================================= MEDgrammar ==================================================
+  Private Function MEDgrammar(ByVal strLabel As String) As String
+    strLabel = LCase(Trim(strLabel)).Replace(".", ". ")
+    strLabel = Regex.Replace(strLabel, "\s+", " ")
+    Return Trim(Trim(strLabel).TrimEnd(":"c, ";"c))
+  End Function
+
+  ' ======================================= AddLexFunItem ===============================================
+  ' Purpose:   Add the form [strForm] with tag(s) [strPos] as a <LexFun> child of the MED entry
+  '            [ndEntry], under sense number [intSense]; a form with the same tag is added once
+  ' ======================================= AddLexFunItem ===============================================
   Private Function AddLexFunItem(ByRef ndEntry As XmlNode, ByVal intEntryId As Integer, ByVal intSense As Integer, ByVal strPos As String, ByVal strForm As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndLexFun As XmlElement
+
+    Try
+      strForm = Trim(strForm)
+      If strForm = "" Then Return True
+      ' Is this form already there with this tag?
+      For Each ndChild As XmlNode In ndEntry.ChildNodes
+        If ndChild.Name = "LexFun" AndAlso GetAttrValue(ndChild, "lv") = strForm AndAlso GetAttrValue(ndChild, "lf") = strPos Then Return True
+      Next
+      ' The entry belongs to the lexicon, so the node is made in the entry's own document
+      ndLexFun = ndEntry.OwnerDocument.CreateElement("LexFun")
+      ndLexFun.SetAttribute("EntryId", intEntryId.ToString)
+      ndLexFun.SetAttribute("N", intSense.ToString)
+      ndLexFun.SetAttribute("lf", strPos)
+      ndLexFun.SetAttribute("lv", strForm)
+      ndEntry.AppendChild(ndLexFun)
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/AddLexFunItem error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ======================================= DoWebsterPos ================================================
+  ' Purpose:   Convert a Webster part of speech (e.g. "v. t." or "imp. & p. p.") into tags with their
+  '            features ("NNS;number=pl") through the WebsterPos table
+  '            A category that is in the table as a whole is taken as a whole, otherwise each part
+  '            between "&" is looked up. An unknown category stops the conversion (False), so that
+  '            it can be added to the table first
+  ' ======================================= DoWebsterPos ================================================
   Private Function DoWebsterPos(ByVal strPos As String, ByRef arTdlPos() As String) As Boolean
-    Throw New NotImplementedException()
+    Dim colPos As New StringColl
+    Dim arPart() As String
+    Dim intIdx As Integer
+
+    Try
+      If GetWebsterPosEntry(strPos) >= 0 Then
+        arPart = {strPos}
+      Else
+        arPart = Split(strPos, "&")
+      End If
+      For Each strPart As String In arPart
+        intIdx = GetWebsterPosEntry(strPart)
+        If intIdx < 0 Then
+          Logging("Webster part of speech [" & Trim(strPart) & "] of [" & strPos & "] is not in " & loc_strWebsterPosFile, True)
+          Return False
+        End If
+        ' One category may stand for several tags
+        With arWebster(intIdx)
+          For Each strTag As String In Split(.pos, ",")
+            If Trim(strTag) <> "" Then colPos.AddUnique(Trim(strTag) & IIf(Trim(.feats) = "", "", ";" & Trim(.feats)))
+          Next
+        End With
+      Next
+      If colPos.Count = 0 Then
+        Logging("Webster part of speech [" & strPos & "] has no tag in " & loc_strWebsterPosFile, True)
+        Return False
+      End If
+      ReDim arTdlPos(colPos.Count - 1)
+      For intIdx = 0 To colPos.Count - 1
+        arTdlPos(intIdx) = colPos(intIdx)
+      Next
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/DoWebsterPos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ======================================= WebsterAddLexFun ============================================
+  ' Purpose:   Add the XML line of one <LexFun> (form [strForm] with tag [strPos]) of entry [intEntryId]
+  ' ======================================= WebsterAddLexFun ============================================
   Private Sub WebsterAddLexFun(ByRef colThis As StringColl, ByVal intEntryId As Integer, ByRef intFunId As Integer, ByVal strPos As String, ByVal strForm As String)
-    Throw New NotImplementedException()
+    Try
+      ' The lemma comes in as XML text already, the other forms as plain text
+      strForm = strForm.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
+      intFunId += 1
+      colThis.Add("    <LexFun LexFunId=""" & intFunId & """ EntryId=""" & intEntryId & """ lf=""" & XmlString(strPos) &
+                  """ lv=""" & XmlString(LCase(Trim(strForm))) & """ />", "")
+    Catch ex As Exception
+      HandleErr("modLemmatize/WebsterAddLexFun error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ======================================= WebsterAddSense =============================================
+  ' Purpose:   Add the XML line of one <Sense> of entry [intEntryId]: [intSenseId] counts all senses,
+  '            [intCount] the senses of this entry; [strDef] is "-" when there is no definition
+  ' ======================================= WebsterAddSense =============================================
   Private Sub WebsterAddSense(ByRef colThis As StringColl, ByVal intEntryId As Integer, ByRef intSenseId As Integer, ByVal strPos As String, ByVal strLemma As String, ByRef intCount As Integer, ByVal strDef As String)
-    Throw New NotImplementedException()
+    Try
+      ' The lemma comes in as XML text already
+      strLemma = strLemma.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
+      intSenseId += 1
+      intCount += 1
+      colThis.Add("    <Sense SenseId=""" & intSenseId & """ EntryId=""" & intEntryId & """ l=""" & XmlString(strLemma) &
+                  """ N=""" & intCount & """ Pos=""" & XmlString(strPos) & """" &
+                  IIf(strDef = "-", "", " Def=""" & XmlString(Trim(strDef)) & """") & " />", "")
+    Catch ex As Exception
+      HandleErr("modLemmatize/WebsterAddSense error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ======================================= WebsterString ===============================================
+  ' Purpose:   Make one (combined) line of the GCIDE text into XML that loads below <webster>:
+  '            comments and paragraph tags go, "<br/" becomes "<br/>", characters written as
+  '            "<name/" (e.g. "<ae/", "<eacute/") become the character, a bare "&" becomes "&amp;"
+  ' ======================================= WebsterString ===============================================
   Private Function WebsterString(ByVal strLine As String) As String
-    Throw New NotImplementedException()
+    Try
+      strLine = Regex.Replace(strLine, "<--.*?-->", "")
+      strLine = Regex.Replace(strLine, "</?p>", "")
+      strLine = Regex.Replace(strLine, "<br/(?!>)", "<br/>")
+      strLine = Regex.Replace(strLine, "<([^<>/\s]+)/(?!>)",
+        Function(mtThis As Match) As String
+          Dim strName As String = mtThis.Groups(1).Value
+          Dim mtDia As Match = Regex.Match(strName, "^([A-Za-z])(acute|grave|circ|cir|uml|tilde|til|cedil|ced|mac|cr|dot|ring)$")
+          ' A letter with a diacritic: the letter plus the combining mark
+          If mtDia.Success Then
+            Dim strMark As String = ""
+            Select Case mtDia.Groups(2).Value
+              Case "acute" : strMark = ChrW(&H301)
+              Case "grave" : strMark = ChrW(&H300)
+              Case "circ", "cir" : strMark = ChrW(&H302)
+              Case "uml" : strMark = ChrW(&H308)
+              Case "tilde", "til" : strMark = ChrW(&H303)
+              Case "cedil", "ced" : strMark = ChrW(&H327)
+              Case "mac" : strMark = ChrW(&H304)
+              Case "cr" : strMark = ChrW(&H306)
+              Case "dot" : strMark = ChrW(&H307)
+              Case "ring" : strMark = ChrW(&H30A)
+            End Select
+            Return (mtDia.Groups(1).Value & strMark).Normalize(NormalizationForm.FormC)
+          End If
+          Select Case strName
+            Case "ae" : Return "æ"
+            Case "AE" : Return "Æ"
+            Case "oe" : Return "œ"
+            Case "OE" : Return "Œ"
+            Case "eth", "edh" : Return "ð"
+            Case "thorn" : Return "þ"
+            Case "szlig" : Return "ß"
+            Case "frac12" : Return "½"
+            Case "frac14" : Return "¼"
+            Case "frac34" : Return "¾"
+            Case "deg" : Return "°"
+            Case "pound" : Return "£"
+            Case "cent" : Return "¢"
+            Case "sect" : Return "§"
+            Case "para" : Return "¶"
+            Case "middot" : Return "·"
+            Case "times" : Return "×"
+            Case "?" : Return "?"
+            Case Else : Return ""
+          End Select
+        End Function)
+      ' A bare "&" (GCIDE writes "imp. & p. p.")
+      strLine = Regex.Replace(strLine, "&(?!(#[0-9]+|#x[0-9a-fA-F]+|[A-Za-z]+);)", "&amp;")
+      Return strLine
+    Catch ex As Exception
+      HandleErr("modLemmatize/WebsterString error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
   Public Function MorphAddOneVernPos(ByVal strVern As String, ByVal strLemma As String, ByVal strPos As String, ByVal strF As String, ByVal strSrc As String, ByVal bFlag As Boolean, ByVal intMorphId As Integer) As Boolean

@@ -3964,7 +3964,7 @@ Partial Module modMain
       Loop
       strIn = Mid(strIn, intI)
       intI = strIn.Length()
-      Do While intI > 1 AndAlso (InStr(tcsTrim, Mid(strIn, intI - 1, 1), vbBinaryCompare) > 0 AndAlso intI <= strIn.Length)
+      Do While intI > 1 AndAlso (InStr(tcsTrim, Mid(strIn, intI, 1), vbBinaryCompare) > 0 AndAlso intI <= strIn.Length)
         intI -= 1
       Loop
       strIn = Left(strIn, intI)

@@ -2245,9 +2245,9 @@ Partial Module modMorph
     Dim objRows As DataRow(), objRows2() As DataRow, objRow As DataRow, objSel As DataRow
     Dim arMarker As New StringColl                                          ' Markers to be written
     Dim arVbTense() As String = {"3rd pres", "past 3rd sing", "3rd sing.", "3rd sing", "past", "pret", "ptp is", "ptp"}
-    ' Looked up with the index found while looping over arVbTense, not with an index of its own.
-    Dim arAddTense() As String = {"3rd pres", "pastSg", "pastSg", "3rd sing", "3rd sing", "past", "past", "ptpIs", "ptp"}
-    Dim arLexVals() As String = {"VBP", "VBD", "VBD", "VBP", "VBP", "VBD", "VBD", "VAN", "VAN"}
+    ' Looked up with the index found while looping over arVbTense, so paired with it item by item.
+    Dim arAddTense() As String = {"3rd pres", "pastSg", "3rd sing", "3rd sing", "past", "past", "ptpIs", "ptp"}
+    Dim arLexVals() As String = {"VBP", "VBD", "VBP", "VBP", "VBD", "VBD", "VAN", "VAN"}
     ' Matched as prefixes in this order and the first hit wins, so the longer "comp adj" style
     ' prefixes must stay before "adj ". The trailing spaces are part of the match. arAdjPos is
     ' paired with this array by index.
@@ -2440,7 +2440,7 @@ Partial Module modMorph
                       intSt += 1
                     Loop
                     intEl = intSt
-                    Do While InStr(" ;" & vbCrLf, Mid(strOEdictLine, intSt, 1)) = 0 AndAlso intSt < strOEdictLine.Length
+                    Do While InStr(" ;" & vbCrLf, Mid(strOEdictLine, intSt, 1)) = 0 AndAlso intSt <= strOEdictLine.Length
                       intSt += 1
                     Loop
                     strOne = Mid(strOEdictLine, intEl, intSt - intEl)
@@ -4071,7 +4071,7 @@ Partial Module modMorph
             strP = """" & rowL("l").ToString & """,""" & _
                 rowL("ps").ToString & """," & _
                 rowL("bt").ToString & ",""http://www.bosworthtoller.com/" & _
-                Format(CInt(rowL("bt").ToString), "000000")
+                Format(CInt(rowL("bt").ToString), "000000") & """"
             swXML.WriteLine(strP)
             rowL = Nothing
           Next intI
