@@ -172,14 +172,11 @@ Public Class DictconvTests
 
   <Fact>
   Public Sub MedVerbsGoIntoTheMorphDictOfThePeriod()
-    ' A period of its own: Mono keeps the documents folder of the user who started it
-    Dim strDict As String = Path.Combine(modUtil.GetDocDir(), "MorphDictMEdictconv.xml")
-
     StartIn()
+    Dim strDict As String = Path.Combine(modUtil.GetDocDir(), "MorphDictME.xml")
     PutFile("U:\Data Files\Research\2013\V2_ME\Data\MED_combined.xml", "MED_combined.xml")
-    File.Delete(strDict)
 
-    Assert.True(modLemmatize.MorphDictXmlToTdlMED("MEdictconv"))
+    Assert.True(modLemmatize.MorphDictXmlToTdlMED("ME"))
     modMain.tdlMorphDict = Nothing
     Dim tdlOut As DataSet = Nothing
     Assert.True(modXML.ReadDataset("MorphDict.xsd", strDict, tdlOut))
