@@ -28,6 +28,14 @@ Partial Class frmMain
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaBestMatch = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaRewrite = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaSweep = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaResolveBT = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernposReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaDictReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaAsk = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
@@ -103,8 +111,49 @@ Partial Class frmMain
     '
     'mnuLemma
     '
+    Me.mnuLemma.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuLemmaByDict, Me.mnuLemmaBestMatch, Me.mnuLemmaRewrite, Me.mnuLemmaSweep, Me.mnuLemmaResolveBT, Me.mnuLemmaVernposReport, Me.mnuLemmaDictReport, Me.mnuLemmaAsk})
     Me.mnuLemma.Name = "mnuLemma"
     Me.mnuLemma.Text = "&Lemma"
+    '
+    'mnuLemmaByDict
+    '
+    Me.mnuLemmaByDict.Name = "mnuLemmaByDict"
+    Me.mnuLemmaByDict.Text = "Lemmatize remaining words by the &OE dictionary"
+    '
+    'mnuLemmaBestMatch
+    '
+    Me.mnuLemmaBestMatch.Name = "mnuLemmaBestMatch"
+    Me.mnuLemmaBestMatch.Text = "&Best-match report of the remaining words"
+    '
+    'mnuLemmaRewrite
+    '
+    Me.mnuLemmaRewrite.Name = "mnuLemmaRewrite"
+    Me.mnuLemmaRewrite.Text = "Lemmatize remaining words by suffix &rewrite"
+    '
+    'mnuLemmaSweep
+    '
+    Me.mnuLemmaSweep.Name = "mnuLemmaSweep"
+    Me.mnuLemmaSweep.Text = "S&weep the remaining words through the dictionary"
+    '
+    'mnuLemmaResolveBT
+    '
+    Me.mnuLemmaResolveBT.Name = "mnuLemmaResolveBT"
+    Me.mnuLemmaResolveBT.Text = "Resolve lemmas from Bosworth-&Toller"
+    '
+    'mnuLemmaVernposReport
+    '
+    Me.mnuLemmaVernposReport.Name = "mnuLemmaVernposReport"
+    Me.mnuLemmaVernposReport.Text = "&VernPos report..."
+    '
+    'mnuLemmaDictReport
+    '
+    Me.mnuLemmaDictReport.Name = "mnuLemmaDictReport"
+    Me.mnuLemmaDictReport.Text = "&Dictionary report..."
+    '
+    'mnuLemmaAsk
+    '
+    Me.mnuLemmaAsk.Name = "mnuLemmaAsk"
+    Me.mnuLemmaAsk.Text = "&Ask for the lemma of a remaining word..."
     '
     'mnuAdapt
     '
@@ -260,6 +309,14 @@ Partial Class frmMain
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaBestMatch As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaRewrite As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaSweep As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaResolveBT As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernposReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaDictReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaAsk As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar

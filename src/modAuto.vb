@@ -3369,9 +3369,9 @@ linkCreated:
   Public strFiniteVerb As String = ""
   Public strAnyVerb As String = ""
   Public strVerbAffirm As String = ""
-  Public strVerbBe As String = ""
-  Public strVerbHv As String = ""
-  Public strVerbDo As String = ""
+  Public strVerbBe As String = "BE*|BA*|*+BE*|*+BA*"
+  Public strVerbHv As String = "HV*|HA*|*+HV*|*+HA*"
+  Public strVerbDo As String = "DO*|DA*|*+DO*|*+DA*"
 
     Public Function AddToStack(ByRef ndxThis As XmlNode, ByRef tblStack As DataTable) As Boolean
         Throw New NotImplementedException()

@@ -3477,7 +3477,7 @@ NextI:
 
       If arPrefix Is Nothing Then
         If tdlMorphDict.Tables("Prefix") Is Nothing Then
-          arPrefix = Nothing
+          arPrefix = New DataRow() {}
         Else
           arPrefix = tdlMorphDict.Tables("Prefix").Select("", "Size DESC")
         End If

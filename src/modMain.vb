@@ -570,6 +570,10 @@ Partial Module modMain
           End If
         End If
       End If
+      ' The remains file sits beside the dictionary: MorphDictOE.xml has MorphDictOE_Remain.xml.
+      ' Without that file the remains start empty.
+      If (strMorphRemainFile = "") AndAlso (strMorphDictFile <> "") Then strMorphRemainFile = Path.ChangeExtension(strMorphDictFile, Nothing) & "_Remain.xml"
+      If (tdlRemain Is Nothing) AndAlso (strMorphRemainFile <> "") AndAlso (Not File.Exists(strMorphRemainFile)) Then modXML.CreateDataSet(strMorphDictScheme, tdlRemain)
       ' Read the remains dictionary
       If (tdlRemain Is Nothing) AndAlso (strMorphRemainFile <> "") AndAlso
          (Not modXML.ReadDataset(strMorphDictScheme, strMorphRemainFile, tdlRemain)) Then
@@ -6309,8 +6313,38 @@ Partial Module modMain
     Throw New NotImplementedException()
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   ClauseToHtml
+  ' Goal:   The HTML of the clause around the node (the nearest IP at or above it, else its
+  '           forest): the location, then the words of the clause, with the words of the
+  '           node itself in bold red
+  ' ------------------------------------------------------------------------------------
   Public Function ClauseToHtml(ByRef ndxThis As XmlNode) As String
-    Throw New NotImplementedException()
+    Dim ndxClause As XmlNode
+    Dim lstOwn As New List(Of XmlNode)
+    Dim colHtml As New StringColl
+    Dim strWord As String
+
+    Try
+      If (ndxThis Is Nothing) Then Return ""
+      ndxClause = ndxThis.SelectSingleNode("./ancestor-or-self::eTree[starts-with(@Label,'IP')][1]")
+      If (ndxClause Is Nothing) Then ndxClause = ndxThis.SelectSingleNode("./ancestor-or-self::forest[1]")
+      If (ndxClause Is Nothing) Then ndxClause = ndxThis
+      For Each ndxLeaf As XmlNode In ndxThis.SelectNodes("./descendant-or-self::eLeaf")
+        lstOwn.Add(ndxLeaf)
+      Next
+      For Each ndxLeaf As XmlNode In ndxClause.SelectNodes("./descendant-or-self::eLeaf")
+        If (DoLike(GetAttrValue(ndxLeaf, "Type"), "Star|Zero")) Then Continue For
+        strWord = Net.WebUtility.HtmlEncode(VernToEnglish(GetAttrValue(ndxLeaf, "Text")))
+        If (lstOwn.Contains(ndxLeaf)) Then strWord = "<b><font color='red'>" & strWord & "</font></b>"
+        colHtml.Add(strWord)
+      Next
+      Return "<html><body><p><small>[" & Net.WebUtility.HtmlEncode(GetAttrValue(ndxThis.SelectSingleNode("./ancestor-or-self::forest[1]"), "Location")) &
+        "]</small></p><p>" & colHtml.Text.Replace(vbCrLf, " ") & "</p></body></html>"
+    Catch ex As Exception
+      HandleErr("modMain/ClauseToHtml error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
   Public Function AddRevDesc(ByRef pdxThis As XmlDocument, ByVal strUser As String, ByVal strDate As String, ByVal strWhat As String) As Boolean

@@ -491,7 +491,7 @@ Partial Module modMorph
             Dim intRewrite As Integer = 0
 
             ' first get the bestdict option
-            drV = tdlMorphDict.Tables("Remain").Select("", "Pos ASC, Vern ASC, Freq DESC")
+            drV = tdlRemain.Tables("Remain").Select("", "Pos ASC, Vern ASC, Freq DESC")
             For p = 0 To drV.Length - 1
                 ' check for user interrupt
                 If bInterrupt = True Then
@@ -655,7 +655,7 @@ Partial Module modMorph
       ' Prefix rows are selected once and reused for every later POS. Sorting by Size DESC puts
       ' longer prefixes first in colRew.
       If drPrf Is Nothing Then
-        If tdlMorphDict.Tables("Prefix") Is Nothing Then drPrf = Nothing Else drPrf = tdlMorphDict.Tables("Prefix").Select("", "Size DESC")
+        If tdlMorphDict.Tables("Prefix") Is Nothing Then drPrf = New DataRow() {} Else drPrf = tdlMorphDict.Tables("Prefix").Select("", "Size DESC")
       End If
 
       ' Suffix rows are selected again only when the POS differs from the previous call. The rows
@@ -950,7 +950,7 @@ Partial Module modMorph
       If tdlMorphDict Is Nothing Then Return False
 
       'Get all vernaculars in Remain
-      drRemain = tdlMorphDict.Tables("Remain").Select("", "Pos ASC, Vern ASC, Freq DESC")
+      drRemain = tdlRemain.Tables("Remain").Select("", "Pos ASC, Vern ASC, Freq DESC")
 
       'Check each vernacular whether it can be matched uniquely
       For iPtr = 0 To drRemain.Length - 1
@@ -972,6 +972,7 @@ Partial Module modMorph
         Do While iPtr2 < drRemain.Length - 1 AndAlso drRemain(iPtr2 + 1)("Vern") = strVern AndAlso drRemain(iPtr2 + 1)("Pos") = strPos
           iPtr2 += 1
         Loop
+        iPtr = iPtr2
 
         'Check to see whether this vernacular can be matched to a unique morph
         strLemma = ""
@@ -981,7 +982,7 @@ Partial Module modMorph
           Dim strPhraseType As String = IIf(strFeat = "", "LemmaOnly", "LemmaFeat")
 
           'Add this to VernPos
-          If VernPosAdd(strPos, strVern, "", strLemma, strCode, strFeat, "") = False Then
+          If VernPosAdd(strPos, strVern, strPhraseType, strLemma, strCode, strFeat, "") = False Then
             ' One failed add stops the whole sweep with False. Rows already added to VernPos stay
             ' there.
             Logging("MorphSweep: problem in VernPosAdd", True)
@@ -1171,6 +1172,7 @@ Partial Module modMorph
       End If
 
       strLemma = ""
+      strFeat = ""
 
       ' The verb lists must exist before MorphLemmaAsk fills its choice lists from them.
       If MorphBuildLists() = False Then
@@ -1376,7 +1378,8 @@ Partial Module modMorph
         End If
       End If
 
-      ' Features are built afresh from strPos alone, and below they replace whatever strFeat held.
+      ' The dictionary features come first, then those of strPos that are not there yet.
+      If strFeat <> "" Then colFeat.AddSemi(strFeat, "")
       Select Case strPos
         Case "BE", "HV"
           colFeat.AddUnique("mood=ib", "")
@@ -1678,9 +1681,8 @@ Partial Module modMorph
                 ' loop through all occurences of the same Vern - Pos
                 For x = 1 To dlrMorph.Length - 1
                     With dlrMorph(x)
-                        ' Each later row adds row 0's frequency to intLem, not its own, so the
-                        ' running share grows by the top count per row.
-                        intLem += dlrMorph(0).Item("Freq")
+                        ' intLem is the running frequency of the rows so far, this one included.
+                        intLem += .Item("Freq")
                         If strLemma <> .Item("l") Then
                             ' a different lemma occurs before the lemma reaches x%
                             If (100 * intLem) \ intTot < intPtc Then
@@ -1707,6 +1709,8 @@ Partial Module modMorph
                         End If ' lemma the same
                     End With
                 Next x
+                ' The features are those the rows of the lemma have in common
+                If strLemma <> "" Then strFeat = scFeat.Semi
             Else
                 ' The parser gives a lot of Lemmas = Vern, try to match
                 dlrMorph = tdlMorphDict.Tables("Lemma").Select("Vern='" & strVern & "' AND Pos='" & LabelLemmaOE(strPos) & "'")
@@ -1876,7 +1880,7 @@ Partial Module modMorph
             End If
 
             ' check XML file
-            If Not IO.File.Exists(strXml) Then
+            If Not IO.File.Exists(Path.GetFullPath(strXml)) Then  ' the full path: Mono looks a relative Windows path up unmapped
                 Return False
             End If
 
@@ -1990,7 +1994,7 @@ Partial Module modMorph
                 Return False
             End If
 
-            If Not IO.File.Exists(strXml) Then Return False
+            If Not IO.File.Exists(Path.GetFullPath(strXml)) Then Return False  ' the full path: Mono looks a relative Windows path up unmapped
 
             ' read BBT lemma if a source indicated
             xrSet.ProhibitDtd = False
@@ -2031,8 +2035,10 @@ Partial Module modMorph
                     ' if already has a BT feature, skip
                     If Not Regex.IsMatch(strFeat, "BT\d+") Then
                         bFound = False
-                        ' if already at target word, no need to find
-                        If strVern2 <> strVern Then
+                        ' if already at the target word with a matching pos, no need to find
+                        If strVern2 = strVern AndAlso xnBT IsNot Nothing AndAlso PosBTandVP(xnBT.Attributes("ps").Value, strPos) Then
+                            bFound = True
+                        Else
                             ' find all lemmas with this vern
                             While StrComp(strVern2, strVern) <= 0 AndAlso Not xrIn.EOF
                                 ' get next BT node
@@ -2146,7 +2152,7 @@ Partial Module modMorph
                 Return False
             End If
 
-            If Not IO.File.Exists(strXml) Then
+            If Not IO.File.Exists(Path.GetFullPath(strXml)) Then  ' the full path: Mono looks a relative Windows path up unmapped
                 Return False
             End If
 
@@ -2642,9 +2648,14 @@ Partial Module modMorph
         If arFiles.Length > 0 Then
           strCurrentFile = arFiles(0) : pdxCurrentFile = Nothing
           If Not ReadXmlDoc(strCurrentFile, pdxCurrentFile, "") Then Return False
-          nodThis = pdxCurrentFile.SelectSingleNode("//eTree[@Id=" & intEtreeId & "]")
-          If MorphLemmaAsk(nodThis, strIn, strPos, strPos, strLemma) Then Return True
         End If
+      End If
+      ' Ask in the file, whether it was open already or has just been read; verbs get the
+      ' lemmas of their kind (BE, AX, VB) to choose from
+      If InStr(strCurrentFile, strFile) > 0 AndAlso pdxCurrentFile IsNot Nothing Then
+        nodThis = pdxCurrentFile.SelectSingleNode("//eTree[@Id=" & intEtreeId & "]")
+        Dim strType As String = If(strPos Like "B*", "BE", If(strPos Like "AX*", "AX", If(strPos Like "V*", "VB", "")))
+        If MorphBuildLists() AndAlso MorphLemmaAsk(nodThis, strIn, strPos, strType, strLemma) Then Return True
       End If
       ' No success
       Return False
@@ -2670,13 +2681,13 @@ Partial Module modMorph
       ' Check if the word is in the OE dictionary with this part of speech
       rowSel = tdlOEdict.Tables("Sense").Select("l='" & Replace(strIn, "'", "''") & "' AND Pos='" & Replace(strPos2, "'", "''") & "'")
       If rowSel.Length > 0 Then
-        ' A single exact match on lemma and POS means there is no alternative to offer.
-        If rowSel.Length = 1 Then Return False
-        strAlt = rowSel(1).Item("l") : Return True
+        ' The word is itself a headword with this POS: there is no alternative to offer.
+        Return False
       End If
       ' Look for the part of speech only
       rowSel = tdlOEdict.Tables("Sense").Select("Pos='" & Replace(strPos2, "'", "''") & "'")
-      intCst = intCost
+      ' SimpleDistance stops once the cost reaches intCst, so a whole comparison stays within intCost
+      intCst = intCost + 1
       ' The first sense within intCost that differs from strLemma wins, so the row order decides
       ' between equally close lemmas.
       For intN = 0 To rowSel.Length - 1
@@ -3038,7 +3049,7 @@ Partial Module modMorph
 
           strS_out &= chS
           If DoLike(Mid(strT, j, 3), "and|ond|ant|ont") Then
-            j += 3 : lngCost += CostA_v * 3 : strT_out &= Mid(strT, j, 3)
+            strT_out &= Mid(strT, j, 3) : j += 3 : lngCost += CostA_v * 3
           Else
             lngCost += CostI - LevDelCost(chS) : strT_out &= "-"
           End If
@@ -3462,6 +3473,7 @@ Partial Module modMorph
         Case "ME"   ' Middle English Gutenberg/Skeat
           strPosFld = "Label"
         Case "eModE", "LmodE"  ' early and late Modern English GCIDE
+          strPosFld = "Label"
         Case Else
           Return False
       End Select
@@ -4090,41 +4102,328 @@ Partial Module modMorph
   End Function
 
 
-    Public Function GetOEdictEntry(ByVal strVern As String, ByVal strPosDict As String, ByVal strPos As String, ByVal strPosNear As String, ByRef strLemma As String, ByRef strFeat As String, ByVal strLoc As String, ByVal strClause As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   New
+  ' Goal:   Set up the module's Private state that the lemmatizing jobs read: the buffers of
+  '           the CSV files, the verb lists, the OE pre-verbs, the letter sequences that count
+  '           as one letter and the costs of the string measures
+  ' ------------------------------------------------------------------------------------
+  Sub New()
+    mrp_colSimi = New StringColl : mrp_colHand = New StringColl
+    mrp_colMult = New StringColl : mrp_colFull = New StringColl
+    colVerbsBE = New StringColl : colVerbsAX = New StringColl : colVerbsVB = New StringColl
+    smp_colPath = New StringColl
+    ' Particles that go before a verb (tags RP+...), in tagged spelling, longest first
+    arPreVerb = {"ofdune", "wither", "nither", "forth", "thurh", "under", "ofer", "aweg", "fram",
+                 "ymb", "aet", "eft", "mid", "in", "of", "on", "to", "up", "ut"}
+    ' Sequences of the tagged spelling that count as one letter, each with its own digit
+    arSeqIn = {"th", "dh", "sc", "cg", "ng", "ae", "ea", "eo", "ie"}
+    arSeqOut = {"1", "2", "3", "4", "5", "6", "7", "8", "9"}
+    ' The alphabet, and a cost digit for each of its letters: vowels and h are cheap to drop
+    ' or add, g, j, n, r and w a little more, the other consonants most
+    lev_strSubstOrg = "abcdefghijklmnopqrstuvwxyz"
+    lev_strDelCosts = "13331321123332133233132313"
+    lev_strInsCosts = "13331321123332133233132313"
+    smp_intInf = 999
+    ' Letter classes, the sequence digits included (1-5 consonants, 6-9 vowels)
+    smp_strVowel = "aeiouy6789"
+    smp_strAmbi = "ghjw"
+    smp_strCons = "bcdfklmnpqrstvxz12345"
+  End Sub
 
-    Public Function GetOEdictLexfun(ByVal strVern As String, ByVal strLfList As String, ByVal strPos As String, ByRef strLemma As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetOEdictEntry
+  ' Goal:   The lemma of an OE form from the OE dictionary (tdlOEdict) for the dictionary
+  '           class strPosDict (Vb, N, NR, Adj, Adv), or else for the class of the near tag
+  '           strPosNear: the form is a headword of that class, one of its listed forms
+  '           (LexFun), or a sense that refers to its headword ("past of singan").
+  '           One lemma gives True. Several lemmas go to the Mult file; a form without a
+  '           lemma goes to the Simi file when a headword of its class and first letter is
+  '           75% similar or more, and to the Hand file otherwise (strLoc and strClause
+  '           say where it occurs). strFeat (the VernPos level) is left as it came.
+  ' ------------------------------------------------------------------------------------
+  Public Function GetOEdictEntry(ByVal strVern As String, ByVal strPosDict As String, ByVal strPos As String, ByVal strPosNear As String, ByRef strLemma As String, ByRef strFeat As String, ByVal strLoc As String, ByVal strClause As String) As Boolean
+    Dim colLemma As New StringColl
+    Dim strVernQ As String = strVern.Replace("'", "''")
+    Dim strNear As String = ""
+    Dim strBest As String = ""
+    Dim intBest As Integer = 0
+    Dim intSim As Integer
+    Dim dtrEntry() As DataRow
 
-    Public Function GetPrefixRewrite(ByVal strVern As String, ByRef colRew As StringColl) As Boolean
-        Throw New NotImplementedException()
-    End Function
+    Try
+      If tdlOEdict Is Nothing Then
+        If Not MorphReadOEdict("OEdict_out.xml") Then Return False
+      End If
+      If strPosNear <> "" Then strNear = MorphGetPosDict(strPosNear, "")
+      For Each strClass As String In {strPosDict, strNear}
+        If strClass = "" Then Continue For
+        ' The form is a headword
+        For Each dtrThis As DataRow In tdlOEdict.Tables("Entry").Select("l='" & strVernQ & "' AND Pos='" & strClass & "'")
+          colLemma.AddUnique(dtrThis("l").ToString)
+        Next
+        ' A sense of the form refers to its headword
+        For Each dtrThis As DataRow In tdlOEdict.Tables("Sense").Select("l='" & strVernQ & "' AND Pos LIKE '" & strClass & "/*' AND Cf IS NOT NULL")
+          colLemma.AddUnique(dtrThis("Cf").ToString)
+        Next
+        ' The form is listed with a headword
+        For Each dtrThis As DataRow In tdlOEdict.Tables("LexFun").Select("lv='" & strVernQ & "'", "EntryId ASC")
+          dtrEntry = tdlOEdict.Tables("Entry").Select("EntryId=" & dtrThis("EntryId").ToString & " AND Pos='" & strClass & "'")
+          If dtrEntry.Length > 0 Then colLemma.AddUnique(dtrEntry(0)("l").ToString)
+        Next
+        If colLemma.Count > 0 Then Exit For
+      Next
+      Select Case colLemma.Count
+        Case 1
+          strLemma = colLemma(0)
+          Return True
+        Case 0
+          ' The most similar headword of the class with the same first letter
+          For Each dtrThis As DataRow In tdlOEdict.Tables("Entry").Select("Pos='" & strPosDict & "' AND l LIKE '" & Left(strVern, 1).Replace("'", "''") & "*'")
+            intSim = SimpleSimilarity(strVern, dtrThis("l").ToString)
+            If intSim > intBest Then intBest = intSim : strBest = dtrThis("l").ToString
+          Next
+          If intBest >= 75 Then
+            AddSimiLine(strVern, strPos, strPosDict, intBest, "OEdict", strBest, "", 0, strLoc, strClause, mrp_colSimi)
+          Else
+            AddSimiLine(strVern, strPos, strPosDict, intBest, "OEdict", strBest, "", 0, strLoc, strClause, mrp_colHand)
+          End If
+        Case Else
+          AddSimiLine(strVern, strPos, strPosDict, 100, "Mult", colLemma.Text.Replace(vbCrLf, "|"), "", 0, strLoc, strClause, mrp_colMult)
+      End Select
+      Return False
+    Catch ex As Exception
+      HandleErr("modMorph/GetOEdictEntry error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
 
-    Public Function VernPosAdd(ByVal strPos As String, ByVal strVern As String, ByVal strType As String, ByVal strLemma As String, ByVal strCode As String, ByVal strFeat As String, ByVal strExtra As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetOEdictLexfun
+  ' Goal:   The lemma of the OE dictionary entry that lists strVern as one of the forms in
+  '           strLfList ("|"-separated LexFun lf values, e.g. "past|pastSg|pastPl"); the
+  '           first entry (by EntryId) wins. strPos is the verb tag of the form.
+  ' ------------------------------------------------------------------------------------
+  Public Function GetOEdictLexfun(ByVal strVern As String, ByVal strLfList As String, ByVal strPos As String, ByRef strLemma As String) As Boolean
+    Dim arLf() As String = Split(strLfList, "|")
+    Dim dtrEntry() As DataRow
 
-    Public Function MorphDictAdd(ByVal strVern As String, ByVal strPos As String, ByVal strLabel As String, ByVal strLemma As String, ByVal strFeat As String, ByVal bFlag1 As Boolean, ByVal intId As Integer, ByVal bFlag2 As Boolean) As Boolean
-        Throw New NotImplementedException()
-    End Function
+    Try
+      If tdlOEdict Is Nothing Then
+        If Not MorphReadOEdict("OEdict_out.xml") Then Return False
+      End If
+      For Each dtrThis As DataRow In tdlOEdict.Tables("LexFun").Select("lv='" & strVern.Replace("'", "''") & "'", "EntryId ASC")
+        If arLf.Contains(dtrThis("lf").ToString) Then
+          dtrEntry = tdlOEdict.Tables("Entry").Select("EntryId=" & dtrThis("EntryId").ToString)
+          If dtrEntry.Length > 0 Then
+            strLemma = dtrEntry(0)("l").ToString
+            Return True
+          End If
+        End If
+      Next
+      Return False
+    Catch ex As Exception
+      HandleErr("modMorph/GetOEdictLexfun error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
 
-    Public Function MorphCatMain(ByVal strPos As String, ByVal bFlag As Boolean) As String
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetPrefixRewrite
+  ' Goal:   Fill colRew (cleared first) with the forms the Prefix table makes of strVern:
+  '           each row whose Pre begins the form puts its Rew in its place (longest first)
+  ' ------------------------------------------------------------------------------------
+  Public Function GetPrefixRewrite(ByVal strVern As String, ByRef colRew As StringColl) As Boolean
+    Dim strPre As String
 
-    Public Function MorphCatList(ByVal strPosMain As String, ByVal bFlag As Boolean) As String
-        Throw New NotImplementedException()
-    End Function
+    Try
+      colRew.Clear()
+      If tdlMorphDict.Tables("Prefix") Is Nothing Then Return True
+      For Each dtrThis As DataRow In tdlMorphDict.Tables("Prefix").Select("", "Size DESC")
+        strPre = dtrThis("Pre").ToString
+        If Left(strVern, strPre.Length) = strPre Then
+          colRew.AddUnique(dtrThis("Rew").ToString & Mid(strVern, strPre.Length + 1), "")
+        End If
+      Next
+      Return True
+    Catch ex As Exception
+      HandleErr("modMorph/GetPrefixRewrite error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
 
-    Public Function MorphReadOEdict(ByVal strFile As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   VernPosAdd
+  ' Goal:   Add the lemma strLemma of form strVern with tag strPos to the VernPos table, or
+  '           update the row that has them already: strType (LemmaOnly, LemmaFeat,
+  '           LemmaAmbi) when given, the features strFeat when given, the level strCode
+  '           (Lev) and the source strExtra (Src) when given
+  ' ------------------------------------------------------------------------------------
+  Public Function VernPosAdd(ByVal strPos As String, ByVal strVern As String, ByVal strType As String, ByVal strLemma As String, ByVal strCode As String, ByVal strFeat As String, ByVal strExtra As String) As Boolean
+    Dim dtrFound() As DataRow
+    Dim dtrVP As DataRow
 
-    Private Function LevSubstCost(ByVal chS As Char, ByVal chT As Char) As Integer
-        Throw New NotImplementedException()
-    End Function
+    Try
+      If tdlMorphDict Is Nothing Then Return False
+      dtrFound = tdlMorphDict.Tables("VernPos").Select("Vern='" & strVern.Replace("'", "''") & "' AND Pos='" &
+                                                       strPos.Replace("'", "''") & "' AND l='" & strLemma.Replace("'", "''") & "'")
+      If dtrFound.Length > 0 Then
+        dtrVP = dtrFound(0)
+        If strType <> "" Then dtrVP("Type") = strType
+        If strFeat <> "" Then dtrVP("f") = strFeat
+      Else
+        dtrVP = AddOneDataRow(tdlMorphDict, "VernPos", "VernPosId", "VernPosList", True)
+        If dtrVP Is Nothing Then Return False
+        dtrVP("Vern") = strVern
+        dtrVP("Pos") = strPos
+        dtrVP("l") = strLemma
+        dtrVP("Type") = strType
+        dtrVP("f") = strFeat
+      End If
+      If IsNumeric(strCode) Then dtrVP("Lev") = CInt(strCode)
+      If strExtra <> "" Then dtrVP("Src") = strExtra
+      Return True
+    Catch ex As Exception
+      HandleErr("modMorph/VernPosAdd error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphDictAdd
+  ' Goal:   Add form strVern with tag strPos (label strLabel) and lemma strLemma to the
+  '           Morph table with the features strFeat and the entry id intId, or count one
+  '           more occurrence (Freq) of the row that has them already and give it strFeat.
+  '           The two flags are False at every call and change nothing here.
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphDictAdd(ByVal strVern As String, ByVal strPos As String, ByVal strLabel As String, ByVal strLemma As String, ByVal strFeat As String, ByVal bFlag1 As Boolean, ByVal intId As Integer, ByVal bFlag2 As Boolean) As Boolean
+    Dim dtrFound() As DataRow
+    Dim dtrNew As DataRow
+
+    Try
+      If tdlMorphDict Is Nothing Then Return False
+      dtrFound = tdlMorphDict.Tables("Morph").Select("Vern='" & strVern.Replace("'", "''") & "' AND Pos='" & strPos.Replace("'", "''") &
+                                                     "' AND ISNULL(Label,'')='" & strLabel.Replace("'", "''") & "' AND l='" & strLemma.Replace("'", "''") & "'")
+      If dtrFound.Length > 0 Then
+        dtrFound(0)("Freq") = If(IsDBNull(dtrFound(0)("Freq")), 0, dtrFound(0)("Freq")) + 1
+        If strFeat <> "" Then dtrFound(0)("f") = strFeat
+      Else
+        dtrNew = AddOneDataRow(tdlMorphDict, "Morph", "MorphId", "MorphList", True)
+        If dtrNew Is Nothing Then Return False
+        dtrNew("Vern") = strVern
+        dtrNew("Pos") = strPos
+        dtrNew("Label") = strLabel
+        dtrNew("l") = strLemma
+        dtrNew("f") = strFeat
+        dtrNew("Freq") = 1
+        dtrNew("EntryId") = intId
+      End If
+      Return True
+    Catch ex As Exception
+      HandleErr("modMorph/MorphDictAdd error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' The main categories of the tags, each with the DoLike pattern of its tags (first match wins)
+  Private loc_arCatMain() As String = {"VB", "V*|*+V*", "BE", "B*|*+B*", "HV", "HV*|HA*|*+HV*|*+HA*",
+    "MD", "MD*|*+MD*", "AX", "AX*|*+AX*", "DO", "DO*|DA*|*+DO*|*+DA*", "ADJ", "ADJ*", "ADV", "ADV*|*+ADV",
+    "NR", "NR|NR^*|NRS|NRS^*", "N", "N|N^*|NS|NS^*", "NUM", "NUM*", "PRO", "PRO*", "Q", "Q*"}
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphCatMain
+  ' Goal:   The main category of a tag (VB for VBD, N for N^G, ...; other tags stand for
+  '           themselves). With bDerived, a tag that the Cat table marks as Derived takes
+  '           the main category of its Head.
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphCatMain(ByVal strPos As String, ByVal bDerived As Boolean) As String
+    Dim dtrCat() As DataRow
+    Dim intI As Integer
+
+    Try
+      If bDerived AndAlso tdlMorphDict IsNot Nothing Then
+        dtrCat = tdlMorphDict.Tables("Cat").Select("Type='Derived' AND Pos='" & strPos.Replace("'", "''") & "'")
+        If dtrCat.Length > 0 AndAlso dtrCat(0)("Head").ToString <> "" Then strPos = dtrCat(0)("Head").ToString
+      End If
+      For intI = 0 To loc_arCatMain.Length - 1 Step 2
+        If DoLike(strPos, loc_arCatMain(intI + 1)) Then Return loc_arCatMain(intI)
+      Next
+      Return strPos
+    Catch ex As Exception
+      HandleErr("modMorph/MorphCatMain error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return strPos
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphCatList
+  ' Goal:   The DoLike pattern of the tags of main category strPosMain; with bDerived also
+  '           the tags that the Cat table marks as Derived with a Head of that category
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphCatList(ByVal strPosMain As String, ByVal bDerived As Boolean) As String
+    Dim strList As String = strPosMain
+    Dim intI As Integer
+
+    Try
+      For intI = 0 To loc_arCatMain.Length - 1 Step 2
+        If loc_arCatMain(intI) = strPosMain Then strList = loc_arCatMain(intI + 1) : Exit For
+      Next
+      If bDerived AndAlso tdlMorphDict IsNot Nothing Then
+        For Each dtrCat As DataRow In tdlMorphDict.Tables("Cat").Select("Type='Derived'")
+          If MorphCatMain(dtrCat("Head").ToString, False) = strPosMain Then AddSemiStack(strList, dtrCat("Pos").ToString, True, "|")
+        Next
+      End If
+      Return strList
+    Catch ex As Exception
+      HandleErr("modMorph/MorphCatList error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return strPosMain
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphReadOEdict
+  ' Goal:   Read a dictionary in OEdict format (OEdict.xsd) into tdlOEdict: strFile names a
+  '           file in the dictionaries folder, where the dictionary conversion writes it
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphReadOEdict(ByVal strFile As String) As Boolean
+    Dim strDictFile As String = "d:\data files\corpora\dictionaries\" & strFile
+
+    Try
+      If Not File.Exists(Path.GetFullPath(strDictFile)) Then  ' the full path: Mono looks a relative Windows path up unmapped
+        Logging("Could not find the dictionary: " & strDictFile, True)
+        Return False
+      End If
+      Status("Reading dictionary " & strDictFile & "...", -1)
+      Return ReadDataset("OEdict.xsd", strDictFile, tdlOEdict)
+    Catch ex As Exception
+      HandleErr("modMorph/MorphReadOEdict error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' Pairs of letters (and sequence digits) that stand for one another in OE spelling
+  Private loc_arSubstNear() As String = {"iy", "uv", "uw", "fv", "ck", "gh", "gj", "sz", "12", "6a", "6e", "7e", "8e", "9i"}
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   LevSubstCost
+  ' Goal:   The cost of putting chT in the place of chS: 0 for the same letter, 1 for
+  '           letters that stand for one another, 2 for two vowels, 3 when one of them is a
+  '           truly ambiguous letter, 4 for two consonants, 6 for a vowel and a consonant
+  ' ------------------------------------------------------------------------------------
+  Private Function LevSubstCost(ByVal chS As Char, ByVal chT As Char) As Integer
+    Try
+      chS = Char.ToLower(chS) : chT = Char.ToLower(chT)
+      If chS = chT Then Return 0
+      If loc_arSubstNear.Contains(chS & chT) OrElse loc_arSubstNear.Contains(chT & chS) Then Return 1
+      If InStr(smp_strVowel, chS) > 0 AndAlso InStr(smp_strVowel, chT) > 0 Then Return 2
+      If InStr(smp_strAmbi, chS) > 0 OrElse InStr(smp_strAmbi, chT) > 0 Then Return 3
+      If InStr(smp_strCons, chS) > 0 AndAlso InStr(smp_strCons, chT) > 0 Then Return 4
+      Return 6
+    Catch ex As Exception
+      HandleErr("modMorph/LevSubstCost error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return smp_intInf
+    End Try
+  End Function
 
     Public Function MorphDictGenType(ByVal strPos As String, ByVal strLabel As String) As String
         Throw New NotImplementedException()

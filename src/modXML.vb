@@ -13,10 +13,11 @@ Module modXML
 
   ' ------------------------------------------------------------------------------------
   ' Name:   SchemaPath
-  ' Goal:   Schemas and data files are given as bare names and live beside the program
+  ' Goal:   Schemas and data files are given as bare names and live beside the program; a
+  '           name with a folder (d:\data files\...) stands as it is
   ' ------------------------------------------------------------------------------------
   Public Function SchemaPath(ByVal strSchema As String) As String
-    If (Path.IsPathRooted(strSchema)) Then Return strSchema
+    If (Path.IsPathRooted(strSchema)) OrElse (strSchema.IndexOfAny({"\"c, "/"c}) >= 0) Then Return strSchema
     Return Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), strSchema)
   End Function
 
