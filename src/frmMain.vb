@@ -159,6 +159,8 @@ Public Class frmMain
     End If
     TabControl1.SelectedTab = tpLog
   End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   mnuLemma..._Click
   ' Goal:   The lemmatizing jobs of the Lemma menu. They work on the morphology dictionary
   '           (MorphDictOE.xml in the documents folder) and its remaining words (the
