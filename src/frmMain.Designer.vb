@@ -35,6 +35,21 @@ Partial Class frmMain
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDict = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictSfmToXml = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictMakeSfm = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictAnalyzer = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictWebster = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictMedExtend = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuDictMedVerbs = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaBestMatch = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaRewrite = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaSweep = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaResolveBT = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernposReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaDictReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaAsk = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChains = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChainsReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChainsSave = New System.Windows.Forms.ToolStripMenuItem()
@@ -74,7 +89,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuChains})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChains})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -151,13 +166,90 @@ Partial Class frmMain
     '
     'mnuLemma
     '
+    Me.mnuLemma.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuLemmaByDict, Me.mnuLemmaBestMatch, Me.mnuLemmaRewrite, Me.mnuLemmaSweep, Me.mnuLemmaResolveBT, Me.mnuLemmaVernposReport, Me.mnuLemmaDictReport, Me.mnuLemmaAsk})
     Me.mnuLemma.Name = "mnuLemma"
     Me.mnuLemma.Text = "&Lemma"
+    '
+    'mnuLemmaByDict
+    '
+    Me.mnuLemmaByDict.Name = "mnuLemmaByDict"
+    Me.mnuLemmaByDict.Text = "Lemmatize remaining words by the &OE dictionary"
+    '
+    'mnuLemmaBestMatch
+    '
+    Me.mnuLemmaBestMatch.Name = "mnuLemmaBestMatch"
+    Me.mnuLemmaBestMatch.Text = "&Best-match report of the remaining words"
+    '
+    'mnuLemmaRewrite
+    '
+    Me.mnuLemmaRewrite.Name = "mnuLemmaRewrite"
+    Me.mnuLemmaRewrite.Text = "Lemmatize remaining words by suffix &rewrite"
+    '
+    'mnuLemmaSweep
+    '
+    Me.mnuLemmaSweep.Name = "mnuLemmaSweep"
+    Me.mnuLemmaSweep.Text = "S&weep the remaining words through the dictionary"
+    '
+    'mnuLemmaResolveBT
+    '
+    Me.mnuLemmaResolveBT.Name = "mnuLemmaResolveBT"
+    Me.mnuLemmaResolveBT.Text = "Resolve lemmas from Bosworth-&Toller"
+    '
+    'mnuLemmaVernposReport
+    '
+    Me.mnuLemmaVernposReport.Name = "mnuLemmaVernposReport"
+    Me.mnuLemmaVernposReport.Text = "&VernPos report..."
+    '
+    'mnuLemmaDictReport
+    '
+    Me.mnuLemmaDictReport.Name = "mnuLemmaDictReport"
+    Me.mnuLemmaDictReport.Text = "&Dictionary report..."
+    '
+    'mnuLemmaAsk
+    '
+    Me.mnuLemmaAsk.Name = "mnuLemmaAsk"
+    Me.mnuLemmaAsk.Text = "&Ask for the lemma of a remaining word..."
     '
     'mnuAdapt
     '
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
+    '
+    'mnuDict
+    '
+    Me.mnuDict.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuDictSfmToXml, Me.mnuDictMakeSfm, Me.mnuDictAnalyzer, Me.mnuDictWebster, Me.mnuDictMedExtend, Me.mnuDictMedVerbs})
+    Me.mnuDict.Name = "mnuDict"
+    Me.mnuDict.Text = "&Dictionary"
+    '
+    'mnuDictSfmToXml
+    '
+    Me.mnuDictSfmToXml.Name = "mnuDictSfmToXml"
+    Me.mnuDictSfmToXml.Text = "OE dictionary from &SFM to XML"
+    '
+    'mnuDictMakeSfm
+    '
+    Me.mnuDictMakeSfm.Name = "mnuDictMakeSfm"
+    Me.mnuDictMakeSfm.Text = "OE dictionary 2013 text to S&FM"
+    '
+    'mnuDictAnalyzer
+    '
+    Me.mnuDictAnalyzer.Name = "mnuDictAnalyzer"
+    Me.mnuDictAnalyzer.Text = "OE &analyzer SQL dump to XML and CSV"
+    '
+    'mnuDictWebster
+    '
+    Me.mnuDictWebster.Name = "mnuDictWebster"
+    Me.mnuDictWebster.Text = "&Webster (GCIDE) to modern English dictionary"
+    '
+    'mnuDictMedExtend
+    '
+    Me.mnuDictMedExtend.Name = "mnuDictMedExtend"
+    Me.mnuDictMedExtend.Text = "&Extend the MED lexicon"
+    '
+    'mnuDictMedVerbs
+    '
+    Me.mnuDictMedVerbs.Name = "mnuDictMedVerbs"
+    Me.mnuDictMedVerbs.Text = "MED &verbs into a MorphDict..."
     '
     'mnuChains
     '
@@ -351,6 +443,21 @@ Partial Class frmMain
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDict As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictSfmToXml As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictMakeSfm As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictAnalyzer As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictWebster As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictMedExtend As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuDictMedVerbs As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaBestMatch As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaRewrite As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaSweep As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaResolveBT As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernposReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaDictReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaAsk As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChains As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChainsReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChainsSave As System.Windows.Forms.ToolStripMenuItem
