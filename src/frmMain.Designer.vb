@@ -50,6 +50,7 @@ Partial Class frmMain
     Me.mnuLemmaVernposReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaDictReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaAsk = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptTagged = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
@@ -207,6 +208,12 @@ Partial Class frmMain
     '
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
+    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptTagged})
+    '
+    'mnuAdaptTagged
+    '
+    Me.mnuAdaptTagged.Name = "mnuAdaptTagged"
+    Me.mnuAdaptTagged.Text = "Import &morphology from the tagged OE corpus"
     '
     'mnuDict
     '
@@ -415,6 +422,7 @@ Partial Class frmMain
   Friend WithEvents mnuLemmaVernposReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaDictReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaAsk As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptTagged As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar

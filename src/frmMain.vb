@@ -276,6 +276,26 @@ Public Class frmMain
   End Function
 
   ' ------------------------------------------------------------------------------------
+  ' Name:   mnuAdaptTagged_Click
+  ' Goal:   Import the morphology of the tagged OE corpus into the open text: each forest
+  '           after a CODE leaf <T0...> gets the features of the tagged files that the
+  '           TorCam rows (OEtagpos.xml.txt) give for that code; remarks go to the log
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuAdaptTagged_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptTagged.Click
+    Dim bChanged As Boolean = False
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    bInterrupt = False
+    If modAdapt.OneTaggedFeaturesPdx(pdxCurrentFile, bChanged) Then
+      Logging("Tagged OE morphology: " & If(bChanged, "features added", "no features added (see the TorCam rows in OEtagpos.xml.txt)"), True)
+    Else
+      Logging("Tagged OE morphology: stopped (see the log)", True)
+    End If
+    If bChanged Then SetDirty(True)
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   SetDirty
   ' Goal:   Mark the open text as changed (or saved): the title shows a "*" while it is
   ' ------------------------------------------------------------------------------------

@@ -1214,7 +1214,7 @@ Partial Module modAdapt
   ''' <summary>
   ''' Inserted verbatim as the predicate when selecting each forest's eLeaf words.
   ''' </summary>
-  Public strLeafCondition As String
+  Public strLeafCondition As String = "@Type='Vern' and not(parent::eTree[@Label='CODE'])"
 
   Public Function OneTaggedFeaturesPdx(ByRef pdxFile As xmlDocument, ByRef bChanged As Boolean, Optional bRecalculate As Boolean = False) As Boolean
 
@@ -1267,8 +1267,6 @@ Partial Module modAdapt
       bChanged = False
 
       Do While Not pdxForest Is Nothing
-        ' Delete all current automatic features
-        If Not DeleteTaggedFeatures(pdxForest) Then Status("Could not delete previous annotation", -1) : Return False
         If bInterrupt Then Return False
 
         ' Get the first real word in the situation
@@ -1303,6 +1301,8 @@ Partial Module modAdapt
             intTagMatch = GotoNextTagged(arTagged, intTagged)
 
             If intTagged < arTagged.Length - 1 Then
+              ' Delete all current automatic features
+              If Not DeleteTaggedFeatures(pdxForest) Then Status("Could not delete previous annotation", -1) : Return False
               ' Try to match the next eLeaf word with the next OE word
               For intLeaf = 0 To ndxList.Count - 1
 
@@ -1359,7 +1359,7 @@ Partial Module modAdapt
                     End If
                   End If
                   If Not bFound Then
-                    If intTagged < arTagged.Length - 2 AndAlso OEtaggedWordsLike(strSequence, TagToWord(arTagged(intTagged + 1))) Then
+                    If intTagged < arTagged.Length - 1 AndAlso OEtaggedWordsLike(strSequence, TagToWord(arTagged(intTagged))) Then
                       ' test if Tagged+1 words matches sequence
                       If Not GetNextTagged(arTagged, intTagged, objInfl, strSequence & "+", pdxForest.Attributes("Location").Value) Then TagComment("OneTaggedFeaturesPdx (3): could not get next tag line forest = " & pdxForest.Attributes("forestId").Value) : Return False
                       bFound = True
@@ -1393,7 +1393,6 @@ Partial Module modAdapt
                       Select Case .ShowDialog()
                         Case DialogResult.Abort
                           ' Skip the rest of the situations of this forest
-                          pdxForest = pdxForest.PreviousSibling
                           bOpenedTagFile = False
                           Exit For
                         Case DialogResult.OK, DialogResult.Yes
@@ -1415,7 +1414,6 @@ Partial Module modAdapt
                         Case DialogResult.No
                           ' Don't handle the next situation of this forest
                           If intTagged >= arTagged.Length - 1 Then
-                            pdxForest = pdxForest.PreviousSibling
                             bOpenedTagFile = False
                             Exit For
                           End If
@@ -1431,10 +1429,12 @@ Partial Module modAdapt
                           ' Skip the rest of that forest
                           ndxSelect = pdxForest.SelectSingleNode("./following-sibling::forest[@forestId=" & .ForestId & "]")
                           If ndxSelect Is Nothing Then ndxSelect = pdxForest.SelectSingleNode("./preceding-sibling::forest[@forestId=" & .ForestId & "]")
-                          If Not ndxSelect Is Nothing Then
-                            pdxForest = ndxSelect.PreviousSibling
-                          End If
                           intTagged -= 1
+                          If Not ndxSelect Is Nothing Then
+                            ' Go on with that forest
+                            pdxForest = ndxSelect
+                            Continue Do
+                          End If
                           Exit For
                       End Select
                     End With
@@ -1444,7 +1444,7 @@ Partial Module modAdapt
                 ' Add the OE tagged features to the word
                 If bFound Then
                   ' Empty fields are not written. All fs nodes of type 'M' in this forest were
-                  ' removed at the top of the loop, and these features are written with type "M".
+                  ' removed before the matching, and these features are written with type "M".
                   If objInfl.ComType <> "" Then
                     If Not AddFeature(pdxFile, ndxSearch, "M", "comType", objInfl.ComType) Then Return False
                   End If
@@ -1590,9 +1590,9 @@ NextForest:
     Dim arOEtaggedEnc As String() = {"+t", "+a", "+d", "+g", "+e", "+T", "+A", "+D", "+G", "+E",
       "ǽ", "Æ", "æ", "ð", "đ", "þ", "Þ", "Đ", "ȝ", "Ȝ", "á", "à", "é", "è", "ë", "í", "ì", "ó", "ò", "ú", "ù", "ý", "Á", "É"}
     Dim arOEtaggedDec As String() = {"th", "ae", "dh", "gh", "e", "Th", "Ae", "Dh", "Gh", "E",
-      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "y", "Y", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "o", "y", "A", "E"}
+      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "y", "Y", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "u", "y", "A", "E"}
     Dim arOEtagged3Dec As String() = {"th", "ae", "dh", "3", "e", "Th", "Ae", "Dh", "3", "E",
-      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "3", "3", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "o", "y", "A", "E"}
+      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "3", "3", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "u", "y", "A", "E"}
     Dim intCnt As Integer
 
     Try
@@ -1806,6 +1806,8 @@ NextForest:
       For intCnt = 0 To arTfile.Length - 1
 
         strCamFile = arTfile(intCnt)("File")
+        ' A File that is not a full path is a name in the folder of the tagged corpus
+        If strCamFile <> "" AndAlso Not Path.IsPathRooted(strCamFile) Then strCamFile = Path.Combine(strOEtaggedDir, strCamFile)
         ' A missing file fails the whole load, even after earlier files were copied into arTagged.
         If strCamFile = "" Then
           Return False
@@ -2550,13 +2552,37 @@ NextForest:
         Throw New NotImplementedException()
     End Function
 
-    Public Sub TagComment(ByVal strMsg As String)
-        Throw New NotImplementedException()
-    End Sub
+  ' ------------------------------------------------------------------------------------
+  ' Name:   TagComment
+  ' Goal:   Put a remark on the alignment with the tagged OE corpus in the log box
+  '           (not in the status bar, which shows the progress)
+  ' ------------------------------------------------------------------------------------
+  Public Sub TagComment(ByVal strMsg As String)
+    Try
+      Logging(strMsg, False)
+    Catch ex As Exception
+      HandleErr("modAdapt/TagComment error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
+  End Sub
 
-    Public Function GetCamno(ByVal strCode As String) As String
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetCamno
+  ' Goal:   The Camno key of the TorCam table (tdlMorphTag) for the text code [strCode]:
+  '           the 6 characters after "<" in a CODE leaf, e.g. "<T04300000600>" gives
+  '           "T04300". The key is the code itself; a shorter code loses its closing ">".
+  ' ------------------------------------------------------------------------------------
+  Public Function GetCamno(ByVal strCode As String) As String
+    Dim intPos As Integer
+
+    Try
+      intPos = InStr(strCode, ">")
+      If intPos > 0 Then strCode = Left(strCode, intPos - 1)
+      Return Trim(strCode)
+    Catch ex As Exception
+      HandleErr("modAdapt/GetCamno error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
 
   ' ------------------------------------------------------------------------------------
   ' Name:   GetPeriod
