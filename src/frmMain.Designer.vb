@@ -21,21 +21,44 @@ Partial Class frmMain
   Private Sub InitializeComponent()
     Me.MenuStrip1 = New System.Windows.Forms.MenuStrip()
     Me.mnuFile = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileOpen = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileSepRecent = New System.Windows.Forms.ToolStripSeparator()
+    Me.mnuFileRecent1 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent2 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent3 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent4 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent5 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileSepExit = New System.Windows.Forms.ToolStripSeparator()
     Me.mnuFileExit = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorpus = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorpusRecent1 = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTrans = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransRead = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransShow = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransEdit = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransStore = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransCheck = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransHtml = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
+    Me.tslSection = New System.Windows.Forms.ToolStripStatusLabel()
     Me.TabControl1 = New Cesax.TabArrow()
     Me.tpEdit = New System.Windows.Forms.TabPage()
     Me.tbEdtMain = New System.Windows.Forms.RichTextBox()
     Me.lboSection = New System.Windows.Forms.ListBox()
     Me.tpTree = New System.Windows.Forms.TabPage()
+    Me.litTree = New System.Windows.Forms.TreeView()
+    Me.tpTrans = New System.Windows.Forms.TabPage()
+    Me.tbTransTrn = New System.Windows.Forms.RichTextBox()
+    Me.tbTransOrg = New System.Windows.Forms.RichTextBox()
+    Me.tbTransEdit = New System.Windows.Forms.TextBox()
+    Me.cboTransLang = New System.Windows.Forms.ComboBox()
     Me.tpReport = New System.Windows.Forms.TabPage()
     Me.wbReport = New System.Windows.Forms.WebBrowser()
     Me.tpError = New System.Windows.Forms.TabPage()
@@ -47,10 +70,13 @@ Partial Class frmMain
     Me.tpRevision = New System.Windows.Forms.TabPage()
     Me.tbGenRevision = New System.Windows.Forms.RichTextBox()
     Me.OpenFileDialog1 = New System.Windows.Forms.OpenFileDialog()
+    Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
     Me.MenuStrip1.SuspendLayout()
     Me.StatusStrip1.SuspendLayout()
     Me.TabControl1.SuspendLayout()
     Me.tpEdit.SuspendLayout()
+    Me.tpTree.SuspendLayout()
+    Me.tpTrans.SuspendLayout()
     Me.tpReport.SuspendLayout()
     Me.tpError.SuspendLayout()
     Me.tpLog.SuspendLayout()
@@ -68,9 +94,60 @@ Partial Class frmMain
     '
     'mnuFile
     '
-    Me.mnuFile.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFileExit})
+    Me.mnuFile.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFileOpen, Me.mnuFileSave, Me.mnuFileSepRecent, Me.mnuFileRecent1, Me.mnuFileRecent2, Me.mnuFileRecent3, Me.mnuFileRecent4, Me.mnuFileRecent5, Me.mnuFileSepExit, Me.mnuFileExit})
     Me.mnuFile.Name = "mnuFile"
     Me.mnuFile.Text = "&File"
+    '
+    'mnuFileOpen
+    '
+    Me.mnuFileOpen.Name = "mnuFileOpen"
+    Me.mnuFileOpen.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.O), System.Windows.Forms.Keys)
+    Me.mnuFileOpen.Text = "&Open..."
+    '
+    'mnuFileSave
+    '
+    Me.mnuFileSave.Name = "mnuFileSave"
+    Me.mnuFileSave.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.S), System.Windows.Forms.Keys)
+    Me.mnuFileSave.Text = "&Save"
+    '
+    'mnuFileSepRecent
+    '
+    Me.mnuFileSepRecent.Name = "mnuFileSepRecent"
+    Me.mnuFileSepRecent.Visible = False
+    '
+    'mnuFileRecent1
+    '
+    Me.mnuFileRecent1.Name = "mnuFileRecent1"
+    Me.mnuFileRecent1.Text = "&1"
+    Me.mnuFileRecent1.Visible = False
+    '
+    'mnuFileRecent2
+    '
+    Me.mnuFileRecent2.Name = "mnuFileRecent2"
+    Me.mnuFileRecent2.Text = "&2"
+    Me.mnuFileRecent2.Visible = False
+    '
+    'mnuFileRecent3
+    '
+    Me.mnuFileRecent3.Name = "mnuFileRecent3"
+    Me.mnuFileRecent3.Text = "&3"
+    Me.mnuFileRecent3.Visible = False
+    '
+    'mnuFileRecent4
+    '
+    Me.mnuFileRecent4.Name = "mnuFileRecent4"
+    Me.mnuFileRecent4.Text = "&4"
+    Me.mnuFileRecent4.Visible = False
+    '
+    'mnuFileRecent5
+    '
+    Me.mnuFileRecent5.Name = "mnuFileRecent5"
+    Me.mnuFileRecent5.Text = "&5"
+    Me.mnuFileRecent5.Visible = False
+    '
+    'mnuFileSepExit
+    '
+    Me.mnuFileSepExit.Name = "mnuFileSepExit"
     '
     'mnuFileExit
     '
@@ -91,7 +168,7 @@ Partial Class frmMain
     '
     'mnuTrans
     '
-    Me.mnuTrans.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuTransSection})
+    Me.mnuTrans.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuTransRead, Me.mnuTransShow, Me.mnuTransSection, Me.mnuTransEdit, Me.mnuTransStore, Me.mnuTransCheck, Me.mnuTransSave, Me.mnuTransHtml})
     Me.mnuTrans.Name = "mnuTrans"
     Me.mnuTrans.Text = "T&ranslation"
     '
@@ -100,6 +177,42 @@ Partial Class frmMain
     Me.mnuTransSection.CheckOnClick = True
     Me.mnuTransSection.Name = "mnuTransSection"
     Me.mnuTransSection.Text = "Current &section only"
+    '
+    'mnuTransRead
+    '
+    Me.mnuTransRead.Name = "mnuTransRead"
+    Me.mnuTransRead.Text = "&Read translation file..."
+    '
+    'mnuTransShow
+    '
+    Me.mnuTransShow.Name = "mnuTransShow"
+    Me.mnuTransShow.Text = "Show translation &table"
+    '
+    'mnuTransEdit
+    '
+    Me.mnuTransEdit.Name = "mnuTransEdit"
+    Me.mnuTransEdit.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.T), System.Windows.Forms.Keys)
+    Me.mnuTransEdit.Text = "&Edit translation of the caret's line"
+    '
+    'mnuTransStore
+    '
+    Me.mnuTransStore.Name = "mnuTransStore"
+    Me.mnuTransStore.Text = "St&ore the edited line (Enter)"
+    '
+    'mnuTransCheck
+    '
+    Me.mnuTransCheck.Name = "mnuTransCheck"
+    Me.mnuTransCheck.Text = "&Add missing org/eng layers"
+    '
+    'mnuTransSave
+    '
+    Me.mnuTransSave.Name = "mnuTransSave"
+    Me.mnuTransSave.Text = "Save translation &without trees..."
+    '
+    'mnuTransHtml
+    '
+    Me.mnuTransHtml.Name = "mnuTransHtml"
+    Me.mnuTransHtml.Text = "E&xport language layer as HTML"
     '
     'mnuLemma
     '
@@ -113,7 +226,7 @@ Partial Class frmMain
     '
     'StatusStrip1
     '
-    Me.StatusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tslStatus, Me.tspProgress})
+    Me.StatusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tslStatus, Me.tspProgress, Me.tslSection})
     Me.StatusStrip1.Name = "StatusStrip1"
     Me.StatusStrip1.TabIndex = 2
     '
@@ -129,10 +242,15 @@ Partial Class frmMain
     Me.tspProgress.Size = New System.Drawing.Size(150, 16)
     Me.tspProgress.Visible = False
     '
+    'tslSection
+    '
+    Me.tslSection.Name = "tslSection"
+    '
     'TabControl1
     '
     Me.TabControl1.Controls.Add(Me.tpEdit)
     Me.TabControl1.Controls.Add(Me.tpTree)
+    Me.TabControl1.Controls.Add(Me.tpTrans)
     Me.TabControl1.Controls.Add(Me.tpReport)
     Me.TabControl1.Controls.Add(Me.tpError)
     Me.TabControl1.Controls.Add(Me.tpLog)
@@ -165,8 +283,52 @@ Partial Class frmMain
     '
     'tpTree
     '
+    Me.tpTree.Controls.Add(Me.litTree)
     Me.tpTree.Name = "tpTree"
     Me.tpTree.Text = "Tree"
+    '
+    'litTree
+    '
+    Me.litTree.Dock = System.Windows.Forms.DockStyle.Fill
+    Me.litTree.HideSelection = False
+    Me.litTree.Name = "litTree"
+    '
+    'tpTrans
+    '
+    Me.tpTrans.Controls.Add(Me.tbTransTrn)
+    Me.tpTrans.Controls.Add(Me.tbTransOrg)
+    Me.tpTrans.Controls.Add(Me.tbTransEdit)
+    Me.tpTrans.Controls.Add(Me.cboTransLang)
+    Me.tpTrans.Name = "tpTrans"
+    Me.tpTrans.Text = "Translation"
+    '
+    'tbTransTrn
+    '
+    Me.tbTransTrn.Dock = System.Windows.Forms.DockStyle.Fill
+    Me.tbTransTrn.HideSelection = False
+    Me.tbTransTrn.Name = "tbTransTrn"
+    Me.tbTransTrn.ReadOnly = True
+    Me.tbTransTrn.WordWrap = False
+    '
+    'tbTransOrg
+    '
+    Me.tbTransOrg.Dock = System.Windows.Forms.DockStyle.Left
+    Me.tbTransOrg.HideSelection = False
+    Me.tbTransOrg.Name = "tbTransOrg"
+    Me.tbTransOrg.ReadOnly = True
+    Me.tbTransOrg.Width = 440
+    Me.tbTransOrg.WordWrap = False
+    '
+    'tbTransEdit
+    '
+    Me.tbTransEdit.Dock = System.Windows.Forms.DockStyle.Bottom
+    Me.tbTransEdit.Name = "tbTransEdit"
+    '
+    'cboTransLang
+    '
+    Me.cboTransLang.Dock = System.Windows.Forms.DockStyle.Top
+    Me.cboTransLang.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+    Me.cboTransLang.Name = "cboTransLang"
     '
     'tpReport
     '
@@ -242,6 +404,9 @@ Partial Class frmMain
     Me.StatusStrip1.PerformLayout()
     Me.TabControl1.ResumeLayout(False)
     Me.tpEdit.ResumeLayout(False)
+    Me.tpTree.ResumeLayout(False)
+    Me.tpTrans.ResumeLayout(False)
+    Me.tpTrans.PerformLayout()
     Me.tpReport.ResumeLayout(False)
     Me.tpError.ResumeLayout(False)
     Me.tpLog.ResumeLayout(False)
@@ -254,20 +419,43 @@ Partial Class frmMain
   Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
   Friend WithEvents mnuFile As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuFileExit As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileOpen As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileSepRecent As System.Windows.Forms.ToolStripSeparator
+  Friend WithEvents mnuFileRecent1 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent2 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent3 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent4 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent5 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileSepExit As System.Windows.Forms.ToolStripSeparator
   Friend WithEvents mnuCorpus As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorpusRecent1 As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTrans As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransRead As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransShow As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransEdit As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransStore As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransCheck As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransHtml As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar
+  Friend WithEvents tslSection As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents TabControl1 As Cesax.TabArrow
   Friend WithEvents tpEdit As System.Windows.Forms.TabPage
   Friend WithEvents tbEdtMain As System.Windows.Forms.RichTextBox
   Friend WithEvents lboSection As System.Windows.Forms.ListBox
   Friend WithEvents tpTree As System.Windows.Forms.TabPage
+  Friend WithEvents litTree As System.Windows.Forms.TreeView
+  Friend WithEvents tpTrans As System.Windows.Forms.TabPage
+  Friend WithEvents tbTransTrn As System.Windows.Forms.RichTextBox
+  Friend WithEvents tbTransOrg As System.Windows.Forms.RichTextBox
+  Friend WithEvents tbTransEdit As System.Windows.Forms.TextBox
+  Friend WithEvents cboTransLang As System.Windows.Forms.ComboBox
   Friend WithEvents tpReport As System.Windows.Forms.TabPage
   Friend WithEvents wbReport As System.Windows.Forms.WebBrowser
   Friend WithEvents tpError As System.Windows.Forms.TabPage
@@ -279,4 +467,5 @@ Partial Class frmMain
   Friend WithEvents tpRevision As System.Windows.Forms.TabPage
   Friend WithEvents tbGenRevision As System.Windows.Forms.RichTextBox
   Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+  Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
 End Class

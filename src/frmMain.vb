@@ -8,8 +8,132 @@ Public Class frmMain
   '             and error pages, the log boxes and the status bar
   ' ==========================================================================================
 
+  Private bLoadBusy As Boolean = False ' LoadPsdx is filling the section list
+
   Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
     modUtil.InitSettings()
+    CheckRecent()
+  End Sub
+
+  ' File/Open: a text (.psdx)
+  Private Sub mnuFileOpen_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileOpen.Click
+    Dim strFile As String = ""
+
+    If Not GetFileName(OpenFileDialog1, If(strCurrentFile = "", strWorkDir, Path.GetDirectoryName(strCurrentFile)), strFile,
+                       "Texts (*.psdx)|*.psdx|XML files (*.xml)|*.xml|All files (*.*)|*.*") Then Exit Sub
+    LoadOneFile(strFile)
+  End Sub
+
+  ' File/Save: the open text to its own file
+  Private Sub mnuFileSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileSave.Click
+    SavePsdx()
+  End Sub
+
+  ' File/1..5: open a recent text again
+  Private Sub mnuFileRecent_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileRecent1.Click, mnuFileRecent2.Click,
+    mnuFileRecent3.Click, mnuFileRecent4.Click, mnuFileRecent5.Click
+    Dim strFile As String = CType(sender, ToolStripMenuItem).Tag
+
+    If strFile <> "" Then LoadOneFile(strFile)
+  End Sub
+
+  ' Choosing a section in the list shows it
+  Private Sub lboSection_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles lboSection.SelectedIndexChanged
+    If bLoadBusy OrElse (lboSection.SelectedIndex < 0) OrElse (lboSection.SelectedIndex = intCurrentSection) Then Exit Sub
+    ShowSection(tbEdtMain, lboSection.SelectedIndex)
+  End Sub
+
+  ' The caret's line, its place and its translation in the status bar
+  Private Sub tbEdtMain_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles tbEdtMain.SelectionChanged
+    ' While a section is built (the box is hidden then) or coloured, the caret is not the user's
+    If bColoring OrElse (Not tbEdtMain.Visible) Then Exit Sub
+    Status(EdtCaretInfo())
+  End Sub
+
+  ' The tree tab shows the tree of the caret's line
+  Private Sub TabControl1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TabControl1.SelectedIndexChanged
+    If TabControl1.SelectedTab Is tpTree Then ShowForestTree(litTree, GetForest(GetEdtLine()))
+  End Sub
+
+  Private Sub litTree_AfterSelect(ByVal sender As Object, ByVal e As TreeViewEventArgs) Handles litTree.AfterSelect
+    ndxCurrentTreeNode = e.Node.Tag
+    Status(NodeInfo(ndxCurrentTreeNode))
+  End Sub
+
+  ' Translation/Read translation file: its layer of the chosen language goes into the text
+  Private Sub mnuTransRead_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransRead.Click
+    Dim strFile As String = ""
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    If Not GetFileName(OpenFileDialog1, Path.GetDirectoryName(strCurrentFile), strFile,
+                       "Translations (*.psdx;*.xml)|*.psdx;*.xml|All files (*.*)|*.*") Then Exit Sub
+    If ReadTranslation(strFile) Then SetDirty(True)
+    TabControl1.SelectedTab = tpReport
+  End Sub
+
+  ' Translation/Show translation table
+  Private Sub mnuTransShow_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransShow.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    ShowTranslation(True)
+    TabControl1.SelectedTab = tpReport
+  End Sub
+
+  ' Translation/Edit: the caret's line with the lines around it on the translation tab
+  Private Sub mnuTransEdit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransEdit.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    GotoTransLine(GetEdtLine() + intSectFirst)
+    TabControl1.SelectedTab = tpTrans
+    tbTransEdit.Focus()
+  End Sub
+
+  ' Translation/Store (or Enter in the edit box): store the edited translation, go to the next line
+  Private Sub mnuTransStore_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransStore.Click
+    If pdxCurrentFile Is Nothing OrElse intLastTransLine < 0 Then Status("First choose a line to edit") : Exit Sub
+    If Not AddLastTrans(tbTransEdit.Text) Then Exit Sub
+    SetDirty(True)
+    GotoTransLine(intLastTransLine + 1)
+  End Sub
+
+  Private Sub tbTransEdit_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles tbTransEdit.KeyDown
+    If e.KeyCode <> Keys.Enter Then Exit Sub
+    e.SuppressKeyPress = True
+    mnuTransStore.PerformClick()
+  End Sub
+
+  Private Sub cboTransLang_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cboTransLang.SelectedIndexChanged
+    If cboTransLang.SelectedIndex >= 0 Then strCurrentTransLang = cboTransLang.SelectedItem
+  End Sub
+
+  ' Translation/Add missing org/eng layers (and re-derive the org text from the trees)
+  Private Sub mnuTransCheck_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransCheck.Click
+    Dim bChanged As Boolean = False
+
+    If Not TransLangCheck(bChanged) Then Exit Sub
+    TransLangInit(cboTransLang)
+    If bChanged Then
+      SetDirty(True)
+      ShowSection(tbEdtMain, intCurrentSection)
+    End If
+    Status(If(bChanged, "The layers have been checked: the text has changed", "The layers have been checked: no changes"))
+  End Sub
+
+  ' Translation/Save translation without trees
+  Private Sub mnuTransSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransSave.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    With SaveFileDialog1
+      .InitialDirectory = Path.GetDirectoryName(strCurrentFile)
+      .FileName = Path.GetFileNameWithoutExtension(strCurrentFile) & "-trans.psdx"
+      .Filter = "Translations (*.psdx)|*.psdx|All files (*.*)|*.*"
+      If .ShowDialog() <> DialogResult.OK Then Exit Sub
+      DoTransSave(.FileName)
+    End With
+  End Sub
+
+  ' Translation/Export language layer as HTML: the chosen language, beside the text
+  Private Sub mnuTransHtml_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransHtml.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    ViewFileContent(strCurrentTransLang)
+    TabControl1.SelectedTab = tpReport
   End Sub
 
   Private Sub mnuFileExit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileExit.Click
@@ -25,23 +149,134 @@ Public Class frmMain
     Me.Text = "Cesax" & If(strCurrentFile = "", "", " - " & Path.GetFileName(strCurrentFile)) & If(bDirty, " *", "")
   End Sub
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   LoadPsdx
+  ' Goal:   Open the text (.psdx): it becomes pdxCurrentFile/strCurrentFile, its forests,
+  '           ids and sections are set up (ShowPsdx), the translation languages listed,
+  '           and with [bShow] the sections are listed and section [intSection] is shown
+  ' ------------------------------------------------------------------------------------
   Public Function LoadPsdx(ByVal strFile As String, ByVal bShow As Boolean, ByVal intSection As Integer) As Boolean
-    Throw New NotImplementedException()
+    Dim pdxThis As XmlDocument = Nothing
+    Dim bChanged As Boolean = False
+
+    Try
+      Status("Loading " & strFile)
+      If Not ReadPsdxDoc(strFile, pdxThis) Then Return False
+      pdxCurrentFile = pdxThis
+      strCurrentFile = strFile
+      intLastTransLine = -1
+      intCurrentSection = -1
+      litTree.Nodes.Clear()
+      SetDirty(False)
+      If Not ShowPsdx(tbEdtMain, bChanged) Then Return False
+      If bChanged Then SetDirty(True)
+      ' The translation language: "eng" where the text has it
+      TransLangInit(cboTransLang)
+      strCurrentTransLang = If(cboTransLang.SelectedIndex >= 0, cboTransLang.SelectedItem, "eng")
+      If bShow Then
+        If (intSection < 0) OrElse (intSection >= pdxSection.Count) Then intSection = 0
+        bLoadBusy = True
+        SectionsLoad(lboSection)
+        lboSection.SelectedIndex = intSection
+        bLoadBusy = False
+        If Not ShowSection(tbEdtMain, intSection) Then Return False
+        TabControl1.SelectedTab = tpEdit
+      End If
+      Status("Loaded: " & strFile)
+      Return True
+    Catch ex As Exception
+      HandleErr("frmMain/LoadPsdx error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      bLoadBusy = False
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CheckRecent
+  ' Goal:   Show the recent texts (settings Recent1..Recent5) as the File menu's items 1..5
+  ' ------------------------------------------------------------------------------------
   Public Sub CheckRecent()
-    Throw New NotImplementedException()
+    Dim arMenu() As ToolStripMenuItem = {mnuFileRecent1, mnuFileRecent2, mnuFileRecent3, mnuFileRecent4, mnuFileRecent5}
+    Dim strFile As String
+
+    Try
+      mnuFileSepRecent.Visible = False
+      For intI As Integer = 1 To 5
+        strFile = GetTableSetting(tdlSettings, "Recent" & intI, "")
+        With arMenu(intI - 1)
+          .Visible = (strFile <> "")
+          .Text = "&" & intI & " " & Path.GetFileName(strFile)
+          .ToolTipText = strFile
+          .Tag = strFile
+        End With
+        If strFile <> "" Then mnuFileSepRecent.Visible = True
+      Next intI
+    Catch ex As Exception
+      HandleErr("frmMain/CheckRecent error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GotoTransLine
+  ' Goal:   Show line [intLine] (of the whole text) on the translation tab: the lines before,
+  '           the line and the lines after (of the section only when mnuTransSection is
+  '           checked), in the original and translated, with the translation to edit
+  ' ------------------------------------------------------------------------------------
   Public Sub GotoTransLine(ByVal intLine As Integer)
-    Throw New NotImplementedException()
+    Dim strPrevOrg As String = "", strPrevTrn As String = ""
+    Dim strThisOrg As String = "", strThisTrn As String = ""
+    Dim strNextOrg As String = "", strNextTrn As String = ""
+
+    Try
+      If (pdxList Is Nothing) OrElse (intLine < 0) OrElse (intLine >= pdxList.Count) Then Exit Sub
+      If mnuTransSection.Checked AndAlso ((intLine < intSectFirst) OrElse (intLine > intSectLast)) Then Exit Sub
+      tbTransEdit.Text = GetTextTrans(intLine, mnuTransSection.Checked, strPrevOrg, strPrevTrn, strThisOrg, strThisTrn, strNextOrg, strNextTrn)
+      TransLinesShow(tbTransOrg, strPrevOrg, strThisOrg, strNextOrg)
+      TransLinesShow(tbTransTrn, strPrevTrn, strThisTrn, strNextTrn)
+    Catch ex As Exception
+      HandleErr("frmMain/GotoTransLine error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   SectionText
+  ' Goal:   Show which section is shown ("Section n/m") in the status bar
+  ' ------------------------------------------------------------------------------------
   Public Sub SectionText(ByVal strText As String)
-    Throw New NotImplementedException()
+    tslSection.Text = strText
   End Sub
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   litTreeKey
+  ' Goal:   Move through the tree on the tree tab: Up to the parent, Down to the first
+  '           child, Left and Right to the previous and next sister, Escape to the top
+  ' ------------------------------------------------------------------------------------
   Public Sub litTreeKey(ByVal e As KeyEventArgs)
-    Throw New NotImplementedException()
+    Dim tnThis As TreeNode = litTree.SelectedNode
+    Dim tnNew As TreeNode = Nothing
+
+    Try
+      If litTree.Nodes.Count = 0 Then Exit Sub
+      If tnThis Is Nothing Then
+        tnNew = litTree.Nodes(0)
+      Else
+        Select Case e.KeyCode
+          Case Keys.Up
+            tnNew = tnThis.Parent
+          Case Keys.Down
+            If tnThis.Nodes.Count > 0 Then tnNew = tnThis.Nodes(0)
+          Case Keys.Left
+            tnNew = tnThis.PrevNode
+          Case Keys.Right
+            tnNew = tnThis.NextNode
+          Case Keys.Escape
+            tnNew = litTree.Nodes(0)
+        End Select
+      End If
+      If tnNew IsNot Nothing Then litTree.SelectedNode = tnNew
+      e.Handled = True
+    Catch ex As Exception
+      HandleErr("frmMain/litTreeKey error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 End Class

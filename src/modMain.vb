@@ -963,7 +963,7 @@ Partial Module modMain
       Status("Reading translation information...")
 
       ' Read the translation file
-      If ReadXmlDoc(strFile, xdThis) Then
+      If ReadPsdxDoc(strFile, xdThis) Then
         ' Make sure the translations are observable (and writable)
         If DoTransRead(xdThis) Then
           ShowTranslation(True)
@@ -1077,7 +1077,7 @@ Partial Module modMain
         ' Only TEI files are loaded. Other types return False before the recent list is touched.
         Case "TEI"
           ' Open the file
-          frmMain.LoadPsdx(strFile, True, 0)
+          If Not frmMain.LoadPsdx(strFile, True, 0) Then Return False
           ' Log this action in the TryAppendLog() procedure
           TryAppendLog("psdx", strFile)
         Case "CrpOview"
@@ -1134,8 +1134,8 @@ Partial Module modMain
         XmlSaveSettings(strSetFile)
       End If
       ' Replace 1
-      If strCurrentFile <> GetTableSetting(tdlSettings, "Recent1", "") Then
-        SetTableSetting(tdlSettings, "Recent1", strCurrentFile)
+      If strFile <> GetTableSetting(tdlSettings, "Recent1", "") Then
+        SetTableSetting(tdlSettings, "Recent1", strFile)
         XmlSaveSettings(strSetFile)
       End If
       ' Return positively
@@ -1415,15 +1415,15 @@ Partial Module modMain
   '
   ' ==========================================================================================
   Function ShowTranslation(ByVal bShowHtml As Boolean) As Boolean
-    Dim intLine As Integer   ' Number of the *Rtf* line to show (zero-based)
+    Dim intLine As Integer   ' Number of the line to show (zero-based, in the whole text)
 
     ' The translation window is moved to the line even when no HTML is built.
     Try
       ' IS there anything to show at all?
       If pdxList.Count = 0 Then Return False
 
-      ' Get the current rtf line number we are in
-      intLine = GetEdtLine()
+      ' Get the line the caret is in: its rtf line number within the shown section
+      intLine = GetEdtLine() + intSectFirst
 
       ' Go to the location in the translation [wbTrans] window
       frmMain.GotoTransLine(intLine)
@@ -2821,12 +2821,12 @@ Partial Module modMain
                     intSectSize = intSectLast - intSectFirst + 1
                 End If
             Else
-                ' For a section that is not the last, intSectLast is the first index of the next
-                ' section, so intSectSize = last - first. For ids 1 and 40 that gives first 0,
-                ' last 39 and size 39, covering 0..38. In the last section intSectLast is
-                ' inclusive instead. intSectSize is the line count in both cases.
-                intSectLast = CInt(pdxSection(intSection + 1).Attributes("forestId").Value - 1)
-                intSectSize = intSectLast - intSectFirst
+                ' For a section that is not the last, intSectLast is the index before the first
+                ' one of the next section. For ids 1 and 40 that gives first 0, last 38 and size
+                ' 39, covering 0..38. intSectLast is inclusive and intSectSize is the line count
+                ' in both cases.
+                intSectLast = CInt(pdxSection(intSection + 1).Attributes("forestId").Value - 1) - 1
+                intSectSize = intSectLast - intSectFirst + 1
             End If
             Return True
 
@@ -2908,7 +2908,9 @@ Partial Module modMain
             ' helpers work on text already present.
             rtbThis.Clear()
             rtbThis.SelectionColor = Color.Black
-            rtbThis.Text = clsText.Text
+            ' The lines are joined by a single LF, the one character per break that arLeft counts
+            ' (a RichTextBox may keep a CRLF as two).
+            rtbThis.Text = clsText.Text.Replace(vbCrLf, vbLf)
             rtbThis.Font = New Font(rtbThis.Font, FontStyle.Regular)
             rtbThis.SelectionFont = rtbThis.Font
 
@@ -3740,7 +3742,7 @@ Partial Module modMain
     Dim intPercentage As Integer
 
     Try
-      If pdxList Is Nothing Then Return ""
+      If pdxList Is Nothing Then Return -1
       For n As Integer = 0 To pdxList.Count - 1
         ' Example: at n=0 of 4 segments this gives (1*100)\4 = 25%.
         intPercentage = ((n + 1) * 100) \ pdxList.Count
@@ -3964,7 +3966,7 @@ Partial Module modMain
       Loop
       strIn = Mid(strIn, intI)
       intI = strIn.Length()
-      Do While intI > 1 AndAlso (InStr(tcsTrim, Mid(strIn, intI - 1, 1), vbBinaryCompare) > 0 AndAlso intI <= strIn.Length)
+      Do While intI > 1 AndAlso (InStr(tcsTrim, Mid(strIn, intI, 1), vbBinaryCompare) > 0 AndAlso intI <= strIn.Length)
         intI -= 1
       Loop
       strIn = Left(strIn, intI)
@@ -6118,8 +6120,9 @@ Partial Module modMain
       If ipStart = 0 Then Return ""
       ipEnd = InStr(strFirst, ">")
       If ipEnd = 0 Then Return ""
-      ' For the line "<TEI>", ipStart = 1 and ipEnd = 5, so Mid(s, 2, 3) gives "TEI".
-      Return Mid(strFirst, ipStart + 1, ipEnd - ipStart - 1)
+      ' For the line "<TEI>", ipStart = 1 and ipEnd = 5, so Mid(s, 2, 3) gives "TEI". The name
+      ' ends at the first space, so "<TEI xmlns=...>" also gives "TEI".
+      Return Split(Mid(strFirst, ipStart + 1, ipEnd - ipStart - 1), " ")(0)
     Catch ex As System.Exception
       ' Error in XMLFileType
       HandleErr("modMain/XmlFileType error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
@@ -6217,8 +6220,85 @@ Partial Module modMain
     End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   eTreeSentence
+  ' Goal:   Re-derive the sentence of the forest from its trees: the texts of its eLeaf
+  '           elements in order, separated by spaces, leaving out the empty ones (Type Star
+  '           or Zero) and those below a CODE node.
+  '           [bDoOrg]: the sentence becomes the seg of the org layer
+  '           [bDoEng]: an empty seg of the eng layer gets the sentence (in letters)
+  '           [bAdapt]: each eTree gets the @from/@to positions (1-based, within the
+  '             sentence) of its first and last character; one without words loses them
+  '           [ndxTarget] is the node the caller works from; the sentence is made from
+  '           [ndxForest] alone.
+  '         Returns True when the forest has changed
+  ' ------------------------------------------------------------------------------------
   Public Function eTreeSentence(ByRef ndxForest As XmlNode, ByRef ndxTarget As XmlNode, ByVal bDoOrg As Boolean, ByVal bDoEng As Boolean, ByVal bAdapt As Boolean) As Boolean
-    Throw New NotImplementedException()
+    Dim colPos As New Dictionary(Of XmlNode, Integer) ' Start (1-based) of each word leaf
+    Dim strSent As String = ""  ' The sentence
+    Dim strText As String       ' Text of one leaf
+    Dim bChanged As Boolean = False
+    Dim intFrom As Integer
+    Dim intTo As Integer
+    Dim ndxSeg As XmlNode
+
+    Try
+      If (ndxForest Is Nothing) Then Return False
+      For Each ndxLeaf As XmlNode In ndxForest.SelectNodes("./descendant::eLeaf")
+        strText = GetAttrValue(ndxLeaf, "Text")
+        If (strText = "") OrElse DoLike(GetAttrValue(ndxLeaf, "Type"), "Star|Zero") OrElse
+           (ndxLeaf.SelectSingleNode("./ancestor::eTree[@Label='CODE']") IsNot Nothing) Then Continue For
+        If (strSent <> "") Then strSent &= " "
+        colPos(ndxLeaf) = strSent.Length + 1
+        strSent &= strText
+      Next
+      SetXmlDocument(ndxForest.OwnerDocument, "")
+      ' The layers
+      If (bDoOrg) Then
+        ndxSeg = ndxForest.SelectSingleNode("./div[@lang='org']/seg")
+        If (ndxSeg Is Nothing) Then
+          AddXmlChild(ndxForest, "div", "lang", "org", "attribute", "seg", strSent, "child")
+          bChanged = True
+        ElseIf (ndxSeg.InnerText <> strSent) Then
+          ndxSeg.InnerText = strSent
+          bChanged = True
+        End If
+      End If
+      If (bDoEng) Then
+        ndxSeg = ndxForest.SelectSingleNode("./div[@lang='eng']/seg")
+        If (ndxSeg Is Nothing) Then
+          AddXmlChild(ndxForest, "div", "lang", "eng", "attribute", "seg", VernToEnglish(strSent), "child")
+          bChanged = True
+        ElseIf (ndxSeg.InnerText = "") AndAlso (strSent <> "") Then
+          ndxSeg.InnerText = VernToEnglish(strSent)
+          bChanged = True
+        End If
+      End If
+      ' The positions of the constituents
+      If (bAdapt) Then
+        For Each ndxTree As XmlNode In ndxForest.SelectNodes("./descendant::eTree")
+          intFrom = 0 : intTo = 0
+          For Each ndxLeaf As XmlNode In ndxTree.SelectNodes("./descendant::eLeaf")
+            If (colPos.ContainsKey(ndxLeaf)) Then
+              If (intFrom = 0) Then intFrom = colPos(ndxLeaf)
+              intTo = colPos(ndxLeaf) + GetAttrValue(ndxLeaf, "Text").Length - 1
+            End If
+          Next
+          If (intFrom = 0) Then
+            If (ndxTree.Attributes("from") IsNot Nothing) Then ndxTree.Attributes.RemoveNamedItem("from") : bChanged = True
+            If (ndxTree.Attributes("to") IsNot Nothing) Then ndxTree.Attributes.RemoveNamedItem("to") : bChanged = True
+          ElseIf (GetAttrValue(ndxTree, "from") <> CStr(intFrom)) OrElse (GetAttrValue(ndxTree, "to") <> CStr(intTo)) Then
+            AddXmlAttribute(ndxForest.OwnerDocument, ndxTree, "from", intFrom)
+            AddXmlAttribute(ndxForest.OwnerDocument, ndxTree, "to", intTo)
+            bChanged = True
+          End If
+        Next
+      End If
+      Return bChanged
+    Catch ex As Exception
+      HandleErr("modMain/eTreeSentence error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
   Public Function TravEtreeBack(ByRef nodThis As XmlNode, ByRef colNodes As NodeColl, ByRef tdlThis As DataSet) As Boolean
