@@ -50,9 +50,11 @@ Public Class frmMain
     Status(EdtCaretInfo())
   End Sub
 
-  ' The tree tab shows the tree of the caret's line
+  ' The tree tab shows the tree of the caret's line; the translation tab shows its line again
+  ' (colours given while a box was never shown are not kept)
   Private Sub TabControl1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TabControl1.SelectedIndexChanged
     If TabControl1.SelectedTab Is tpTree Then ShowForestTree(litTree, GetForest(GetEdtLine()))
+    If TabControl1.SelectedTab Is tpTrans Then GotoTransLine(intLastTransLine)
   End Sub
 
   Private Sub litTree_AfterSelect(ByVal sender As Object, ByVal e As TreeViewEventArgs) Handles litTree.AfterSelect
@@ -81,8 +83,8 @@ Public Class frmMain
   ' Translation/Edit: the caret's line with the lines around it on the translation tab
   Private Sub mnuTransEdit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransEdit.Click
     If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
-    GotoTransLine(GetEdtLine() + intSectFirst)
     TabControl1.SelectedTab = tpTrans
+    GotoTransLine(GetEdtLine() + intSectFirst)
     tbTransEdit.Focus()
   End Sub
 

@@ -3,13 +3,15 @@ Imports Cesax
 
 ' The text jobs: open a .psdx text, move through it, save it, and work with its translation layers
 Public Class TextTests
-  ' A fresh start, with a copy of the test text (two sections, four forests) in the documents folder
+  ' A fresh start, with a copy of the test text (two sections, four forests) in a folder of its own
   Private Function NewText(Optional ByVal strFrom As String = "", Optional ByVal strTo As String = "") As String
-    Dim strFile As String = Path.Combine(TestEnv.NewDocDir(), "twosect.psdx")
-
+    Dim strDir As String = Path.Combine(Path.GetTempPath(), "cesax-text-" & Guid.NewGuid.ToString("N"))
+    Dim strFile As String = Path.Combine(strDir, "twosect.psdx")
     Dim strText As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "text", "twosect.psdx"))
 
+    TestEnv.NewDocDir()
     Assert.True(modUtil.InitSettings())
+    Directory.CreateDirectory(strDir)
     File.WriteAllText(strFile, If(strFrom = "", strText, strText.Replace(strFrom, strTo)))
     Return strFile
   End Function
