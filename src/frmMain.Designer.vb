@@ -58,6 +58,11 @@ Partial Class frmMain
     Me.mnuDictWebster = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictMedExtend = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictMedVerbs = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChart = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChartWordOrder = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChartChart = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTools = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuToolsFeatDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaBestMatch = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaRewrite = New System.Windows.Forms.ToolStripMenuItem()
@@ -108,7 +113,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuTools})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -357,6 +362,33 @@ Partial Class frmMain
     Me.mnuDictMedVerbs.Name = "mnuDictMedVerbs"
     Me.mnuDictMedVerbs.Text = "MED &verbs into a MorphDict..."
     '
+    'mnuChart
+    '
+    Me.mnuChart.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuChartWordOrder, Me.mnuChartChart})
+    Me.mnuChart.Name = "mnuChart"
+    Me.mnuChart.Text = "C&hart"
+    '
+    'mnuChartWordOrder
+    '
+    Me.mnuChartWordOrder.Name = "mnuChartWordOrder"
+    Me.mnuChartWordOrder.Text = "&Word order..."
+    '
+    'mnuChartChart
+    '
+    Me.mnuChartChart.Name = "mnuChartChart"
+    Me.mnuChartChart.Text = "&Chart..."
+    '
+    'mnuTools
+    '
+    Me.mnuTools.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuToolsFeatDict})
+    Me.mnuTools.Name = "mnuTools"
+    Me.mnuTools.Text = "&Tools"
+    '
+    'mnuToolsFeatDict
+    '
+    Me.mnuToolsFeatDict.Name = "mnuToolsFeatDict"
+    Me.mnuToolsFeatDict.Text = "&Feature dictionary..."
+    '
     'StatusStrip1
     '
     Me.StatusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tslStatus, Me.tspProgress, Me.tslSection})
@@ -588,6 +620,11 @@ Partial Class frmMain
   Friend WithEvents mnuDictWebster As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictMedExtend As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictMedVerbs As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChart As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChartWordOrder As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChartChart As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuToolsFeatDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaBestMatch As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaRewrite As System.Windows.Forms.ToolStripMenuItem

@@ -402,6 +402,62 @@ Public Class frmMain
   End Function
 
   ' ------------------------------------------------------------------------------------
+  ' Name:   mnuChart..._Click
+  ' Goal:   The Chart menu: the word order or the slot chart of the open text (or of the
+  '           section shown), written beside the text and shown on the report tab
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuChartWordOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuChartWordOrder.Click
+    ChartJob("WordOrder")
+  End Sub
+
+  Private Sub mnuChartChart_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuChartChart.Click
+    ChartJob("Chart")
+  End Sub
+
+  ' Ask what MakeChart takes (the percentages only for the slot chart, which alone uses them)
+  Private Sub ChartJob(ByVal strOutType As String)
+    Dim mbrAll, mbrSub As MsgBoxResult
+    Dim arPtc() As String = {"0", "0", "0"}
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    mbrAll = MsgBox("Chart the whole text? (No: only the section shown)", MsgBoxStyle.YesNoCancel, strOutType)
+    If (mbrAll = MsgBoxResult.Cancel) Then Exit Sub
+    mbrSub = MsgBox("Chart the subclauses as clauses of their own?", MsgBoxStyle.YesNoCancel, strOutType)
+    If (mbrSub = MsgBoxResult.Cancel) Then Exit Sub
+    If (strOutType = "Chart") Then
+      arPtc = Split(InputBox("Cut-off percentages of the V1, V2 and subject slots (separated by ;)", strOutType, "50;50;50"), ";")
+      If (arPtc.Length <> 3) OrElse (Not arPtc.All(Function(s) IsNumeric(s))) Then Exit Sub
+    End If
+    If MakeChart(mbrSub = MsgBoxResult.Yes, mbrAll = MsgBoxResult.Yes, strOutType, CInt(arPtc(0)), CInt(arPtc(1)), CInt(arPtc(2))) Then
+      TabControl1.SelectedTab = tpReport
+    End If
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuToolsFeatDict_Click
+  ' Goal:   Load one category of the feature dictionary (Verb and VbType from a file of
+  '           vern;src;type lines, PrepNorm from vern;type lines, Adverb from the settings'
+  '           Adv-* categories) and show in the log what it holds for the words asked
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuToolsFeatDict_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuToolsFeatDict.Click
+    Dim strCat As String = Trim(InputBox("Category (Verb, VbType, PrepNorm or Adverb):", "Feature dictionary", CAT_VB))
+    Dim strFile As String = ""
+    Dim strWord As String
+
+    If (strCat = "") Then Exit Sub
+    If (strCat <> CAT_ADV) AndAlso (Not GetFileName(OpenFileDialog1, strWorkDir, strFile,
+                                                     "Text files (*.txt)|*.txt|All files (*.*)|*.*")) Then Exit Sub
+    TabControl1.SelectedTab = tpLog
+    If Not MakeFeatDict(strCat, strFile) Then Logging("Could not load the feature dictionary " & strCat & " " & strFile) : Exit Sub
+    Logging("Feature dictionary " & strCat & ": " & tblFeatDict.Rows.Count & " entries " & strFile)
+    Do
+      strWord = Trim(InputBox("Word to look up (none to stop):", "Feature dictionary " & strCat))
+      If (strWord = "") Then Exit Do
+      Logging(strWord & ": entry """ & GetFeatEntry(strCat, strWord) & """, like:" & vbCrLf & GetFeatLike(strCat, strWord), False)
+    Loop
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   SetDirty
   ' Goal:   Mark the open text as changed (or saved): the title shows a "*" while it is
   ' ------------------------------------------------------------------------------------

@@ -3366,8 +3366,8 @@ linkCreated:
   Public strRefCross As String = "CrossSpeech"
 
   ' ----------- Label patterns (DoLike) of verbs ---------------------------------------------
-  Public strFiniteVerb As String = ""
-  Public strAnyVerb As String = ""
+  Public strFiniteVerb As String = "VB[PDI]*|BE[PDI]*|HV[PDI]*|DO[PDI]*|AX[PDI]*|MD|MD[PD]*|*+VB[PDI]*|*+BE[PDI]*|*+HV[PDI]*|*+DO[PDI]*|*+AX[PDI]*|*+MD|*+MD[PD]*"
+  Public strAnyVerb As String = "VB*|VA*|BE*|BA*|HV*|HA*|DO*|DA*|AX*|MD*|*+VB*|*+VA*|*+BE*|*+BA*|*+HV*|*+HA*|*+DO*|*+DA*|*+AX*|*+MD*"
   Public strVerbAffirm As String = ""
   Public strVerbBe As String = "BE*|BA*|*+BE*|*+BA*"
   Public strVerbHv As String = "HV*|HA*|*+HV*|*+HA*"

@@ -781,7 +781,7 @@ Partial Module modMain
       If tblFeatDict Is Nothing Then Return "" ' The dictionary has not yet been loaded
 
       ' Normalize the word that comes in
-      If BareAndSeek(strWord, strBare, strSeek) = False Then Return False
+      If BareAndSeek(strWord, strBare, strSeek) = False Then Return ""
       ' Get all the matching rows
       Dim arRows() As DataRow = tblFeatDict.Select("Seek LIKE '" & strSeek.Replace("'", "''") & "'", "Bare ASC")
       Dim i As Integer
@@ -1636,9 +1636,9 @@ Partial Module modMain
         Dim colstrLabels As StringColl = New StringColl
 
         Try
-            If tdlChart Is Nothing Then Return (False)
-            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return (False)
-            If tdlChart.Tables("Const").Rows.Count = 0 Then Return (False)
+            If tdlChart Is Nothing Then Return ("")
+            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return ("")
+            If tdlChart.Tables("Const").Rows.Count = 0 Then Return ("")
 
             strOut.Add("<h3>Chart quantities</h3><table><tr><td><b>Slot</b></td><td><b>Entropy</b></td><td><b>Usage</b></td><td><b>Fit</b></td></tr>", "")
 
@@ -1697,9 +1697,9 @@ Partial Module modMain
         Dim strOut As StringColl = New StringColl
 
         Try
-            If tdlChart Is Nothing Then Return (False)
-            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return (False)
-            If tdlChart.Tables("Const").Rows.Count = 0 Then Return (False)
+            If tdlChart Is Nothing Then Return ("")
+            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return ("")
+            If tdlChart.Tables("Const").Rows.Count = 0 Then Return ("")
 
             strOut.Add("<table><tr class=""bottom""><td><b>LocId</b></td>", "")
             Dim drowC(), drowSo() As DataRow
@@ -2240,7 +2240,7 @@ Partial Module modMain
 
       Return True
     Catch ex As Exception
-      HandleErr("modMain/DoChartSlots error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      HandleErr("modMain/GetChartSlot error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return False
     End Try
   End Function
@@ -2260,9 +2260,10 @@ Partial Module modMain
       ' ClauseId find the row.
       dtr.Item("SlotNo") = -1
       dtr.Item("ClauseId") = dtrParent.Item("ClauseId")
+      Return True
 
     Catch ex As Exception
-      HandleErr("modMain/MakeChart error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      HandleErr("modMain/AddChartConst error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return False
     End Try
   End Function
@@ -2357,12 +2358,12 @@ Partial Module modMain
                     If DoLike(strLabel, strFiniteVerb) Then
                         clsHead.Add("V1", "")
                         AddChartConst(dtrParent, "V1", strText)
-                        intVerbPos = ii
+                        intVerbPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, strAnyVerb) Then
                         clsHead.Add("V2", "")
                         AddChartConst(dtrParent, "V2", strText)
-                        intModPos = ii
+                        intModPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, "*NOM*|*SBJ*") AndAlso (Not strLabel Like "*PRD*") Then
                         ' subject can be "hidden"
@@ -2382,7 +2383,7 @@ Partial Module modMain
                         clsHead.Add("O1", "")
                         AddChartConst(dtrParent, "O1", strText)
 
-                    ElseIf strLabel Like "NP*OB2*|NP-DAT*|NP-INS*" Then
+                    ElseIf DoLike(strLabel, "NP*OB2*|NP-DAT*|NP-INS*") Then
                         clsHead.Add("O2", "")
                         AddChartConst(dtrParent, "O2", strText)
 
@@ -2419,7 +2420,7 @@ Partial Module modMain
                         AddChartConst(dtrParent, "AdjP", strText)
                         ' ADJP takes the V2 position only when no non-finite verb has been seen
                         ' earlier in the clause.
-                        If intModPos < 0 Then intModPos = ii
+                        If intModPos < 0 Then intModPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, "CP-REL*|CP-CLF*") Then
                         clsHead.Add("RC", "")
@@ -2469,7 +2470,7 @@ Partial Module modMain
                             AddChartConst(dtrParent, "AdvCl", strText)
                         End If
 
-                    ElseIf strLabel Like "CP-INF*|IP-INF*" Then
+                    ElseIf DoLike(strLabel, "CP-INF*|IP-INF*") Then
                         'infinitive clause
                         If bDoSub Then
                             dtrChild = AddOneDataRow(tdlChart, "Clause", "ClauseId", "", True)
@@ -2539,7 +2540,7 @@ Partial Module modMain
 
             ' Children are joined with spaces. A bracket opens before the finite verb's entry and
             ' closes after the V2/AdjP entry. For children S, V1, V2, O1 this gives "S [V1 V2]
-            ' O1". Positions are child indices, and the first entry never gets a bracket.
+            ' O1". Positions are entry indices, and the first entry never gets a bracket.
             If clsHead.Count() > 0 Then
                 strResult = clsHead.Item(0)
                 For ii = 1 To clsHead.Count() - 1

@@ -4,7 +4,7 @@ Imports System.Xml
 
 Public Class tagset
     Private loc_strTagset As String = "tagset-stanford.txt"
-    Private loc_strTagsetFile As String = Path.GetDirectoryName(ExecutablePath) & "\" & loc_strTagset
+    Private loc_strTagsetFile As String = SchemaPath(loc_strTagset)
 
     Private loc_lstTagset As New List(Of tagItem) ' includes delete, end nodes, ...
     Private loc_lstDelete As New List(Of tagItem)
