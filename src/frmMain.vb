@@ -425,7 +425,7 @@ Public Class frmMain
     mbrSub = MsgBox("Chart the subclauses as clauses of their own?", MsgBoxStyle.YesNoCancel, strOutType)
     If (mbrSub = MsgBoxResult.Cancel) Then Exit Sub
     If (strOutType = "Chart") Then
-      arPtc = Split(InputBox("Cut-off percentages of the V1, V2 and subject slots (separated by ;)", strOutType, "50;50;50"), ";")
+      arPtc = Split(InputBox("Cut-off % of the V1, V2 and S slots (a;b;c):", strOutType, "50;50;50"), ";")
       If (arPtc.Length <> 3) OrElse (Not arPtc.All(Function(s) IsNumeric(s))) Then Exit Sub
     End If
     If MakeChart(mbrSub = MsgBoxResult.Yes, mbrAll = MsgBoxResult.Yes, strOutType, CInt(arPtc(0)), CInt(arPtc(1)), CInt(arPtc(2))) Then
