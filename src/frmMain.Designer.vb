@@ -27,6 +27,9 @@ Partial Class frmMain
     Me.mnuTrans = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaMedAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernPosCreate = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernPosSpread = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
@@ -103,8 +106,24 @@ Partial Class frmMain
     '
     'mnuLemma
     '
+    Me.mnuLemma.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuLemmaMedAdapt, Me.mnuLemmaVernPosCreate, Me.mnuLemmaVernPosSpread})
     Me.mnuLemma.Name = "mnuLemma"
     Me.mnuLemma.Text = "&Lemma"
+    '
+    'mnuLemmaMedAdapt
+    '
+    Me.mnuLemmaMedAdapt.Name = "mnuLemmaMedAdapt"
+    Me.mnuLemmaMedAdapt.Text = "Adapt MorphDict to &MED..."
+    '
+    'mnuLemmaVernPosCreate
+    '
+    Me.mnuLemmaVernPosCreate.Name = "mnuLemmaVernPosCreate"
+    Me.mnuLemmaVernPosCreate.Text = "Create &VernPos from Morph"
+    '
+    'mnuLemmaVernPosSpread
+    '
+    Me.mnuLemmaVernPosSpread.Name = "mnuLemmaVernPosSpread"
+    Me.mnuLemmaVernPosSpread.Text = "&Spread VernPos lemmas over texts..."
     '
     'mnuAdapt
     '
@@ -259,6 +278,9 @@ Partial Class frmMain
   Friend WithEvents mnuTrans As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaMedAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernPosCreate As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernPosSpread As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel

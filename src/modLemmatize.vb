@@ -1163,11 +1163,12 @@ Partial Module modLemmatize
             End If
 
             ' The same relative path is tried on U: first and then on D:, so when both exist the
-            ' U: copy is used.
-            If File.Exists("U:" & strMedFile) Then
-                strMedFile = "U:" & strMedFile
-            ElseIf File.Exists("D:" & strMedFile) Then
-                strMedFile = "D:" & strMedFile
+            ' U: copy is used. GetFullPath leaves these paths as they are on Windows; under Mono
+            ' it puts them below the working folder, where File.Exists can find them.
+            If File.Exists(Path.GetFullPath("U:" & strMedFile)) Then
+                strMedFile = Path.GetFullPath("U:" & strMedFile)
+            ElseIf File.Exists(Path.GetFullPath("D:" & strMedFile)) Then
+                strMedFile = Path.GetFullPath("D:" & strMedFile)
             Else
                 Logging("Could not find MED dictionary: " & strMedFile, True)
                 MorphDictAdaptMed = False
@@ -1434,7 +1435,7 @@ Partial Module modLemmatize
                                             dtrCurrent("Pos") = strCurrentPos
                                             dtrCurrent("Label") = strCurrentPos
                                             dtrCurrent("l") = strPrevious
-                                            dtrCurrent("f") = strInvs
+                                            dtrCurrent("f") = "s=" & strMED
                                             dtrCurrent("t") = "l"
                                             intMorphId = dtrCurrent("MorphId").ToString
                                             intToDelete += 1
@@ -1557,10 +1558,9 @@ Partial Module modLemmatize
                                 '-------------------------------------------------------------------------------------------------------------
                                 ' Look for the same lemmas in VernPos, and change the [VernPos].f (only if no [OM]ED identifiers are used there)
                                 '-------------------------------------------------------------------------------------------------------------
-                                lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strPrevious & "'")
-                                ' [VernPos] rows are selected by the new lemma from field 3, not
-                                ' the old one. Only rows already using the new spelling are
-                                ' updated here.
+                                lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strCurrent & "'")
+                                ' [VernPos] rows are selected by the old lemma from field 2 and
+                                ' get the new lemma from field 3.
                                 For intJ = 0 To lxrpos.Length - 1
                                     With lxrpos(intJ)
                                         strInvs = .Item("f").ToString
@@ -1568,7 +1568,7 @@ Partial Module modLemmatize
                                             AddSemiStack(strInvs, "s=" & strMED, False, ";")
                                             .Item("f") = strInvs
                                             .Item("l") = strPrevious
-                                            If .Item("MorphId").ToString <> intMorphId Then
+                                            If .Item("MorphId").ToString <> intMorphId.ToString Then
                                                 .Item("MorphId") = intMorphId
                                             End If
                                             intChanged += 1
@@ -1694,6 +1694,7 @@ Partial Module modLemmatize
                                     AddSemiStack(strInvs, "s=" & strMED, False, ";")
                                     .Item("f") = strInvs
                                     .Item("l") = strPrevious
+                                    intMorphId = .Item("MorphId").ToString
                                     intToDelete += 1
 
                                     ' strCurrent may already be the dash-free form if the first
@@ -1715,7 +1716,7 @@ Partial Module modLemmatize
                                     '-------------------------------------------------------------------------------------------------------------
                                     ' Look for the same lemmas in VernPos, and change the [VernPos].f (only if no [OM]ED identifiers are used there)
                                     '-------------------------------------------------------------------------------------------------------------
-                                    lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strPrevious & "'")
+                                    lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strCurrent & "'")
                                     For intJ = 0 To lxrpos.Length - 1
                                         With lxrpos(intJ)
                                             strInvs = .Item("f").ToString
@@ -1723,7 +1724,7 @@ Partial Module modLemmatize
                                                 AddSemiStack(strInvs, "s=" & strMED, False, ";")
                                                 .Item("f") = strInvs
                                                 .Item("l") = strPrevious
-                                                If .Item("MorphId").ToString <> intMorphId Then
+                                                If .Item("MorphId").ToString <> intMorphId.ToString Then
                                                     .Item("MorphId") = intMorphId
                                                 End If
                                                 intChanged += 1
@@ -1819,7 +1820,7 @@ Partial Module modLemmatize
                                         ' own f. Every [VernPos] row with this lemma is linked to
                                         ' the lemma row, including rows whose f already had a
                                         ' number.
-                                        If .Item("MorphId").ToString <> intMorphId Then
+                                        If .Item("MorphId").ToString <> intMorphId.ToString Then
                                             .Item("MorphId") = intMorphId
                                         End If
                                     End With
@@ -1844,6 +1845,7 @@ Partial Module modLemmatize
                             strPrevious = .Item("l").ToString
                             If DoLike(strInvs, "*s=MED*") Then ' This row can be adapted
                                 strMED = Regex.Match(strInvs, "MED\d+").Value
+                                intMorphId = .Item("MorphId").ToString
 
                                 ' First get the Morph rows with the same lemma
                                 lxrRows = tdlMorphDict.Tables("Morph").Select("l='" & strPrevious & "' AND t<>'l'")
@@ -1867,7 +1869,7 @@ Partial Module modLemmatize
                                             .Item("f") = strInvs
                                         End If
 
-                                        If .Item("MorphId").ToString <> intMorphId Then
+                                        If .Item("MorphId").ToString <> intMorphId.ToString Then
                                             .Item("MorphId") = intMorphId
                                         End If
                                     End With
@@ -2101,7 +2103,7 @@ Partial Module modLemmatize
                                                     dtrCurrent("Pos") = strCurrentPos
                                                     dtrCurrent("Label") = strCurrentPos
                                                     dtrCurrent("l") = strPrevious
-                                                    dtrCurrent("f") = strInvs
+                                                    dtrCurrent("f") = "s=" & strMED
                                                     dtrCurrent("t") = "l"
                                                     intMorphId = dtrCurrent("MorphId").ToString
                                                     intToDelete += 1
@@ -2150,6 +2152,8 @@ Partial Module modLemmatize
                     MorphDictAdaptMed = False
                     Exit Function
                 Case MsgBoxResult.Yes
+                    intToDelete = 0
+                    intChanged = 0
                     ' Get all MED entries with condition strConstr
                     lxrentries = tdlOEdict.Tables("Entry").Select(strConstr)
                     ' intMax is the entry count. The progress below uses intL, because intML
@@ -2309,6 +2313,8 @@ Partial Module modLemmatize
                     MorphDictAdaptMed = False
                     Exit Function
                 Case MsgBoxResult.Yes
+                    intToDelete = 0
+                    intChanged = 0
                     ' Step 8 takes every [Morph] row without s=MED or s=OED and asks
                     ' TryGetMEDlemma for an entry. A False return ends the function with False.
                     lxrRows = tdlMorphDict.Tables("Morph").Select("(f NOT LIKE '*s=MED*') AND (f NOT LIKE '*s=OED*') ")
@@ -2368,6 +2374,8 @@ Partial Module modLemmatize
                 ' when its Label equals the Pos from the file.
                 If GetFileName(frmMain.OpenFileDialog1, GetDocDir, strFile, "tab-separated text file (*.csv)|*.csv") Then
                     strLines = File.ReadAllLines(strFile)
+                    intToDelete = 0
+                    intChanged = 0
                     For intML = 0 To strLines.Length - 1
                         ' Read the line
                         If Trim(strLines(intML)) <> "" Then
@@ -2448,6 +2456,7 @@ Partial Module modLemmatize
                                     For intJ = lxrpos.Length - 1 To 0 Step -1
                                         lxrpos(intJ).Delete()
                                     Next intJ
+                                    intChanged += lxrpos.Length
                                     tdlMorphDict.AcceptChanges()
                                 End If
                             Else
@@ -2582,8 +2591,8 @@ Partial Module modLemmatize
                         Status("MorphDictAdaptMed " & Left(strPrevious, 3) & " " & intMD & "%", intMD)
                         lxrAll = tdlMorphDict.Tables("Morph").Select("Vern='" & strCurrVern & "' AND Label='" & strCurrentPos & "'")
                         If lxrAll.Count > 0 Then
-                            dtrCurrent("l") = strPrevious
-                            dtrCurrent("f") = strInvs
+                            dtrCurrent("l") = lxrAll(0)("l").ToString
+                            dtrCurrent("f") = lxrAll(0)("f").ToString
                             intChanged += 1
                         End If
                     Next intML
@@ -2759,12 +2768,12 @@ Partial Module modLemmatize
             ' table unchanged.
             If strVern = "" OrElse strLabel = "" OrElse strF = "" OrElse strMEDorOED = "" Then Return False
             ' 20170827
-            Dim dtrMorph As DataRow() = tdlMorphDict.Tables("Morph").Select($"Vern='{strVern}' AND Label='{strLabel}'")
+            Dim dtrMorph As DataRow() = tdlMorphDict.Tables("Morph").Select($"Vern='{strVern.Replace("'", "''")}' AND Label='{strLabel.Replace("'", "''")}'")
             ' 20220317
-            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, True)}' AND Label='{strLabel}'")
+            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, True).Replace("'", "''")}' AND Label='{strLabel.Replace("'", "''")}'")
             ' The StringOEtoTagged conversions of the form are tried only when the previous lookup
             ' found nothing.
-            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, False)}' AND Label='{strLabel}'")
+            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, False).Replace("'", "''")}' AND Label='{strLabel.Replace("'", "''")}'")
             Dim bFound As Boolean = False
             ' A match needs the same dictionary number in f and the same lemma; the first match
             ' ends the search.
@@ -3142,7 +3151,7 @@ Partial Module modLemmatize
                                     .Item("Lev") = 1
                                     ' EntryId -1 marks a Morph row without an entry; only rows
                                     ' with an entry get a link.
-                                    If i1 >= 0 Then .Item("Src") = "LinkToMorphId=" & i1
+                                    If i1 >= 0 Then .Item("Src") = "LinkToMorphId=" & colSub(i).Item("MorphId").ToString
                                     .Item("v") = s1
                                 End With
                             End If
@@ -3681,12 +3690,91 @@ NextI:
     Throw New NotImplementedException()
   End Function
 
-  Public Function MorphAddOneVernPos(ByVal strVern As String, ByVal strLemma As String, ByVal strPos As String, ByVal strF As String, ByVal strSrc As String, ByVal bFlag As Boolean, ByVal intMorphId As Integer) As Boolean
-    Throw New NotImplementedException()
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphAddOneVernPos
+  ' Goal:   Add a [VernPos] row for form [strVern] with tag [strPos], lemma [strLemma] and
+  '           features [strF], taken from [strSrc] and linked to the [Morph] row [intMorphId].
+  '           [bLemmaAmbi] marks the lemma as ambiguous. A row with the same form, tag and
+  '           lemma is not added a second time.
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphAddOneVernPos(ByVal strVern As String, ByVal strLemma As String, ByVal strPos As String, ByVal strF As String, ByVal strSrc As String, ByVal bLemmaAmbi As Boolean, ByVal intMorphId As Integer) As Boolean
+    Try
+      If (tdlMorphDict.Tables("VernPos").Select("Vern='" & strVern.Replace("'", "''") & "' AND Pos='" & strPos.Replace("'", "''") &
+                                                "' AND l='" & strLemma.Replace("'", "''") & "'").Length > 0) Then Return True
+      With AddOneDataRow(tdlMorphDict, "VernPos", "VernPosId", "VernPosList", True)
+        .Item("Vern") = strVern
+        .Item("Pos") = strPos
+        .Item("Type") = If(bLemmaAmbi, "LemmaAmbi", If(strF = "", "LemmaOnly", "LemmaFeat"))
+        .Item("l") = strLemma
+        .Item("f") = strF
+        .Item("Lev") = 1
+        .Item("Src") = strSrc
+        .Item("v") = strVern
+        .Item("MorphId") = intMorphId
+      End With
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/MorphAddOneVernPos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   OneMorphPropaDict
+  ' Goal:   Give each word of the text [strFileIn] whose tag fits [strDoTags] (a DoLike
+  '           pattern such as "VB*|N*"; empty for every tag) the lemma and the features of
+  '           its [VernPos] row (same form, same tag) in its feature set M, and write the
+  '           text to [strFileOut]. The form is looked up in its tagged spelling
+  '           (StringOEtoTagged); for a language other than "OE" also with yogh as "3".
+  '           With several rows the lemmas are joined by ";" and the numbers by "|", as in
+  '           OneTaggedCheckPdx.
+  ' ------------------------------------------------------------------------------------
   Public Function OneMorphPropaDict(ByVal strFileIn As String, ByVal strFileOut As String, ByVal strLngAbbr As String, ByVal strDoTags As String) As Boolean
-    Throw New NotImplementedException()
+    Dim pdxThis As XmlDocument = Nothing  ' The text
+    Dim dtrFound() As DataRow             ' The [VernPos] rows of one word
+    Dim colVern As New StringColl         ' The spellings to look up
+    Dim strPos As String                  ' Tag of the word
+    Dim strText As String                 ' Text of the word
+    Dim strLemma As String                ' Lemma(s) of the word
+    Dim strSrc As String                  ' Dictionary number(s) of the word
+    Dim intI As Integer                   ' Counter
+
+    Try
+      If (Not ReadXmlDoc(strFileIn, pdxThis)) Then Return False
+      For Each ndxTree As XmlNode In pdxThis.SelectNodes("//eTree[child::eLeaf[1][@Type='Vern']]")
+        strPos = GetAttrValue(ndxTree, "Label")
+        If (strDoTags <> "") AndAlso (Not DoLike(strPos, strDoTags)) Then Continue For
+        strText = GetAttrValue(ndxTree.SelectSingleNode("./child::eLeaf[1]"), "Text")
+        colVern.Clear()
+        colVern.Add(StringOEtoTagged(strText, False).Replace("$", ""), "")
+        If (strLngAbbr <> "OE") Then colVern.AddUnique(StringOEtoTagged(strText, True).Replace("$", ""), "")
+        dtrFound = New DataRow() {}
+        For intI = 0 To colVern.Count - 1
+          dtrFound = tdlMorphDict.Tables("VernPos").Select("Vern='" & colVern(intI).Replace("'", "''") & "' AND Pos='" & strPos.Replace("'", "''") & "'")
+          If (dtrFound.Length > 0) Then Exit For
+        Next intI
+        Select Case dtrFound.Length
+          Case 0
+            ' This word is not in [VernPos]
+          Case 1
+            If (Not AddFeature(pdxThis, ndxTree, "M", "l", dtrFound(0).Item("l").ToString)) Then Return False
+            If (Not AddFeatureSet(ndxTree, "M", dtrFound(0).Item("f").ToString)) Then Return False
+          Case Else
+            strLemma = "" : strSrc = ""
+            For intI = 0 To dtrFound.Length - 1
+              AddSemiStack(strLemma, dtrFound(intI).Item("l").ToString, True, ";")
+              If (GetMEDorOED(dtrFound(intI).Item("f").ToString) <> "") Then AddSemiStack(strSrc, GetMEDorOED(dtrFound(intI).Item("f").ToString), True, "|")
+            Next intI
+            If (Not AddFeature(pdxThis, ndxTree, "M", "l", strLemma)) Then Return False
+            If (strSrc <> "") AndAlso (Not AddFeature(pdxThis, ndxTree, "M", "s", strSrc)) Then Return False
+        End Select
+      Next ndxTree
+      pdxThis.Save(strFileOut)
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/OneMorphPropaDict error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
 End Module
