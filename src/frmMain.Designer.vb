@@ -66,6 +66,9 @@ Partial Class frmMain
     Me.mnuLemmaVernposReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaDictReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaAsk = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaMedAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernPosCreate = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernPosSpread = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
@@ -272,7 +275,7 @@ Partial Class frmMain
     '
     'mnuLemma
     '
-    Me.mnuLemma.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuLemmaByDict, Me.mnuLemmaBestMatch, Me.mnuLemmaRewrite, Me.mnuLemmaSweep, Me.mnuLemmaResolveBT, Me.mnuLemmaVernposReport, Me.mnuLemmaDictReport, Me.mnuLemmaAsk})
+    Me.mnuLemma.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuLemmaByDict, Me.mnuLemmaBestMatch, Me.mnuLemmaRewrite, Me.mnuLemmaSweep, Me.mnuLemmaResolveBT, Me.mnuLemmaVernposReport, Me.mnuLemmaDictReport, Me.mnuLemmaAsk, Me.mnuLemmaMedAdapt, Me.mnuLemmaVernPosCreate, Me.mnuLemmaVernPosSpread})
     Me.mnuLemma.Name = "mnuLemma"
     Me.mnuLemma.Text = "&Lemma"
     '
@@ -315,6 +318,21 @@ Partial Class frmMain
     '
     Me.mnuLemmaAsk.Name = "mnuLemmaAsk"
     Me.mnuLemmaAsk.Text = "&Ask for the lemma of a remaining word..."
+    '
+    'mnuLemmaMedAdapt
+    '
+    Me.mnuLemmaMedAdapt.Name = "mnuLemmaMedAdapt"
+    Me.mnuLemmaMedAdapt.Text = "Adapt MorphDict to &MED..."
+    '
+    'mnuLemmaVernPosCreate
+    '
+    Me.mnuLemmaVernPosCreate.Name = "mnuLemmaVernPosCreate"
+    Me.mnuLemmaVernPosCreate.Text = "Create &VernPos from Morph"
+    '
+    'mnuLemmaVernPosSpread
+    '
+    Me.mnuLemmaVernPosSpread.Name = "mnuLemmaVernPosSpread"
+    Me.mnuLemmaVernPosSpread.Text = "&Spread VernPos lemmas over texts..."
     '
     'mnuAdapt
     '
@@ -596,6 +614,9 @@ Partial Class frmMain
   Friend WithEvents mnuLemmaVernposReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaDictReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaAsk As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaMedAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernPosCreate As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernPosSpread As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar
