@@ -82,8 +82,6 @@ Public Class MedTests
 
     Directory.CreateDirectory(strMed)
     File.Copy(Path.Combine(strData, "MED_combinedRes.xml"), Path.Combine(strMed, "MED_combinedRes.xml"))
-    ' The schema the MED file is read with, while the program ships none
-    If (Not File.Exists(modXML.SchemaPath("OEdict.xsd"))) Then File.Copy(Path.Combine(strData, "OEdict.xsd"), modXML.SchemaPath("OEdict.xsd"))
     Environment.CurrentDirectory = strWork
     Try
       Using New Answers(arAnswer)
