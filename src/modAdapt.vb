@@ -1835,7 +1835,7 @@ NextForest:
       Return True
 
     Catch ex As Exception
-      HandleErr("modAdapt/OneTaggedFeaturesPdx error: " & ex.Message & ControlChars.CrLf & ex.StackTrace & ControlChars.CrLf)
+      HandleErr("modAdapt/GetTaggedFile error: " & ex.Message & ControlChars.CrLf & ex.StackTrace & ControlChars.CrLf)
       Return False
     End Try
 

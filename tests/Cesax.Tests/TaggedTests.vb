@@ -17,9 +17,8 @@ Public Class TaggedTests
     ' The TorCam row of the text's code names its tagged file in the tagged corpus folder
     modMain.strOEtaggedDir = strData
     modMain.tdlMorphTag.Tables("TorCam").Rows.Add("T03001", "T03001.txt")
-    Assert.True(modXML.ReadXmlDoc(Path.Combine(strData, "text.psdx"), modMain.pdxCurrentFile, ""))
-    modMain.strCurrentFile = Path.Combine(strData, "text.psdx")
-    Assert.True(modMain.InitCurrentFile())
+    Assert.True(modMain.LoadOneFile(Path.Combine(strData, "text.psdx")))
+    Assert.False(modMain.bEdtDirty)
 
     Cesax.My.MyProject.Forms.frmMain.mnuAdaptTagged.PerformClick()
 
