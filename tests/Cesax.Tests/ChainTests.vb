@@ -17,8 +17,7 @@ Public Class ChainTests
     dtrFile("Name") = strName : dtrFile("Search") = strName : dtrFile("PeriodId") = 1
     dtrFile.SetParentRow(modMain.tdlPeriods.Tables("Period").Select("PeriodId=1")(0))
     modMain.tdlPeriods.Tables("PeriodFile").Rows.Add(dtrFile)
-    Assert.True(modXML.ReadXmlDoc(strFile, modMain.pdxCurrentFile, ""))
-    modMain.strCurrentFile = strFile
+    Assert.True(modMain.LoadOneFile(strFile))
     Return strFile
   End Function
 
@@ -124,6 +123,10 @@ Public Class ChainTests
     Assert.True(modMain.RefChainMake(OpenText("chains")))
     ' A branch whose last item (the final ".") comes after every item of the main chain
     AddChain(4, 1, 2, 21)
+    ' By hand: "him" and "He" are selected (the target last), and nothing is linked yet
+    Assert.True(modMain.CheckOverlap(False))
+    Assert.Same(modMain.IdToNode(8), modMain.ndxCurrentTreeNode)
+    Assert.Equal("2", modAuto.CorefAttr(modMain.IdToNode(19), "Ref"))
     modMain.bEdtDirty = False
     Assert.True(modMain.CheckOverlap(True))
     ' "him" now points to "He", not to the branch after it, and "He" takes its chain
