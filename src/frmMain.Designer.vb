@@ -75,6 +75,9 @@ Partial Class frmMain
     Me.mnuLemmaVernPosCreate = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaVernPosSpread = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdaptTagged = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptAnimacy = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptCatTrack = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptPeriod = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChains = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChainsReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChainsSave = New System.Windows.Forms.ToolStripMenuItem()
@@ -351,12 +354,27 @@ Partial Class frmMain
     '
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
-    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptTagged})
+    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptTagged, Me.mnuAdaptAnimacy, Me.mnuAdaptCatTrack, Me.mnuAdaptPeriod})
     '
     'mnuAdaptTagged
     '
     Me.mnuAdaptTagged.Name = "mnuAdaptTagged"
     Me.mnuAdaptTagged.Text = "Import &morphology from the tagged OE corpus"
+    '
+    'mnuAdaptAnimacy
+    '
+    Me.mnuAdaptAnimacy.Name = "mnuAdaptAnimacy"
+    Me.mnuAdaptAnimacy.Text = "A&nimacy along the coreference chains..."
+    '
+    'mnuAdaptCatTrack
+    '
+    Me.mnuAdaptCatTrack.Name = "mnuAdaptCatTrack"
+    Me.mnuAdaptCatTrack.Text = "Categories &used and missing in the settings..."
+    '
+    'mnuAdaptPeriod
+    '
+    Me.mnuAdaptPeriod.Name = "mnuAdaptPeriod"
+    Me.mnuAdaptPeriod.Text = "&Period of the open text..."
     '
     'mnuDict
     '
@@ -705,6 +723,9 @@ Partial Class frmMain
   Friend WithEvents mnuLemmaVernPosCreate As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaVernPosSpread As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdaptTagged As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptAnimacy As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptCatTrack As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptPeriod As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChains As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChainsReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChainsSave As System.Windows.Forms.ToolStripMenuItem

@@ -422,6 +422,74 @@ Public Class frmMain
   End Sub
 
   ' ------------------------------------------------------------------------------------
+  ' Name:   mnuAdaptAnimacy_Click
+  ' Goal:   Animacy along the coreference chains of the open text: inferred, or asked for
+  '           chain by chain (frmAnimacy), and written as the NP feature anim
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuAdaptAnimacy_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptAnimacy.Click
+    Dim mbrSbj As MsgBoxResult
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    mbrSbj = MsgBox("Only the chains that start with a subject?", MsgBoxStyle.YesNoCancel, "Animacy")
+    If (mbrSbj = MsgBoxResult.Cancel) Then Exit Sub
+    bInterrupt = False
+    bNeedSaving = False
+    If Not modAdapt.ChainAnimText(mbrSbj = MsgBoxResult.Yes) Then Logging("Animacy along the chains: stopped (see the log)", True)
+    If bNeedSaving Then SetDirty(True)
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuAdaptCatTrack_Click
+  ' Goal:   Report on the pronouns or adverbs of the open text or of the texts chosen: the
+  '           categories of the settings used, with their variants, and the words missing
+  '           from the settings
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuAdaptCatTrack_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptCatTrack.Click
+    Dim mbrCat, mbrOpen As MsgBoxResult
+    Dim arFiles() As String = {}
+    Dim strHtml As String
+
+    mbrCat = MsgBox("Report on the pronouns? (No: on the adverbs)", MsgBoxStyle.YesNoCancel, "Categories")
+    If (mbrCat = MsgBoxResult.Cancel) Then Exit Sub
+    mbrOpen = If(pdxCurrentFile Is Nothing, MsgBoxResult.No, MsgBox("Only the open text? (No: choose texts)", MsgBoxStyle.YesNoCancel, "Categories"))
+    If (mbrOpen = MsgBoxResult.Cancel) Then Exit Sub
+    If (mbrOpen = MsgBoxResult.No) Then
+      With OpenFileDialog1
+        .Title = "Texts for the category report"
+        .Filter = "Texts (*.psdx)|*.psdx"
+        .FileName = ""
+        .Multiselect = True
+        If (.ShowDialog() <> DialogResult.OK) Then .Multiselect = False : Exit Sub
+        .Multiselect = False
+        arFiles = .FileNames
+      End With
+    End If
+    bInterrupt = False
+    strHtml = modAdapt.CategoryReport(arFiles, If(mbrCat = MsgBoxResult.Yes, CAT_NP, CAT_ADV))
+    If (strHtml <> "") Then
+      wbReport.DocumentText = strHtml
+      TabControl1.SelectedTab = tpReport
+    End If
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuAdaptPeriod_Click
+  ' Goal:   The period of the open text from the period definitions; where none fits, the
+  '           user chooses one, which is stored in the period file
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuAdaptPeriod_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptPeriod.Click
+    Dim strPeriod As String
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    strPeriod = modAdapt.GetPeriod(pdxCurrentFile, True)
+    If (strPeriod = "") Then
+      Status("No period for " & Path.GetFileName(strCurrentFile))
+    Else
+      Status("Period of " & Path.GetFileName(strCurrentFile) & ": " & strPeriod)
+    End If
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   mnuChart..._Click
   ' Goal:   The Chart menu: the word order or the slot chart of the open text (or of the
   '           section shown), written beside the text and shown on the report tab

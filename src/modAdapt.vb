@@ -1853,12 +1853,12 @@ NextForest:
   ' Table to store pronouns used in corpus
   Private tblCatTrack As DataTable
   '   The list (collection) of missing Categories of the indicated type (Accusative/...)
-  Private colMissing As StringColl
+  Private colMissing As New StringColl
   '   Basis of words that are considered animate or inanimate
-  Private colHeadAnim As StringColl
-  Private colHeadInanim As StringColl
+  Private colHeadAnim As New StringColl
+  Private colHeadInanim As New StringColl
 
-  Private strHtmlHead As String
+  Private strHtmlHead As String = "<head><meta charset='utf-8'><style type='text/css'>td {border: 1px solid silver; padding: 1px 4px;}</style></head>"
 
   ' ================== Local routines =====================
   Private Function OneChainAnim(ByRef ndxThis As XmlNode, _
@@ -1902,7 +1902,7 @@ NextForest:
           ' Check what the current animacy is
           strAnimacy = GetFeature(ndxThis, "NP", "anim")
           ' Inference and the dialog run only while the anchor has no animacy. An existing value
-          ' is still used to fill the head lists in the second pass.
+          ' goes down the chain and fills the head lists in the second pass.
           If strAnimacy = "" OrElse strAnimacy = "-" Then
             strAnim = "-"
             ' Initialise the chain display
@@ -2020,6 +2020,9 @@ NextForest:
                 End Select
               End With
             End If
+          Else
+            ' The anchor's own value goes down the chain
+            strAnim = strAnimacy
           End If
           ' Change any remaining nodes
           ndxThat = ndxThis
@@ -2198,6 +2201,8 @@ NextForest:
               strReport &= "</table></div><p>" & vbCrLf
               bRunningPeriodTable = False
             End If
+            ' A new type starts its own period table
+            strCurrentPeriod = ""
             strCurrentType = .Item("Type")
             ' This counter numbers the type sections (1., 2., ...), not the periods.
             ixPeriod += 1
@@ -2208,7 +2213,7 @@ NextForest:
               If contPro.Length > 0 Then
                 strReport &= contPro(0).Item("Descr") & "<br>" & vbCrLf
                 If contPro(0).Item("Notes") & "" <> "" Then
-                  strReport &= "<b>Note:</b><br>&nbsp'&nbsp;" & CStr(contPro(0).Item("Notes")).Replace(vbCrLf, "<br>") & "<br>" & vbCrLf
+                  strReport &= "<b>Note:</b><br>&nbsp;&nbsp;" & CStr(contPro(0).Item("Notes")).Replace(vbCrLf, "<br>") & "<br>" & vbCrLf
                 End If
               End If
             End If
@@ -2611,6 +2616,157 @@ NextForest:
       Return ""
     Catch ex As Exception
       HandleErr("modAdapt/GetPeriod error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   ChainAnimText
+  ' Goal:   Animacy along the coreference chains of the open text. The chains are made
+  '           anew (RefChainMake); the anchor of each, its first item, where the walk back
+  '           to the antecedents starts, goes to OneChainAnim, which infers the animacy or
+  '           asks for it and writes it along the chain. With [bSbjOnly] only the chains
+  '           whose anchor is a subject. The dialog shows the share of the chains done.
+  ' ------------------------------------------------------------------------------------
+  Public Function ChainAnimText(ByVal bSbjOnly As Boolean) As Boolean
+    Dim dtrChain() As DataRow
+    Dim dtrItem() As DataRow
+    Dim colDone As New NodeColl
+    Dim intPtc As Integer
+    Dim intI As Integer
+
+    Try
+      If pdxCurrentFile Is Nothing OrElse Not RefChainMake(strCurrentFile) Then Return False
+      dtrChain = tdlRefChain.Tables("Chain").Select("", "ChainId ASC")
+      For intI = 0 To dtrChain.Length - 1
+        If bInterrupt Then Return False
+        intPtc = (intI * 100) \ dtrChain.Length
+        Status("Animacy of chain " & dtrChain(intI).Item("ChainId"), intPtc)
+        dtrItem = tdlRefChain.Tables("Item").Select("ChainId=" & dtrChain(intI).Item("ChainId"), "ItemId ASC")
+        If dtrItem.Length > 0 Then
+          If Not OneChainAnim(IdToNode(dtrItem(0).Item("eTreeId")), colDone, intPtc, bSbjOnly) Then Return False
+        End If
+      Next intI
+      Status("Animacy done for " & dtrChain.Length & " chains", -1)
+      Return True
+    Catch ex As Exception
+      HandleErr("modAdapt/ChainAnimText error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CatTrackText
+  ' Goal:   Walk the words of the open text that [strCategory] takes: for NP the pronouns
+  '           (PRO*), looked up in the settings' Pronoun table, otherwise the adverbs
+  '           (ADV*), looked up in its Adv-* categories. A word among the variants that a
+  '           row gives for the period of the text is tracked under the row's name
+  '           (AddCatTrack); any other is missing from the settings (AddMissing), under the
+  '           PGN of its NP, or else the label of its phrase (NP*, ADVP*) or its own label.
+  '           A text without a period is only logged.
+  ' ------------------------------------------------------------------------------------
+  Private Function CatTrackText(ByVal strCategory As String) As Boolean
+    Dim dtrPro() As DataRow
+    Dim dtrFound() As DataRow
+    Dim ndxPhrase As XmlNode
+    Dim strPeriod As String
+    Dim strWords As String
+    Dim strWord As String
+    Dim strType As String
+
+    Try
+      If pdxCurrentFile Is Nothing Then Return False
+      strPeriod = GetPeriod(pdxCurrentFile, True)
+      If strPeriod = "" Then
+        Logging("No period for " & strCurrentFile & ": its categories are left out", False)
+        Return True
+      End If
+      If strCategory = CAT_NP Then
+        dtrPro = tdlSettings.Tables("Pronoun").Select()
+        strWords = "PRO*"
+      Else
+        dtrPro = tdlSettings.Tables("Category").Select("Name LIKE 'Adv-*'", "CatId ASC")
+        strWords = "ADV*"
+      End If
+      For Each ndxWord As XmlNode In pdxCurrentFile.SelectNodes("//eTree[eLeaf[@Type='Vern']]")
+        If DoLike(GetAttrValue(ndxWord, "Label"), strWords) Then
+          strWord = LCase(GetAttrValue(ndxWord.SelectSingleNode("./eLeaf[@Type='Vern']"), "Text"))
+          ndxPhrase = ndxWord.ParentNode
+          strType = GetFeature(ndxPhrase, CAT_NP, "PGN")
+          ' The rows that have the word for this period; the row of its own PGN goes first
+          '   (OE him is 3ms, 3ns and 3p)
+          dtrFound = dtrPro.Where(Function(dtrThis) DoLike(strWord, LCase(dtrThis.Item(strPeriod).ToString))) _
+                           .OrderBy(Function(dtrThis) If(dtrThis.Item("Name").ToString = strType, 0, 1)).ToArray
+          If dtrFound.Length > 0 Then
+            If Not AddCatTrack(strWord, dtrFound(0).Item("Name").ToString, strPeriod, ndxWord) Then Return False
+          Else
+            If strType = "" AndAlso DoLike(GetAttrValue(ndxPhrase, "Label"), "NP*|ADVP*") Then strType = GetAttrValue(ndxPhrase, "Label")
+            If strType = "" Then strType = GetAttrValue(ndxWord, "Label")
+            AddMissing(strWord, strType, strPeriod, ndxWord)
+          End If
+        End If
+      Next ndxWord
+      Return True
+    Catch ex As Exception
+      HandleErr("modAdapt/CatTrackText error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CategoryReport
+  ' Goal:   The report on [strCategory] (NP or Adverb, see CatTrackText) of the texts
+  '           [arFiles], or of the open text when there are none, as one HTML page: the
+  '           categories used and their variants (CatTrackHtml), then the ones missing from
+  '           the settings (MissingHtml), with what the settings define for the type and
+  '           period of each (VariantsHtml). "" when the walk fails.
+  ' ------------------------------------------------------------------------------------
+  Public Function CategoryReport(ByRef arFiles() As String, ByVal strCategory As String) As String
+    Dim dtrPro() As DataRow
+    Dim colTypes As New StringColl
+    Dim arKey() As String
+    Dim strHtml As String
+    Dim strMissing As String
+    Dim strVariants As String = ""
+    Dim intI As Integer
+
+    Try
+      InitCatTrack()
+      InitMissing()
+      If arFiles Is Nothing OrElse arFiles.Length = 0 Then
+        If Not CatTrackText(strCategory) Then Return ""
+      Else
+        For intI = 0 To arFiles.Length - 1
+          If bInterrupt Then Return ""
+          Status("Categories of " & Path.GetFileName(arFiles(intI)), (intI * 100) \ arFiles.Length)
+          If Not LoadOneFile(arFiles(intI)) Then
+            Logging("Could not open " & arFiles(intI), False)
+          ElseIf Not CatTrackText(strCategory) Then
+            Return ""
+          End If
+        Next intI
+      End If
+      strHtml = CatTrackHtml(strCategory)
+      If strHtml = "" Then strHtml = "<html>" & strHtmlHead & "<body>No " & strCategory & " of the settings is used.<p></body></html>" & vbCrLf
+      If HasMissing() Then
+        For intI = 0 To colMissing.Count - 1
+          ' The key is category;type;period
+          arKey = Split(colMissing(intI), ";")
+          If Not colTypes.Exists(arKey(1) & ";" & arKey(2)) Then
+            colTypes.Add(arKey(1) & ";" & arKey(2))
+            dtrPro = tdlSettings.Tables(If(strCategory = CAT_NP, "Pronoun", "Category")).Select("Name='" & arKey(1).Replace("'", "''") & "'")
+            strVariants &= "<p><b>" & arKey(1) & "</b> (" & arKey(2) & "):<br>" & VariantsHtml(If(dtrPro.Length > 0, dtrPro, Nothing), arKey(2))
+          End If
+        Next intI
+        strMissing = MissingHtml(strCategory)
+        ' One page: the body of the missing report, with the variants, follows the used ones
+        strHtml = Left(strHtml, InStrRev(strHtml, "</body>") - 1) & "<hr>" & vbCrLf &
+                  Mid(strMissing, InStr(strMissing, "<body>") + 6).Replace("</body>", strVariants & "</body>")
+      End If
+      Status("Category report ready", -1)
+      Return strHtml
+    Catch ex As Exception
+      HandleErr("modAdapt/CategoryReport error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return ""
     End Try
   End Function
