@@ -28,6 +28,8 @@ Public Class StackColl
 			HandleErr("StackColl/Clear error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
 		End Try
 	End Sub
+	' Put the node on this stack, as modAuto.AddToStack does
 	Sub Push(ByVal ndxThis As XmlNode)
+		modAuto.AddToStack(ndxThis, tblThis)
 	End Sub
 End Class

@@ -329,8 +329,9 @@ Partial Module modAuto
                                     End If
                                     ndxAnt = IdToNode(iCorrectRef)
                                 End If
-                                ' Make the row
-                                rowAnt = tblAntStack.Rows(GetAntStack(ndxAnt))
+                                ' Make the row (none when the antecedent is not on the stack)
+                                iBestAnt = GetAntStack(ndxAnt)
+                                rowAnt = If(iBestAnt < 0, Nothing, tblAntStack.Rows(iBestAnt))
                                 ' Make sure the correct node is returned
                                 If rowAnt Is Nothing AndAlso iCorrectRef < rowNode("Id") AndAlso GetSrcStack(ndxAnt) < 0 Then
                                     ' Handle it - is it a reflexive pronoun?
@@ -341,6 +342,8 @@ Partial Module modAuto
                                             Select Case MsgBox("modAuto/CoreferenceSrcColl: unable to relocate reflexive antecedent." & CrLf & _
                                                           "Currently link is from [" & rowNode("Loc") & "].[" & rowNode("Vern") & "] to [" & GetLocation(ndxAnt) & "].[" & NodeText(ndxAnt, True) & "]", MsgBoxStyle.OkCancel)
                                                 Case MsgBoxResult.Ok
+                                                    ' Keep the link as it is
+                                                    GoTo linkCreated
                                                 Case MsgBoxResult.Cancel
                                                     ' Try to get out
                                                     bInterrupt = True
@@ -482,9 +485,8 @@ linkCreated:
             strRefAttr = ""
             iRef = -1
 
-            ' One-based and taken from the current row count: with 4 rows, the new row gets
-            ' StackElId 5.
-            iStackId = tblAntStack.Rows.Count + 1
+            ' One more than the highest StackElId, so it stays unique after rows were deleted
+            iStackId = GetUniqueId(tblAntStack, "StackElId")
 
             rowNode = tblAntStack.NewRow()
             rowNode("StackElId") = iStackId
@@ -3007,17 +3009,17 @@ linkCreated:
                             strLabel = VernToEnglish(ndxThis.Attributes.GetNamedItem("Text").Value)
 
                             If bWithinHighLighted Then
-                                strBack = strBack & "<font color='red' size='2'><b>" & strLabel & "</b><font>" & vbCrLf
+                                strBack = strBack & "<font color='red' size='2'><b>" & strLabel & "</b></font>" & vbCrLf
                             Else
-                                strBack = strBack & "<font color='black' size='2'>" & strLabel & "<font>" & vbCrLf
+                                strBack = strBack & "<font color='black' size='2'>" & strLabel & "</font>" & vbCrLf
                             End If
                         Case "eTree"
                             ' Brackets and the label are drawn only around the selected node
                             ' itself, never around CODE. The closing test after the children must
                             ' stay the same so the brackets balance.
                             If bHighLight AndAlso ndxThis.Attributes.GetNamedItem("Label").Value <> "CODE" Then
-                                strBack = strBack & "<font color='black' size='2'>" & "[" & "<font>" & vbCrLf
-                                strBack = strBack & "<font color='green' size='1'>" & ndxThis.Attributes.GetNamedItem("Label").Value & "<font>" & " " & vbCrLf
+                                strBack = strBack & "<font color='black' size='2'>" & "[" & "</font>" & vbCrLf
+                                strBack = strBack & "<font color='green' size='1'>" & ndxThis.Attributes.GetNamedItem("Label").Value & "</font>" & " " & vbCrLf
                             End If
                         Case "forest"
                             strBack = strBack & "<font color='black' size='2'>[" & ndxThis.Attributes.GetNamedItem("Location").Value & "] "
@@ -3064,9 +3066,9 @@ linkCreated:
                     Select Case ndxThis.Name
                         Case "eTree"
                             If Not bHighLight OrElse ndxThis.Attributes.GetNamedItem("Label").Value = "CODE" Then Exit Select
-                            strBack = strBack & "<font color='black' size='2'>" & "]" & "<font>" & vbCrLf
+                            strBack = strBack & "<font color='black' size='2'>" & "]" & "</font>" & vbCrLf
                         Case "forest"
-                            strBack = strBack & vbCrLf
+                            strBack = strBack & "</font>" & vbCrLf
                     End Select
             End Select
 
@@ -3373,64 +3375,582 @@ linkCreated:
   Public strVerbHv As String = ""
   Public strVerbDo As String = ""
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AutoPopulate
+    ' Goal:   Resolve the coreference of the open text. Forest by forest, the discourse-new
+    '           NPs are marked (TraverseNodes "NewAndLocal"), every NP of strNPsourceTypes
+    '           goes on the source stack and is resolved locally where it can be
+    '           (ChunkWalk, ResolveLocally), and at the end of every clause the source stack
+    '           is linked to the antecedent stack (DoChunk); the main clauses then become
+    '           antecedents too (AddIPtoStack). With [bFullyAuto] nothing is asked; otherwise
+    '           the user decides on doubtful antecedents and on uncertain person/gender/number.
+    '           False when there is no text, a run is busy, or the run stopped.
+    ' ------------------------------------------------------------------------------------
+    Public Function AutoPopulate(ByVal bFullyAuto As Boolean) As Boolean
+        Dim ndlForest As XmlNodeList
+        Dim strBack As String = ""
+        Dim intPct As Integer
+
+        If pdxCurrentFile Is Nothing Then
+            Status("First open a text", -1)
+            Return False
+        End If
+        If bAutoBusy Then Return False
+        Try
+            bAutoBusy = True
+            bIsFullyAuto = bFullyAuto
+            bInterrupt = False
+            AutoInit()
+            ndlForest = pdxCurrentFile.SelectNodes("//forest")
+            For intI As Integer = 0 To ndlForest.Count - 1
+                intPct = ((intI + 1) * 100) \ ndlForest.Count
+                Status("Resolving coreference " & intPct & "%", intPct)
+                If Not TraverseNodes(ndlForest(intI), "NewAndLocal", strBack) Then bInterrupt = True
+                If Not bInterrupt AndAlso Not ChunkWalk(ndlForest(intI)) Then bInterrupt = True
+                If bInterrupt Then Exit For
+                ' Its clauses may be the antecedents of what follows (AddIPtoStack takes those
+                ' of strIPstackType)
+                For Each ndxIP As XmlNode In ndlForest(intI).SelectNodes(".//eTree")
+                    If DoLike(GetAttrValue(ndxIP, "Label"), strIPtypes) Then AddIPtoStack(ndxIP)
+                Next
+            Next intI
+            ' Links have been written into the text, also when the run was stopped
+            frmMain.SetDirty(True)
+            If bInterrupt Then
+                AutoReport("Coreference resolution stopped")
+                Status("Coreference resolution stopped", -1)
+                Return False
+            End If
+            AutoReport("Coreference resolution ready")
+            Status("Coreference resolution ready", -1)
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/AutoPopulate error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        Finally
+            bAutoBusy = False
+        End Try
+    End Function
+
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AutoInit
+    ' Goal:   Set up what the resolution steps read: empty source and antecedent stacks
+    '           (StackEl), the constraint ranking (settings table Constraint), the head lists
+    '           and the label patterns (Penn-Helsinki labels, with the YCOE case forms)
+    ' ------------------------------------------------------------------------------------
+    Private Sub AutoInit()
+        tblSrcStack = modXML.tdlSettings.Tables("StackEl").Clone
+        tblAntStack = modXML.tdlSettings.Tables("StackEl").Clone
+        tblConstraint = modXML.tdlSettings.Tables("Constraint")
+        colHeadBefore = New StringColl
+        loc_colNPstack = New StringColl
+        loc_dblNPcount = 0
+        ' No node is selected
+        loc_intSelNodeId = -1
+        ' Clauses, and the clauses that may be antecedents themselves
+        strIPtypes = "IP|IP-*"
+        strIPstackType = "IP-MAT*"
+        ' Finite forms of "be", subjects, and the nouns that head a lexical NP
+        strFiniteBe = "BEP*|BED*"
+        strSubjectType = "NP-SBJ*|NP-NOM*"
+        strLexicalNPhead = "N|NS|NPR|NPRS|NR|NRS|N$|NS$|NPR$|NPRS$|NR$|NRS$|N^*|NS^*|NR^*|NRS^*|NPR^*|NPRS^*"
+        ' Near demonstratives ("this", "these"; +t is the transcription of thorn)
+        strNearDem = "[Tt]his|[Tt]hise|[Tt]hys|[Tt]hes|[Tt]hese|+[Tt]is|+[Tt]ys|+[Tt]es|+[Tt]eos|+[Tt]as|+[Tt]ios|+[Tt]isum|+[Tt]isne"
+    End Sub
+
+    ' ------------------------------------------------------------------------------------
+    ' Name:   GetStackIndex
+    ' Goal:   The index of the row of the stack for the node, or -1
+    ' ------------------------------------------------------------------------------------
+    Private Function GetStackIndex(ByRef tblStack As DataTable, ByRef ndxThis As XmlNode) As Integer
+        Dim intId As Integer
+
+        If tblStack Is Nothing OrElse ndxThis Is Nothing OrElse ndxThis.Attributes("Id") Is Nothing Then Return -1
+        intId = CInt(ndxThis.Attributes("Id").Value)
+        For intI As Integer = 0 To tblStack.Rows.Count - 1
+            If tblStack.Rows(intI).RowState <> DataRowState.Deleted AndAlso tblStack.Rows(intI)("Id") = intId Then Return intI
+        Next intI
+        Return -1
+    End Function
+
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AddToStack
+    ' Goal:   Put the NP on the stack (a StackEl table) with what the constraints read: its
+    '           label, words, lexical head, NP features, coreference, clause and location.
+    '           A node that is on the stack already stays as it is.
+    ' ------------------------------------------------------------------------------------
     Public Function AddToStack(ByRef ndxThis As XmlNode, ByRef tblStack As DataTable) As Boolean
-        Throw New NotImplementedException()
+        Dim dtrNew As DataRow
+        Dim ndxIP As XmlNode
+        Dim ndxHead As XmlNode
+        Dim strHead As String = ""
+        Dim strPGN As String
+        Dim strNPtype As String
+        Dim strPerson As String = ""
+        Dim strGender As String = ""
+        Dim strNumber As String = ""
+        Dim intIpNumber As Integer = -1
+
+        Try
+            If ndxThis Is Nothing OrElse tblStack Is Nothing Then Return False
+            If GetStackIndex(tblStack, ndxThis) >= 0 Then Return True
+            ' Only a lexical head (a noun, not a pronoun) counts for CnsEqHead
+            ndxHead = GetHeadNounNode(ndxThis)
+            If ndxHead IsNot Nothing AndAlso DoLike(GetAttrValue(ndxHead, "Label"), strLexicalNPhead) Then
+                If Not GetHeadNoun(ndxThis, strHead) Then strHead = ""
+            End If
+            strNPtype = GetFeature(ndxThis, "NP", "NPtype")
+            If strNPtype = "" Then strNPtype = "unknown"
+            strPGN = GetFeature(ndxThis, "NP", "PGN")
+            SplitAgree(strPGN, strPerson, strGender, strNumber)
+            GetIpNumber(ndxThis, intIpNumber)
+            ndxIP = GetParentNode(ndxThis, strIPtypes, "")
+
+            dtrNew = tblStack.NewRow()
+            dtrNew("StackElId") = GetUniqueId(tblStack, "StackElId")
+            dtrNew("Id") = ndxThis.Attributes("Id").Value
+            dtrNew("Label") = GetAttrValue(ndxThis, "Label")
+            dtrNew("Vern") = NodeText(ndxThis, False)
+            dtrNew("Head") = strHead
+            dtrNew("Equal") = ""
+            dtrNew("NPtype") = strNPtype
+            dtrNew("PGN") = strPGN
+            dtrNew("GrRole") = GetFeature(ndxThis, "NP", "GrRole")
+            dtrNew("Coref") = CorefAttr(ndxThis, "RefType")
+            dtrNew("ChainNum") = 0
+            dtrNew("IPdist") = 0
+            dtrNew("PrefNum") = 0
+            dtrNew("Ref") = CorefDstId(ndxThis)
+            dtrNew("IPlabel") = GetAttrValue(ndxIP, "Label")
+            dtrNew("Eval") = 0
+            dtrNew("ChainIds") = CorefAttr(ndxThis, "ChainId")
+            dtrNew("Level") = 1
+            dtrNew("Loc") = GetLocation(ndxThis)
+            dtrNew("IsLocal") = "False"
+            dtrNew("IsSpeech") = IIf(IsSpeechIp(ndxThis), "True", "False")
+            dtrNew("IPpos") = GetIpPosition(ndxThis)
+            dtrNew("HasCoref") = IIf(HasCoref(ndxThis), "1", "0")
+            dtrNew("IPances") = GetAttrValue(ndxIP, "Label")
+            dtrNew("Person") = strPerson
+            dtrNew("Gender") = strGender
+            dtrNew("Number") = strNumber
+            dtrNew("First") = GetFirstWord(ndxThis)
+            dtrNew("IPnum") = intIpNumber
+            tblStack.Rows.Add(dtrNew)
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/AddToStack error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   RemoveFromStack
+    ' Goal:   Take the node off the stack
+    ' ------------------------------------------------------------------------------------
     Public Sub RemoveFromStack(ByRef tblStack As DataTable, ByRef ndxThis As XmlNode)
-        Throw New NotImplementedException()
+        Dim intI As Integer
+
+        Try
+            intI = GetStackIndex(tblStack, ndxThis)
+            If intI >= 0 Then tblStack.Rows(intI).Delete()
+        Catch ex As Exception
+            HandleErr("modAuto/RemoveFromStack error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+        End Try
     End Sub
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   GetAntStack, GetSrcStack
+    ' Goal:   The index of the node's row on the antecedent (source) stack, or -1
+    ' ------------------------------------------------------------------------------------
     Public Function GetAntStack(ByRef ndxThis As XmlNode) As Integer
-        Throw New NotImplementedException()
+        Return GetStackIndex(tblAntStack, ndxThis)
     End Function
-
     Public Function GetSrcStack(ByRef ndxThis As XmlNode) As Integer
-        Throw New NotImplementedException()
+        Return GetStackIndex(tblSrcStack, ndxThis)
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CopyToAntStack
+    ' Goal:   A resolved source may be the antecedent of what follows: copy its row to the
+    '           antecedent stack, or update the row the node has there already
+    ' ------------------------------------------------------------------------------------
     Public Sub CopyToAntStack(ByRef dtrSrc As DataRow)
-        Throw New NotImplementedException()
+        Dim dtrAnt As DataRow
+        Dim intI As Integer
+
+        Try
+            If dtrSrc Is Nothing OrElse dtrSrc.RowState = DataRowState.Detached OrElse dtrSrc.RowState = DataRowState.Deleted Then Exit Sub
+            intI = GetStackIndex(tblAntStack, IdToNode(dtrSrc("Id")))
+            If intI < 0 Then
+                dtrAnt = tblAntStack.NewRow()
+                dtrAnt.ItemArray = dtrSrc.ItemArray
+                dtrAnt("StackElId") = GetUniqueId(tblAntStack, "StackElId")
+                tblAntStack.Rows.Add(dtrAnt)
+            Else
+                dtrAnt = tblAntStack.Rows(intI)
+                For Each dcThis As DataColumn In tblAntStack.Columns
+                    If dcThis.ColumnName <> "StackElId" Then dtrAnt(dcThis.ColumnName) = dtrSrc(dcThis.ColumnName)
+                Next
+            End If
+        Catch ex As Exception
+            HandleErr("modAuto/CopyToAntStack error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+        End Try
     End Sub
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   BestAnt
+    ' Goal:   The best antecedent on the stack [tblAnt] for the source, in [dtrAnt] (its
+    '           index in [intDstStack]), ranked by the constraints of tblConstraint (by name
+    '           through ConstraintValue; 0 is no violation, higher is worse). A candidate that
+    '           violates a constraint of Level 1 is out; the others are compared level by
+    '           level (Level 2 first, the values of one level added up), and among equals the
+    '           latest wins. Gives "NoAntecedent" when no candidate is left, "Ambiguous" when
+    '           the best ties with another, "BadBestMatch" when the best violates the highest
+    '           ranked level after 1, "Suspicious" when it lies further back than MaxIPdist,
+    '           otherwise "NoSuspicion" ("Error" on a failure). [strReport] says how each
+    '           candidate fared.
+    ' ------------------------------------------------------------------------------------
     Public Function BestAnt(ByRef dtrSrc As DataRow, ByRef tblAnt As DataTable, ByRef dtrAnt As DataRow, ByRef strReport As String, ByRef intDstStack As Integer) As String
-        Throw New NotImplementedException()
+        Dim arCns() As DataRow
+        Dim lstLevel As New List(Of Integer)
+        Dim lstCand As New List(Of DataRow)
+        Dim lstIndex As New List(Of Integer)
+        Dim lstScore As New List(Of Integer())
+        Dim colReport As New StringColl
+        Dim dtrThis As DataRow
+        Dim arScore() As Integer
+        Dim strValue As String = ""
+        Dim strLine As String
+        Dim intLevel As Integer
+        Dim intBest As Integer
+        Dim intTie As Integer
+        Dim intCmp As Integer
+        Dim bIsLocal As Boolean
+        Dim bOut As Boolean
+
+        Try
+            dtrAnt = Nothing
+            intDstStack = -1
+            strReport = ""
+            If dtrSrc Is Nothing OrElse tblAnt Is Nothing OrElse tblConstraint Is Nothing Then Return "Error"
+            arCns = tblConstraint.Select("", "Level ASC, Name ASC")
+            For Each dtrCns As DataRow In arCns
+                intLevel = dtrCns("Level")
+                If intLevel > 1 AndAlso Not lstLevel.Contains(intLevel) Then lstLevel.Add(intLevel)
+            Next
+            For intI As Integer = 0 To tblAnt.Rows.Count - 1
+                dtrThis = tblAnt.Rows(intI)
+                If dtrThis.RowState = DataRowState.Deleted Then Continue For
+                If dtrThis("Id") = dtrSrc("Id") OrElse Not IsPossibleAntecedent(dtrThis, bIsLocal) Then Continue For
+                ReDim arScore(lstLevel.Count - 1)
+                bOut = False
+                strLine = ""
+                For Each dtrCns As DataRow In arCns
+                    If Not ConstraintValue(dtrCns("Name"), dtrSrc, dtrThis, strValue) Then
+                        strReport = "Constraint " & dtrCns("Name") & " fails on " & NodeInfo(IdToNode(dtrThis("Id")))
+                        Return "Error"
+                    End If
+                    strLine &= " " & dtrCns("Name") & "=" & strValue
+                    intLevel = dtrCns("Level")
+                    If intLevel <= 1 Then
+                        If CInt(strValue) > 0 Then bOut = True : Exit For
+                    Else
+                        arScore(lstLevel.IndexOf(intLevel)) += CInt(strValue)
+                    End If
+                Next
+                colReport.Add(NodeInfo(IdToNode(dtrThis("Id"))) & " -" & strLine & IIf(bOut, " (out)", ""))
+                If Not bOut Then
+                    lstCand.Add(dtrThis)
+                    lstIndex.Add(intI)
+                    lstScore.Add(arScore)
+                End If
+            Next intI
+            If lstCand.Count = 0 Then
+                colReport.Add("No antecedent for " & NodeInfo(IdToNode(dtrSrc("Id"))))
+                strReport = colReport.Text
+                Return "NoAntecedent"
+            End If
+            intBest = 0
+            intTie = 1
+            For intI As Integer = 1 To lstCand.Count - 1
+                intCmp = CompareScore(lstScore(intI), lstScore(intBest))
+                If intCmp < 0 Then
+                    intBest = intI
+                    intTie = 1
+                ElseIf intCmp = 0 Then
+                    intTie += 1
+                    If lstCand(intI)("Id") > lstCand(intBest)("Id") Then intBest = intI
+                End If
+            Next intI
+            dtrAnt = lstCand(intBest)
+            intDstStack = lstIndex(intBest)
+            colReport.Add("Best antecedent for " & NodeInfo(IdToNode(dtrSrc("Id"))) & ": " & NodeInfo(IdToNode(dtrAnt("Id"))))
+            strReport = colReport.Text
+            If intTie > 1 Then Return "Ambiguous"
+            If lstLevel.Count > 0 AndAlso lstScore(intBest)(0) > 0 Then Return "BadBestMatch"
+            If intMaxIPdist >= 0 AndAlso CnsIPdist(dtrSrc, dtrAnt) > intMaxIPdist Then Return "Suspicious"
+            Return "NoSuspicion"
+        Catch ex As Exception
+            HandleErr("modAuto/BestAnt error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return "Error"
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   CompareScore
+    ' Goal:   Compare two candidates level by level: -1 when [arA] is better (lower), 1 when
+    '           [arB] is, 0 when they are equal
+    ' ------------------------------------------------------------------------------------
+    Private Function CompareScore(ByRef arA() As Integer, ByRef arB() As Integer) As Integer
+        For intI As Integer = 0 To arA.Length - 1
+            If arA(intI) < arB(intI) Then Return -1
+            If arA(intI) > arB(intI) Then Return 1
+        Next intI
+        Return 0
+    End Function
+
+    ' ------------------------------------------------------------------------------------
+    ' Name:   ConstraintValue
+    ' Goal:   The value of constraint [strName] (the Cns... function of that name) for the
+    '           source and antecedent rows, as text in [strValue]; False for an unknown name
+    '           or when the constraint fails (-1)
+    ' ------------------------------------------------------------------------------------
     Public Function ConstraintValue(ByVal strName As String, ByRef dtrSrc As DataRow, ByRef dtrAnt As DataRow, ByRef strValue As String) As Boolean
-        Throw New NotImplementedException()
+        Dim intValue As Integer
+
+        Try
+            Select Case strName
+                Case "AgrPerson" : intValue = CnsAgrPerson(dtrSrc, dtrAnt)
+                Case "NoCrossEqSubject" : intValue = CnsNoCrossEqSubject(dtrSrc, dtrAnt)
+                Case "NoCrossAgrPerson" : intValue = CnsNoCrossAgrPerson(dtrSrc, dtrAnt)
+                Case "AgrGenderNumber" : intValue = CnsAgrGenderNumber(dtrSrc, dtrAnt)
+                Case "AgrGenderSrc" : intValue = CnsAgrGenderSrc(dtrSrc, dtrAnt)
+                Case "AgrClause" : intValue = CnsAgrClause(dtrSrc, dtrAnt)
+                Case "NoClause" : intValue = CnsNoClause(dtrSrc, dtrAnt)
+                Case "Agree" : intValue = CnsAgree(dtrSrc, dtrAnt)
+                Case "Disjoint" : intValue = CnsDisjoint(dtrSrc, dtrAnt)
+                Case "NPtypeRel" : intValue = CnsNPtypeRel(dtrSrc, dtrAnt)
+                Case "GrRoleRel" : intValue = CnsGrRoleRel(dtrSrc, dtrAnt)
+                Case "GrRoleSrc" : intValue = CnsGrRoleSrc(dtrSrc, dtrAnt)
+                Case "GrRoleDst" : intValue = CnsGrRoleDst(dtrSrc, dtrAnt)
+                Case "NPtypeSrc" : intValue = CnsNPtypeSrc(dtrSrc, dtrAnt)
+                Case "NPtypeDst" : intValue = CnsNPtypeDst(dtrSrc, dtrAnt)
+                Case "NearDem" : intValue = CnsNearDem(dtrSrc, dtrAnt)
+                Case "EqHead" : intValue = CnsEqHead(dtrSrc, dtrAnt)
+                Case "IPdist" : intValue = CnsIPdist(dtrSrc, dtrAnt)
+                Case "NoCataphore" : intValue = CnsNoCataphore(dtrSrc, dtrAnt)
+                Case "Ambiguity" : intValue = CnsAmbiguity(dtrSrc, dtrAnt)
+                Case Else
+                    HandleErr("modAuto/ConstraintValue: unknown constraint [" & strName & "]")
+                    Return False
+            End Select
+            strValue = CStr(intValue)
+            Return (intValue >= 0)
+        Catch ex As Exception
+            HandleErr("modAuto/ConstraintValue error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   NeedsResolving
+    ' Goal:   Whether the source still needs an antecedent: it has no referential status
+    '           yet, and its phrase type (settings PhrType, see LabelType) says it must or may
+    '           refer back (Must, MayAny); one that may only be an antecedent (MayDst) or has
+    '           no phrase type does not
+    ' ------------------------------------------------------------------------------------
     Public Function NeedsResolving(ByRef dtrSrc As DataRow) As Boolean
-        Throw New NotImplementedException()
+        Try
+            If dtrSrc Is Nothing Then Return False
+            If (dtrSrc("Coref") & "") <> "" Then Return False
+            Select Case LabelType(IdToNode(dtrSrc("Id")))
+                Case "Must", "MayAny"
+                    Return True
+                Case Else
+                    Return False
+            End Select
+        Catch ex As Exception
+            HandleErr("modAuto/NeedsResolving error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   IsCataphoricNp
+    ' Goal:   Whether the NP points forward: its content is extraposed (a CP child that is an
+    '           *ICH*-n trace, as in "it is clear that..."), or it is itself such a trace
+    ' ------------------------------------------------------------------------------------
     Public Function IsCataphoricNp(ByRef dtrSrc As DataRow, ByRef ndxThis As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Dim intId As Integer
+
+        If ndxThis Is Nothing Then Return False
+        Return HasNonWhTrace(ndxThis, intId) OrElse HasNPcataphore(ndxThis, intId)
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   UniqueChildOfCorefXP
+    ' Goal:   Whether the node is the only constituent of a phrase that is linked already;
+    '           [ndxTarget] is then that phrase's antecedent, where the node links to as well
+    ' ------------------------------------------------------------------------------------
     Public Function UniqueChildOfCorefXP(ByRef ndxThis As XmlNode, ByRef ndxTarget As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Try
+            ndxTarget = Nothing
+            If ndxThis Is Nothing OrElse ndxThis.ParentNode Is Nothing OrElse ndxThis.ParentNode.Name <> "eTree" Then Return False
+            If ndxThis.ParentNode.SelectNodes("./eTree[not(@Label='CODE')]").Count <> 1 Then Return False
+            ndxTarget = CorefDst(ndxThis.ParentNode)
+            Return (ndxTarget IsNot Nothing)
+        Catch ex As Exception
+            HandleErr("modAuto/UniqueChildOfCorefXP error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   IsInAntChain
+    ' Goal:   Whether the node is in the chain of a row of the antecedent stack (the row's
+    '           node, or one its links lead back to); [intBestAnt] is the index of the latest
+    '           such row
+    ' ------------------------------------------------------------------------------------
     Public Function IsInAntChain(ByRef ndxThis As XmlNode, ByRef intBestAnt As Integer) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxChain As XmlNode
+        Dim ndxNext As XmlNode
+        Dim intId As Integer
+
+        Try
+            intBestAnt = -1
+            If ndxThis Is Nothing Then Return False
+            intId = CInt(ndxThis.Attributes("Id").Value)
+            For intI As Integer = tblAntStack.Rows.Count - 1 To 0 Step -1
+                If tblAntStack.Rows(intI).RowState = DataRowState.Deleted Then Continue For
+                ndxChain = IdToNode(tblAntStack.Rows(intI)("Id"))
+                ' Links lead back in the text, so the walk ends
+                Do While ndxChain IsNot Nothing
+                    If CInt(ndxChain.Attributes("Id").Value) = intId Then
+                        intBestAnt = intI
+                        Return True
+                    End If
+                    ndxNext = CorefDst(ndxChain)
+                    If ndxNext IsNot Nothing AndAlso CInt(ndxNext.Attributes("Id").Value) >= CInt(ndxChain.Attributes("Id").Value) Then Exit Do
+                    ndxChain = ndxNext
+                Loop
+            Next intI
+            Return False
+        Catch ex As Exception
+            HandleErr("modAuto/IsInAntChain error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   MakeIdentityLink
+    ' Goal:   Link the source to the antecedent: Identity, Inferred when [bFreeMatch] (a
+    '           free match), CrossSpeech when one of them is in direct speech and the other
+    '           not. When [dtrLinked] (the proposed antecedent) is another node, [strWho] gets
+    '           "-Differ". The source then stands for the chain: it takes over the heads of
+    '           the antecedent, whose row leaves the antecedent stack (not for Inferred links
+    '           and parenthetical sources).
+    ' ------------------------------------------------------------------------------------
     Public Function MakeIdentityLink(ByRef dtrSrc As DataRow, ByRef dtrAnt As DataRow, ByVal strWho As String, ByRef dtrLinked As DataRow, ByVal bFreeMatch As Boolean, ByVal strNote As String) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxSrc As XmlNode
+        Dim ndxAnt As XmlNode
+        Dim strRefType As String
+        Dim strEqual As String
+
+        Try
+            If dtrSrc Is Nothing OrElse dtrAnt Is Nothing Then Return False
+            ndxSrc = IdToNode(dtrSrc("Id"))
+            ndxAnt = IdToNode(dtrAnt("Id"))
+            If ndxSrc Is Nothing OrElse ndxAnt Is Nothing Then Return False
+            If dtrLinked IsNot Nothing AndAlso dtrLinked("Id") <> dtrAnt("Id") Then strWho &= "-Differ"
+            If bFreeMatch Then
+                strRefType = strRefInferred
+            ElseIf IsSpeechIp(ndxSrc) <> IsSpeechIp(ndxAnt) Then
+                strRefType = strRefCross
+            Else
+                strRefType = strRefIdentity
+            End If
+            If Not AddCorefLink(ndxSrc, ndxAnt, strWho, strRefType, strNote, Nothing, "", "", False) Then Return False
+            dtrSrc("Coref") = strRefType
+            dtrSrc("Ref") = dtrAnt("Id")
+            dtrSrc("HasCoref") = "1"
+            If strRefType <> strRefInferred AndAlso Not dtrSrc("Label") Like "*PRN*" Then
+                strEqual = dtrAnt("Equal") & ""
+                If (dtrAnt("Head") & "") <> "" Then AddSemiStack(strEqual, dtrAnt("Head"), True, ";")
+                dtrSrc("Equal") = strEqual
+                If dtrAnt.Table Is tblAntStack Then dtrAnt.Delete()
+            End If
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/MakeIdentityLink error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   MakeUnlinkedNP
+    ' Goal:   Give the source row's node a referential status without an antecedent (see
+    '           MakeUnlinkedNPnode)
+    ' ------------------------------------------------------------------------------------
     Public Function MakeUnlinkedNP(ByRef dtrSrc As DataRow, ByVal strWho As String, ByVal strReason As String, ByVal strRefType As String) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxThis As XmlNode
+
+        Try
+            If dtrSrc Is Nothing Then Return False
+            ndxThis = IdToNode(dtrSrc("Id"))
+            If Not MakeUnlinkedNPnode(ndxThis, strWho, strReason, strRefType) Then Return False
+            dtrSrc("Coref") = CorefAttr(ndxThis, "RefType")
+            dtrSrc("Ref") = -1
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/MakeUnlinkedNP error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   MakeUnlinkedNPnode
+    ' Goal:   Give the node referential status [strRefType] (New when it is "") without an
+    '           antecedent, with a history entry and a report line that gives [strReason]
+    ' ------------------------------------------------------------------------------------
     Public Function MakeUnlinkedNPnode(ByRef ndxThis As XmlNode, ByVal strWho As String, ByVal strReason As String, ByVal strRefType As String) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxRef As XmlNode
+
+        Try
+            If ndxThis Is Nothing Then Return False
+            If strRefType = "" Then strRefType = strRefNew
+            If Not AddFeature(ndxThis.OwnerDocument, ndxThis, "coref", "RefType", strRefType) Then Return False
+            ' An unlinked NP points to no antecedent
+            ndxRef = ndxThis.SelectSingleNode("./fs[@type='coref']/f[@name='Ref']")
+            If ndxRef IsNot Nothing Then ndxRef.ParentNode.RemoveChild(ndxRef)
+            If Not AddHistory(ndxThis, "coref", strWho) Then Return False
+            AutoReport("Made " & strRefType & " (" & strWho & ") " & NodeInfo(ndxThis) & ": " & strReason)
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/MakeUnlinkedNPnode error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
-    Public Function AddCorefLink(ByRef ndxSrc As XmlNode, ByRef ndxDst As XmlNode, ByVal strWho As String, ByVal strRefType As String, ByVal strNote As String, ByVal objX As Object, ByVal strX As String, ByVal strHistory As String, ByVal bFlag As Boolean) As Boolean
-        Throw New NotImplementedException()
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AddCorefLink
+    ' Goal:   Link [ndxSrc] to its antecedent [ndxDst] with [strRefType] (see CorefFromTo),
+    '           replacing a link it has unless [bKeep]; an identity link takes the chain
+    '           number of the antecedent. [strWho] (and [strHistory]) go into the history,
+    '           [strNote] into the report.
+    ' ------------------------------------------------------------------------------------
+    Public Function AddCorefLink(ByRef ndxSrc As XmlNode, ByRef ndxDst As XmlNode, ByVal strWho As String, ByVal strRefType As String, ByVal strNote As String, ByVal objX As Object, ByVal strX As String, ByVal strHistory As String, ByVal bKeep As Boolean) As Boolean
+        Try
+            If ndxSrc Is Nothing OrElse ndxDst Is Nothing Then Return False
+            If Not CorefFromTo(ndxSrc, ndxDst, strRefType, Not bKeep) Then Return False
+            If strRefType <> strRefInferred AndAlso Not CopyChainId(ndxDst, ndxSrc, strRefType) Then Return False
+            If Not AddHistory(ndxSrc, "coref", IIf(strHistory = "", strWho, strWho & " (" & strHistory & ")")) Then Return False
+            AutoReport("Made " & strRefType & " link (" & strWho & ") from " & NodeInfo(ndxSrc) & " to " & NodeInfo(ndxDst) & IIf(strNote = "", "", vbCrLf & strNote))
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/AddCorefLink error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
     ' ------------------------------------------------------------------------------------
@@ -3538,44 +4058,265 @@ linkCreated:
         Return AddFeature(ndxDst.OwnerDocument, ndxDst, "coref", "ChainId", strChain)
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AutoReport
+    ' Goal:   A line of the report of the resolution, in the log
+    ' ------------------------------------------------------------------------------------
     Public Sub AutoReport(ByVal strLine As String)
-        Throw New NotImplementedException()
+        Logging(strLine, False)
     End Sub
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   IsLocalType
+    ' Goal:   Whether the NP's status follows from its own clause, and which case it is in
+    '           [strSyncat]: vocative (-VOC), lfd (left dislocated, -LFD), freerel (a CP-FRL
+    '           child), reflexive, posspro (possessive pronoun), appositive (-PRN), ascompl
+    '           (the NP of "as"), barecompl or complement (predicate NP without or with a
+    '           determiner), anchored (NPtype AnchoredNP), defpostmod (definite NP with an
+    '           of-phrase, whose NP goes in [ndxAnt]), d-rel (demonstrative of a relative
+    '           clause), another ("another x")
+    ' ------------------------------------------------------------------------------------
     Public Function IsLocalType(ByRef ndxThis As XmlNode, ByRef ndxAnt As XmlNode, ByRef strSyncat As String) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxOther As XmlNode = Nothing
+        Dim strLabel As String
+        Dim strNPtype As String
+
+        Try
+            strSyncat = ""
+            If ndxThis Is Nothing Then Return False
+            strLabel = GetAttrValue(ndxThis, "Label")
+            strNPtype = GetFeature(ndxThis, "NP", "NPtype")
+            If DoLike(strLabel, "*-VOC*") Then
+                strSyncat = "vocative"
+            ElseIf DoLike(strLabel, "*-LFD*") Then
+                strSyncat = "lfd"
+            ElseIf SomeChild(ndxThis, "CP-FRL*", ndxOther) Then
+                strSyncat = "freerel"
+            ElseIf IsReflexivePronoun(ndxThis) Then
+                strSyncat = "reflexive"
+            ElseIf DoLike(strLabel, "PRO$*") OrElse strNPtype = "PossPro" Then
+                strSyncat = "posspro"
+            ElseIf DoLike(strLabel, "*-PRN*") Then
+                strSyncat = "appositive"
+            ElseIf DoLike(GetAttrValue(ndxThis.ParentNode, "Label"), "PP*") AndAlso SomeChild(ndxThis.ParentNode, "P|P^*", ndxOther) AndAlso
+                   DoLike(GetFirstWord(ndxOther), "[Aa]s|[Aa]ls|[Aa]lse|[Aa]lswa|[Ss]wa|[Ss]wo") Then
+                strSyncat = "ascompl"
+            ElseIf DoLike(strLabel, "*-PRD*") Then
+                strSyncat = IIf(SomeChild(ndxThis, "D|D^*|Q|Q^*|PRO$|NP-POS*|NP-GEN*", ndxOther), "complement", "barecompl")
+            ElseIf strNPtype = "AnchoredNP" Then
+                strSyncat = "anchored"
+            ElseIf isDefPostModNP(ndxThis, ndxOther) Then
+                strSyncat = "defpostmod"
+                ndxAnt = ndxOther
+            ElseIf DoLike(GetAttrValue(ndxThis.ParentNode, "Label"), "CP-REL*") AndAlso SomeChild(ndxThis, "D|D^*", ndxOther) Then
+                strSyncat = "d-rel"
+            ElseIf SomeChild(ndxThis, "D+OTHER*", ndxOther) OrElse
+                   (SomeChild(ndxThis, "OTHER*", ndxOther) AndAlso DoLike(LCase(GetFirstWord(ndxThis)), "an|another")) Then
+                strSyncat = "another"
+            End If
+            Return (strSyncat <> "")
+        Catch ex As Exception
+            HandleErr("modAuto/IsLocalType error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   GetPossProAnt
+    ' Goal:   The local antecedent of a possessive pronoun: the subject of its clause, when
+    '           that comes before it and does not hold it ("John saw his mother")
+    ' ------------------------------------------------------------------------------------
     Public Function GetPossProAnt(ByRef ndxThis As XmlNode, ByRef ndxAnt As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxSubj As XmlNode = Nothing
+
+        Try
+            ndxAnt = Nothing
+            If Not GetIpSubjectNode(ndxThis, ndxSubj) Then Return False
+            If CInt(ndxSubj.Attributes("Id").Value) >= CInt(ndxThis.Attributes("Id").Value) Then Return False
+            If ndxThis.SelectSingleNode("./ancestor::eTree[@Id=" & ndxSubj.Attributes("Id").Value & "]") IsNot Nothing Then Return False
+            ndxAnt = ndxSubj
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/GetPossProAnt error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   GetAppAntecedent
+    ' Goal:   The NP an appositive stands beside: the nearest NP before it (punctuation and
+    '           CODE aside) that is not itself parenthetical
+    ' ------------------------------------------------------------------------------------
     Public Function GetAppAntecedent(ByRef ndxThis As XmlNode, ByRef ndxAnt As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Try
+            ndxAnt = Nothing
+            If ndxThis Is Nothing Then Return False
+            ndxAnt = ndxThis.SelectSingleNode("./preceding-sibling::eTree[not(@Label=',' or @Label='.' or @Label='CODE')][1]")
+            If ndxAnt Is Nothing OrElse Not DoLike(GetAttrValue(ndxAnt, "Label"), "NP|NP-*") OrElse
+               DoLike(GetAttrValue(ndxAnt, "Label"), "*-PRN*") Then
+                ndxAnt = Nothing
+                Return False
+            End If
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/GetAppAntecedent error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   GetIpSubjectNode
+    ' Goal:   The subject (strSubjectType) of the clause (strIPtypes) the node is in
+    ' ------------------------------------------------------------------------------------
     Public Function GetIpSubjectNode(ByRef ndxThis As XmlNode, ByRef ndxSubj As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxIP As XmlNode
+
+        Try
+            ndxSubj = Nothing
+            ndxIP = GetParentNode(ndxThis, strIPtypes, "")
+            If ndxIP Is Nothing Then Return False
+            If Not SomeChild(ndxIP, strSubjectType, ndxSubj) Then Return False
+            If ndxSubj Is ndxThis Then ndxSubj = Nothing : Return False
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/GetIpSubjectNode error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   isDefPostModNP
+    ' Goal:   Whether the NP is definite (NPtype DefNP, with a determiner) and post-modified
+    '           by an of-phrase ("the roof of the house"); [ndxAdd] is the NP in that phrase,
+    '           to which the NP is anchored
+    ' ------------------------------------------------------------------------------------
     Public Function isDefPostModNP(ByRef ndxThis As XmlNode, ByRef ndxAdd As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxD As XmlNode = Nothing
+        Dim ndxP As XmlNode = Nothing
+
+        Try
+            ndxAdd = Nothing
+            If ndxThis Is Nothing OrElse GetFeature(ndxThis, "NP", "NPtype") <> "DefNP" Then Return False
+            If Not SomeChild(ndxThis, "D|D^*", ndxD) Then Return False
+            For Each ndxPP As XmlNode In ndxD.SelectNodes("./following-sibling::eTree")
+                If DoLike(GetAttrValue(ndxPP, "Label"), "PP*") AndAlso SomeChild(ndxPP, "P|P^*", ndxP) AndAlso
+                   DoLike(GetFirstWord(ndxP), "[Oo]f|[Oo]ff|[Oo]fe") AndAlso SomeChild(ndxPP, "NP|NP-*", ndxAdd) Then Return True
+            Next
+            ndxAdd = Nothing
+            Return False
+        Catch ex As Exception
+            HandleErr("modAuto/isDefPostModNP error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   IsReflexivePronoun
+    ' Goal:   Whether the NP is reflexive: a reflexive function (-RFL) or a pronoun+self
+    '           child (PRO+N, "himself")
+    ' ------------------------------------------------------------------------------------
     Public Function IsReflexivePronoun(ByRef ndxThis As XmlNode) As Boolean
-        Throw New NotImplementedException()
+        Dim ndxChild As XmlNode = Nothing
+
+        If ndxThis Is Nothing Then Return False
+        Return DoLike(GetAttrValue(ndxThis, "Label"), "*-RFL*") OrElse SomeChild(ndxThis, "PRO+N*", ndxChild)
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AskUserDecision
+    ' Goal:   Let the user decide on the proposed antecedent [ndxAnt] of [ndxSrc]: accept it
+    '           (Yes), skip (No: [ndxAnt] becomes Nothing) or stop the run (Cancel: False, and
+    '           bInterrupt). Without a proposal the user can skip (OK) or stop (Cancel).
+    ' ------------------------------------------------------------------------------------
     Public Function AskUserDecision(ByRef ndxSrc As XmlNode, ByRef ndxAnt As XmlNode, ByVal strMsg As String, ByRef bFreeMatch As Boolean) As Boolean
-        Throw New NotImplementedException()
+        Dim strQ As String
+
+        Try
+            strQ = strMsg & vbCrLf & vbCrLf & "Source: " & NodeInfo(ndxSrc) & vbCrLf
+            If ndxAnt Is Nothing Then
+                strQ &= "(no antecedent proposed)" & vbCrLf & vbCrLf & "OK: skip it" & vbCrLf & "Cancel: stop the resolution"
+                If MsgBox(strQ, MsgBoxStyle.OkCancel, "Coreference") = MsgBoxResult.Ok Then Return True
+            Else
+                strQ &= "Antecedent: " & NodeInfo(ndxAnt) & vbCrLf & vbCrLf & "Yes: link to this antecedent" & vbCrLf &
+                        "No: skip it" & vbCrLf & "Cancel: stop the resolution"
+                Select Case MsgBox(strQ, MsgBoxStyle.YesNoCancel, "Coreference")
+                    Case MsgBoxResult.Yes
+                        Return True
+                    Case MsgBoxResult.No
+                        ndxAnt = Nothing
+                        Return True
+                End Select
+            End If
+            bInterrupt = True
+            Return False
+        Catch ex As Exception
+            HandleErr("modAuto/AskUserDecision error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   UserAdaptPGN
+    ' Goal:   Choose one person/gender/number out of the alternatives in [strPGN] ("3ms;3fs")
+    '           for the node: with [bAsk] the user chooses (the first is offered; an empty
+    '           answer or Cancel gives False), otherwise the first is taken. The choice goes
+    '           into [strPGN] and the node's NP feature PGN.
+    ' ------------------------------------------------------------------------------------
     Public Function UserAdaptPGN(ByRef ndxThis As XmlNode, ByRef strPGN As String, ByVal bAsk As Boolean) As Boolean
-        Throw New NotImplementedException()
+        Dim strAnswer As String
+
+        Try
+            If ndxThis Is Nothing Then Return False
+            strAnswer = Split(strPGN, ";")(0)
+            If bAsk Then
+                strAnswer = Trim(InputBox("Which person/gender/number does this NP have?" & vbCrLf & NodeInfo(ndxThis) & vbCrLf &
+                                          "Choices: " & strPGN, "Coreference", strAnswer))
+                If strAnswer = "" Then Return False
+            End If
+            strPGN = strAnswer
+            Return AddFeature(ndxThis.OwnerDocument, ndxThis, "NP", "PGN", strPGN)
+        Catch ex As Exception
+            HandleErr("modAuto/UserAdaptPGN error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   GetCommonPGN
+    ' Goal:   One person/gender/number for the alternatives ("3ms;3fs" gives "3mfs"): the
+    '           person and number they share (left out when they differ), and every gender
+    '           they allow
+    ' ------------------------------------------------------------------------------------
     Public Function GetCommonPGN(ByVal strPGN As String) As String
-        Throw New NotImplementedException()
+        Dim strPerson As String = Nothing
+        Dim strGender As String = ""
+        Dim strNumber As String = Nothing
+        Dim strP As String = ""
+        Dim strG As String = ""
+        Dim strN As String = ""
+
+        Try
+            For Each strAlt As String In Split(strPGN, ";")
+                If Not SplitAgree(strAlt, strP, strG, strN) Then Continue For
+                If strPerson Is Nothing Then
+                    strPerson = strP
+                    strNumber = strN
+                Else
+                    If strPerson <> strP Then strPerson = ""
+                    If strNumber <> strN Then strNumber = ""
+                End If
+                If Not DoLike(strG, "unknown|empty") Then
+                    For Each chG As Char In strG
+                        If InStr(strGender, chG) = 0 Then strGender &= chG
+                    Next
+                End If
+            Next
+            strPGN = IIf(strPerson Like "[123]", strPerson, "") & strGender & IIf(strNumber Like "[sp]", strNumber, "")
+            Return IIf(strPGN = "", "unknown", strPGN)
+        Catch ex As Exception
+            HandleErr("modAuto/GetCommonPGN error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return "unknown"
+        End Try
     End Function
 
     Public Function AddTrainingState(ByRef ndxThis As XmlNode, ByVal bSmall As Boolean) As Boolean

@@ -6287,52 +6287,258 @@ Partial Module modMain
     Throw New NotImplementedException()
   End Function
 
+  ' ----------- Labels of the head word of an NP (DoLike), for GetNPhead ---------------------
+  Private Const HEAD_NOUN As String = "N|NS|NPR|NPRS|NR|NRS|N$|NS$|NPR$|NPRS$|NR$|NRS$|N^*|NS^*|NR^*|NRS^*|NPR^*|NPRS^*"
+  Private Const HEAD_OTHER As String = "PRO|PRO$|PRO+N|PRO^*|PRO$^*|MAN|MAN^*|ONE|ONE^*|ONES|OTHER|OTHER^*|OTHERS|" &
+    "Q|Q^*|QS|QR|NUM|NUM^*|ADJ|ADJ^*|ADJS|ADJR|D|D^*|WPRO|WPRO^*|WD|WD^*|EX"
+
+  ' ----------- Clause numbers of the eTrees of a text, for GetIpNumber ---------------------
+  Private loc_pdxIpNum As XmlDocument = Nothing
+  Private loc_strIpNumTypes As String = ""
+  Private loc_dicIpNum As Dictionary(Of XmlNode, Integer) = Nothing
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetParentNode
+  ' Goal:   The nearest eTree above the node whose label matches [strPattern] (DoLike), or
+  '           Nothing when the forest, or a label matching [strStop] (when not ""), comes first
+  ' ------------------------------------------------------------------------------------
   Public Function GetParentNode(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByVal strStop As String) As XmlNode
-    Throw New NotImplementedException()
+    Dim ndxParent As XmlNode
+    Dim strLabel As String
+
+    Try
+      If (ndxThis Is Nothing) Then Return Nothing
+      ndxParent = ndxThis.ParentNode
+      Do While (ndxParent IsNot Nothing) AndAlso (ndxParent.Name = "eTree")
+        strLabel = GetAttrValue(ndxParent, "Label")
+        If (DoLike(strLabel, strPattern)) Then Return ndxParent
+        If (strStop <> "") AndAlso (DoLike(strLabel, strStop)) Then Return Nothing
+        ndxParent = ndxParent.ParentNode
+      Loop
+      Return Nothing
+    Catch ex As Exception
+      HandleErr("modMain/GetParentNode error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return Nothing
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetHeadNoun
+  ' Goal:   The word that heads the NP (see GetNPhead) in [strHead]; False when the NP has
+  '           no head or its head has no vernacular word (an empty element)
+  ' ------------------------------------------------------------------------------------
   Public Function GetHeadNoun(ByRef ndxThis As XmlNode, ByRef strHead As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxLeaf As XmlNode
+
+    Try
+      ndxLeaf = GetHeadNounNode(ndxThis)
+      If (ndxLeaf Is Nothing) Then Return False
+      ndxLeaf = ndxLeaf.SelectSingleNode("./descendant-or-self::eLeaf[@Type='Vern'][1]")
+      If (ndxLeaf Is Nothing) Then Return False
+      strHead = GetAttrValue(ndxLeaf, "Text")
+      Return (strHead <> "")
+    Catch ex As Exception
+      HandleErr("modMain/GetHeadNoun error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetHeadNounNode
+  ' Goal:   The node that heads the NP, looking into its first NP child where needed (see
+  '           GetNPhead), or Nothing
+  ' ------------------------------------------------------------------------------------
   Public Function GetHeadNounNode(ByRef ndxThis As XmlNode) As XmlNode
-    Throw New NotImplementedException()
+    Dim ndxHead As XmlNode = Nothing
+
+    If (GetNPhead(ndxThis, ndxHead, True)) Then Return ndxHead
+    Return Nothing
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetNPhead
+  ' Goal:   The head of the NP in [ndxHead]: its last noun child, else its first pronoun or
+  '           other nominal word child, else (with [bDeep]) the head of its first NP child.
+  '           A node without eTree children (a word, or an NP of an empty element) is its own
+  '           head. False when there is no head.
+  ' ------------------------------------------------------------------------------------
   Public Function GetNPhead(ByRef ndxThis As XmlNode, ByRef ndxHead As XmlNode, ByVal bDeep As Boolean) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxOther As XmlNode = Nothing
+    Dim ndxNP As XmlNode = Nothing
+    Dim strLabel As String
+
+    Try
+      ndxHead = Nothing
+      If (ndxThis Is Nothing) Then Return False
+      If (ndxThis.SelectSingleNode("./eTree") Is Nothing) Then ndxHead = ndxThis : Return True
+      For Each ndxChild As XmlNode In ndxThis.SelectNodes("./eTree")
+        strLabel = GetAttrValue(ndxChild, "Label")
+        If (DoLike(strLabel, HEAD_NOUN)) Then
+          ' The last noun heads the NP ("the king's son", "the White House")
+          ndxHead = ndxChild
+        ElseIf (ndxOther Is Nothing) AndAlso (DoLike(strLabel, HEAD_OTHER)) Then
+          ndxOther = ndxChild
+        ElseIf (ndxNP Is Nothing) AndAlso (DoLike(strLabel, "NP|NP-*")) Then
+          ndxNP = ndxChild
+        End If
+      Next
+      If (ndxHead Is Nothing) Then ndxHead = ndxOther
+      If (ndxHead Is Nothing) AndAlso (bDeep) AndAlso (ndxNP IsNot Nothing) Then Return GetNPhead(ndxNP, ndxHead, True)
+      Return (ndxHead IsNot Nothing)
+    Catch ex As Exception
+      HandleErr("modMain/GetNPhead error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   SomeChild
+  ' Goal:   The first eTree child of the node whose label matches [strPattern] (DoLike), in
+  '           [ndxChild] (Nothing when there is none)
+  ' ------------------------------------------------------------------------------------
   Public Function SomeChild(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByRef ndxChild As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    Try
+      ndxChild = Nothing
+      If (ndxThis Is Nothing) Then Return False
+      For Each ndxItem As XmlNode In ndxThis.SelectNodes("./eTree")
+        If (DoLike(GetAttrValue(ndxItem, "Label"), strPattern)) Then ndxChild = ndxItem : Return True
+      Next
+      Return False
+    Catch ex As Exception
+      HandleErr("modMain/SomeChild error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   HasSister
+  ' Goal:   Whether an eTree beside the node (before or after it) has a label matching
+  '           [strPattern]
+  ' ------------------------------------------------------------------------------------
   Public Function HasSister(ByRef ndxThis As XmlNode, ByVal strPattern As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxSister As XmlNode = Nothing
+
+    Return GetSister(ndxThis, strPattern, ndxSister)
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetSister
+  ' Goal:   The first eTree beside the node (in text order) whose label matches [strPattern],
+  '           in [ndxSister]
+  ' ------------------------------------------------------------------------------------
   Public Function GetSister(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByRef ndxSister As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    Try
+      ndxSister = Nothing
+      If (ndxThis Is Nothing) OrElse (ndxThis.ParentNode Is Nothing) Then Return False
+      For Each ndxItem As XmlNode In ndxThis.ParentNode.SelectNodes("./eTree")
+        If (ndxItem IsNot ndxThis) AndAlso (DoLike(GetAttrValue(ndxItem, "Label"), strPattern)) Then
+          ndxSister = ndxItem
+          Return True
+        End If
+      Next
+      Return False
+    Catch ex As Exception
+      HandleErr("modMain/GetSister error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetClauseMood
+  ' Goal:   How the clause is marked: the function in its label (IP-MAT gives MAT, IP-IMP
+  '           IMP, IP-INF INF), and for a subordinate clause the function of the CP above it
+  '           (REL, ADV, THT, QUE, FRL...); "" when the label has none
+  ' ------------------------------------------------------------------------------------
   Public Function GetClauseMood(ByRef ndxIP As XmlNode) As String
-    Throw New NotImplementedException()
+    Dim strMood As String
+
+    Try
+      If (ndxIP Is Nothing) Then Return ""
+      strMood = LabelCategory(ndxIP, "function")
+      If (strMood = "SUB") AndAlso (ndxIP.ParentNode IsNot Nothing) AndAlso
+         (GetAttrValue(ndxIP.ParentNode, "Label") Like "CP-*") Then
+        strMood = LabelCategory(ndxIP.ParentNode, "function")
+      End If
+      Return If(strMood = "-", "", strMood)
+    Catch ex As Exception
+      HandleErr("modMain/GetClauseMood error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetIpNumber
+  ' Goal:   The number of the clause the node is in, counted through the text: [intNum] is
+  '           how many clauses (eTrees of modAuto.strIPtypes) begin at or before the node.
+  '           The numbers of all eTrees are counted at once, and again for another text,
+  '           another clause pattern or a node that was not there yet.
+  ' ------------------------------------------------------------------------------------
   Public Function GetIpNumber(ByRef ndxThis As XmlNode, ByRef intNum As Integer) As Boolean
-    Throw New NotImplementedException()
+    Dim intCount As Integer = 0
+
+    Try
+      intNum = -1
+      If (ndxThis Is Nothing) OrElse (ndxThis.OwnerDocument Is Nothing) Then Return False
+      If (loc_dicIpNum Is Nothing) OrElse (loc_pdxIpNum IsNot ndxThis.OwnerDocument) OrElse
+         (loc_strIpNumTypes <> modAuto.strIPtypes) OrElse (Not loc_dicIpNum.ContainsKey(ndxThis)) Then
+        loc_dicIpNum = New Dictionary(Of XmlNode, Integer)
+        For Each ndxNode As XmlNode In ndxThis.OwnerDocument.SelectNodes("//eTree")
+          If (DoLike(GetAttrValue(ndxNode, "Label"), modAuto.strIPtypes)) Then intCount += 1
+          loc_dicIpNum(ndxNode) = intCount
+        Next
+        loc_pdxIpNum = ndxThis.OwnerDocument
+        loc_strIpNumTypes = modAuto.strIPtypes
+      End If
+      If (Not loc_dicIpNum.ContainsKey(ndxThis)) Then Return False
+      intNum = loc_dicIpNum(ndxThis)
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/GetIpNumber error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetIpPosition
+  ' Goal:   Where the node stands in its clause (modAuto.strIPtypes): the place (1, 2, ...)
+  '           among the clause's eTree children of the child that holds the node; "0" when
+  '           the node is in no clause
+  ' ------------------------------------------------------------------------------------
   Public Function GetIpPosition(ByRef ndxThis As XmlNode) As String
-    Throw New NotImplementedException()
+    Dim ndxIP As XmlNode
+    Dim ndxChild As XmlNode
+
+    Try
+      ndxIP = GetParentNode(ndxThis, modAuto.strIPtypes, "")
+      If (ndxIP Is Nothing) Then Return "0"
+      ndxChild = ndxThis
+      Do While (ndxChild.ParentNode IsNot ndxIP)
+        ndxChild = ndxChild.ParentNode
+      Loop
+      Return CStr(ndxChild.SelectNodes("./preceding-sibling::eTree").Count + 1)
+    Catch ex As Exception
+      HandleErr("modMain/GetIpPosition error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return "0"
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetFirstWord
+  ' Goal:   The first vernacular word below the node, or ""
+  ' ------------------------------------------------------------------------------------
   Public Function GetFirstWord(ByRef ndxThis As XmlNode) As String
-    Throw New NotImplementedException()
+    If (ndxThis Is Nothing) Then Return ""
+    Return GetAttrValue(ndxThis.SelectSingleNode("./descendant-or-self::eLeaf[@Type='Vern'][1]"), "Text")
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   IsSpeechIp
+  ' Goal:   Whether the node is, or is inside, a clause of direct speech (a label with -SPE,
+  '           such as IP-MAT-SPE)
+  ' ------------------------------------------------------------------------------------
   Public Function IsSpeechIp(ByRef ndxThis As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    If (ndxThis Is Nothing) Then Return False
+    Return (ndxThis.SelectSingleNode("./ancestor-or-self::eTree[contains(@Label, '-SPE')]") IsNot Nothing)
   End Function
 
   ' ------------------------------------------------------------------------------------
@@ -6344,8 +6550,27 @@ Partial Module modMain
     Return GetAttrValue(ndxThis.SelectSingleNode("./ancestor-or-self::forest[1]"), "Location")
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   LabelCategory
+  ' Goal:   A part of the node's label: with [strKind] "phrase" its main part (NP of
+  '           NP-SBJ-1), with "function" its function (SBJ of NP-SBJ-1, "-" when it has none)
+  ' ------------------------------------------------------------------------------------
   Public Function LabelCategory(ByRef ndxThis As XmlNode, ByVal strKind As String) As String
-    Throw New NotImplementedException()
+    Dim arPart() As String
+    Dim strPart As String
+
+    Try
+      arPart = Split(GetAttrValue(ndxThis, "Label"), "-")
+      If (strKind = "phrase") Then Return Labelmain(arPart(0))
+      For intI As Integer = 1 To arPart.Length - 1
+        strPart = Split(arPart(intI), "=")(0)
+        If (strPart <> "") AndAlso (Not IsNumeric(strPart)) Then Return strPart
+      Next intI
+      Return "-"
+    Catch ex As Exception
+      HandleErr("modMain/LabelCategory error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return "-"
+    End Try
   End Function
 
   Public Function GetResultsDbaseFeatures(ByRef strPreds As String, ByRef arPreds() As String, ByVal strAttr As String, ByRef ndxRes As XmlNode) As Boolean

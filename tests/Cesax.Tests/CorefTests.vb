@@ -1,0 +1,88 @@
+Imports Cesax
+
+' The coreference jobs: resolve the open text automatically or with questions, through the
+' constraint ranking, the agreement rules and the chain dictionary
+Public Class CorefTests
+  ' Start as the program does and open one of the test texts
+  Private Sub OpenText(ByVal strName As String)
+    TestEnv.NewDocDir()
+    Assert.True(modUtil.InitSettings())
+    Assert.True(modXML.ReadXmlDoc(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "coref", strName & ".psdx"),
+                                  modMain.pdxCurrentFile, ""))
+    Assert.True(modMain.InitCurrentFile())
+  End Sub
+
+  Private Function Coref(ByVal intId As Integer, ByVal strName As String) As String
+    Return modMain.GetFeature(modMain.IdToNode(intId), "coref", strName)
+  End Function
+
+  <Fact>
+  Public Sub ResolveAutomaticallyLinksPronounToProperNoun()
+    OpenText("coref1")
+
+    Assert.True(modAuto.AutoPopulate(True))
+    ' "John" (NP 2) is a first mention, "He" (NP 8) refers back to it
+    Assert.Equal("New", Coref(2, "RefType"))
+    Assert.Equal("", Coref(2, "Ref"))
+    Assert.Equal("Identity", Coref(8, "RefType"))
+    Assert.Equal("2", Coref(8, "Ref"))
+    Assert.StartsWith("Auto ", Coref(8, "History"))
+    Assert.True(modMain.bEdtDirty)
+    Assert.False(modMain.bAutoBusy)
+  End Sub
+
+  <Fact>
+  Public Sub ResolveWithQuestionsLinksWithoutAskingWhenNothingIsDoubtful()
+    OpenText("coref1")
+
+    Assert.True(modAuto.AutoPopulate(False))
+    Assert.False(modAuto.bIsFullyAuto)
+    Assert.Equal("New", Coref(2, "RefType"))
+    Assert.Equal("2", Coref(8, "Ref"))
+  End Sub
+
+  <Fact>
+  Public Sub ChainDictionaryLetsAHeadReferToAnother()
+    OpenText("dict")
+    ' Without an entry "The king" (NP 8) cannot refer back to "John" (NP 2)
+    Assert.True(modAuto.AutoPopulate(True))
+    Assert.Equal("New", Coref(8, "RefType"))
+
+    File.WriteAllText(modMain.strChainDict, "<ChainDictionary><Entry EntryId='1' Head='king' Ant='John' /></ChainDictionary>")
+    Assert.True(modDict.TryReadChainDict())
+    Assert.True(modDict.ChainDictHas("king", "John", ""))
+    OpenText("dict")
+    Assert.True(modDict.TryReadChainDict())
+    Assert.True(modAuto.AutoPopulate(True))
+    Assert.Equal("Identity", Coref(8, "RefType"))
+    Assert.Equal("2", Coref(8, "Ref"))
+  End Sub
+
+  <Fact>
+  Public Sub RankingDecidesBetweenNearObjectAndFarSubject()
+    ' "John came in. Mary saw Bill. He left.": "He" (NP 15) has two candidates
+    OpenText("rank")
+    Assert.True(modAuto.AutoPopulate(True))
+    ' IPdist ranks above GrRoleDst: the nearer "Bill" (NP 11)
+    Assert.Equal("11", Coref(15, "Ref"))
+
+    OpenText("rank")
+    For Each dtrCns As DataRow In modXML.tdlSettings.Tables("Constraint").Rows
+      If dtrCns("Name") = "GrRoleDst" Then dtrCns("Level") = 3
+      If dtrCns("Name") = "IPdist" Then dtrCns("Level") = 4
+    Next
+    Assert.True(modAuto.AutoPopulate(True))
+    ' GrRoleDst ranks above IPdist: the subject "John" (NP 2)
+    Assert.Equal("2", Coref(15, "Ref"))
+  End Sub
+
+  <Fact>
+  Public Sub GenderOrNumberMismatchBlocksALink()
+    ' "Mary came in. The men sat down. He left.": "He" (NP 15) agrees with neither
+    OpenText("agree")
+    Assert.True(modAuto.AutoPopulate(True))
+    Assert.Equal("New", Coref(15, "RefType"))
+    Assert.Equal("", Coref(15, "Ref"))
+    Assert.Equal("New", Coref(8, "RefType"))
+  End Sub
+End Class
