@@ -8,12 +8,473 @@ Public Class frmMain
   '             and error pages, the log boxes and the status bar
   ' ==========================================================================================
 
+  Private bLoadBusy As Boolean = False ' LoadPsdx is filling the section list
+
   Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
     modUtil.InitSettings()
+    CheckRecent()
+  End Sub
+
+  ' File/Open: a text (.psdx)
+  Private Sub mnuFileOpen_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileOpen.Click
+    Dim strFile As String = ""
+
+    If Not GetFileName(OpenFileDialog1, If(strCurrentFile = "", strWorkDir, Path.GetDirectoryName(strCurrentFile)), strFile,
+                       "Texts (*.psdx)|*.psdx|XML files (*.xml)|*.xml|All files (*.*)|*.*") Then Exit Sub
+    LoadOneFile(strFile)
+  End Sub
+
+  ' File/Save: the open text to its own file
+  Private Sub mnuFileSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileSave.Click
+    SavePsdx()
+  End Sub
+
+  ' File/1..5: open a recent text again
+  Private Sub mnuFileRecent_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileRecent1.Click, mnuFileRecent2.Click,
+    mnuFileRecent3.Click, mnuFileRecent4.Click, mnuFileRecent5.Click
+    Dim strFile As String = CType(sender, ToolStripMenuItem).Tag
+
+    If strFile <> "" Then LoadOneFile(strFile)
+  End Sub
+
+  ' Choosing a section in the list shows it
+  Private Sub lboSection_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles lboSection.SelectedIndexChanged
+    If bLoadBusy OrElse (lboSection.SelectedIndex < 0) OrElse (lboSection.SelectedIndex = intCurrentSection) Then Exit Sub
+    ShowSection(tbEdtMain, lboSection.SelectedIndex)
+  End Sub
+
+  ' The caret's line, its place and its translation in the status bar
+  Private Sub tbEdtMain_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles tbEdtMain.SelectionChanged
+    ' While a section is built (the box is hidden then) or coloured, the caret is not the user's
+    If bColoring OrElse (Not tbEdtMain.Visible) Then Exit Sub
+    Status(EdtCaretInfo())
+  End Sub
+
+  ' The tree tab shows the tree of the caret's line; the translation tab shows its line again
+  ' (colours given while a box was never shown are not kept)
+  Private Sub TabControl1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TabControl1.SelectedIndexChanged
+    If TabControl1.SelectedTab Is tpTree Then ShowForestTree(litTree, GetForest(GetEdtLine()))
+    If TabControl1.SelectedTab Is tpTrans Then GotoTransLine(intLastTransLine)
+  End Sub
+
+  Private Sub litTree_AfterSelect(ByVal sender As Object, ByVal e As TreeViewEventArgs) Handles litTree.AfterSelect
+    ndxCurrentTreeNode = e.Node.Tag
+    Status(NodeInfo(ndxCurrentTreeNode))
+  End Sub
+
+  ' Translation/Read translation file: its layer of the chosen language goes into the text
+  Private Sub mnuTransRead_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransRead.Click
+    Dim strFile As String = ""
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    If Not GetFileName(OpenFileDialog1, Path.GetDirectoryName(strCurrentFile), strFile,
+                       "Translations (*.psdx;*.xml)|*.psdx;*.xml|All files (*.*)|*.*") Then Exit Sub
+    If ReadTranslation(strFile) Then SetDirty(True)
+    TabControl1.SelectedTab = tpReport
+  End Sub
+
+  ' Translation/Show translation table
+  Private Sub mnuTransShow_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransShow.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    ShowTranslation(True)
+    TabControl1.SelectedTab = tpReport
+  End Sub
+
+  ' Translation/Edit: the caret's line with the lines around it on the translation tab
+  Private Sub mnuTransEdit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransEdit.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    TabControl1.SelectedTab = tpTrans
+    GotoTransLine(GetEdtLine() + intSectFirst)
+    tbTransEdit.Focus()
+  End Sub
+
+  ' Translation/Store (or Enter in the edit box): store the edited translation, go to the next line
+  Private Sub mnuTransStore_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransStore.Click
+    If pdxCurrentFile Is Nothing OrElse intLastTransLine < 0 Then Status("First choose a line to edit") : Exit Sub
+    If Not AddLastTrans(tbTransEdit.Text) Then Exit Sub
+    SetDirty(True)
+    GotoTransLine(intLastTransLine + 1)
+  End Sub
+
+  Private Sub tbTransEdit_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles tbTransEdit.KeyDown
+    If e.KeyCode <> Keys.Enter Then Exit Sub
+    e.SuppressKeyPress = True
+    mnuTransStore.PerformClick()
+  End Sub
+
+  Private Sub cboTransLang_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cboTransLang.SelectedIndexChanged
+    If cboTransLang.SelectedIndex >= 0 Then strCurrentTransLang = cboTransLang.SelectedItem
+  End Sub
+
+  ' Translation/Add missing org/eng layers (and re-derive the org text from the trees)
+  Private Sub mnuTransCheck_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransCheck.Click
+    Dim bChanged As Boolean = False
+
+    If Not TransLangCheck(bChanged) Then Exit Sub
+    TransLangInit(cboTransLang)
+    If bChanged Then
+      SetDirty(True)
+      ShowSection(tbEdtMain, intCurrentSection)
+    End If
+    Status(If(bChanged, "The layers have been checked: the text has changed", "The layers have been checked: no changes"))
+  End Sub
+
+  ' Translation/Save translation without trees
+  Private Sub mnuTransSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransSave.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    With SaveFileDialog1
+      .InitialDirectory = Path.GetDirectoryName(strCurrentFile)
+      .FileName = Path.GetFileNameWithoutExtension(strCurrentFile) & "-trans.psdx"
+      .Filter = "Translations (*.psdx)|*.psdx|All files (*.*)|*.*"
+      If .ShowDialog() <> DialogResult.OK Then Exit Sub
+      DoTransSave(.FileName)
+    End With
+  End Sub
+
+  ' Translation/Export language layer as HTML: the chosen language, beside the text
+  Private Sub mnuTransHtml_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuTransHtml.Click
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    ViewFileContent(strCurrentTransLang)
+    TabControl1.SelectedTab = tpReport
   End Sub
 
   Private Sub mnuFileExit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileExit.Click
     Me.Close()
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuCorpus..._Click
+  ' Goal:   The Corpus menu: open, extend, order, renumber and save a corpus results
+  '           database, and prepare Timbl files from it
+  ' ------------------------------------------------------------------------------------
+  Private Const CRP_FILTER As String = "Corpus results database (*.xml)|*.xml|All files (*.*)|*.*"
+
+  Private Sub mnuCorpusLoad_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusLoad.Click
+    Dim strFile As String = ""
+
+    If (Not GetFileName(OpenFileDialog1, strCrpDir, strFile, CRP_FILTER)) Then Exit Sub
+    CorpusOpen(strFile)
+  End Sub
+
+  Private Sub mnuCorpusRecent1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusRecent1.Click
+    CorpusOpen(strCrpLast)
+  End Sub
+
+  Private Sub CorpusOpen(ByVal strFile As String)
+    If (Not CorpusLoad(strFile)) Then Exit Sub
+    mnuCorpusRecent1.Text = "&1 " & Path.GetFileName(strCrpLast)
+    mnuCorpusRecent1.Visible = True
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  ' The other corpus jobs work on the database opened with Corpus/Load
+  Private Function CorpusLoaded() As Boolean
+    If (tdlResults IsNot Nothing) Then Return True
+    Status("First use Corpus/Load to open a corpus results database")
+    Return False
+  End Function
+
+  Private Sub mnuCorpusAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusAdd.Click
+    Dim strFile As String = ""
+
+    If (Not CorpusLoaded()) OrElse (Not GetFileName(OpenFileDialog1, strCrpDir, strFile, CRP_FILTER)) Then Exit Sub
+    If (CorpusAddFile(strFile)) Then
+      Logging("Added " & strFile & ": the database now holds " & tdlResults.Tables("Result").Rows.Count & " results")
+    Else
+      Logging("Could not add " & strFile)
+    End If
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuCorpusOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusOrder.Click
+    If (Not CorpusLoaded()) Then Exit Sub
+    If (CorpusOrderBy()) Then Logging("The results are ordered by period, text and forest and renumbered")
+  End Sub
+
+  Private Sub mnuCorpusReOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusReOrder.Click
+    Dim strFile As String = ""
+
+    If (Not GetFileName(OpenFileDialog1, strCrpDir, strFile, CRP_FILTER)) Then Exit Sub
+    If (CorpusReOrder(strFile)) Then Logging("Renumbered the results in " & strFile)
+  End Sub
+
+  Private Sub mnuCorpusSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusSave.Click
+    If (Not CorpusLoaded()) Then Exit Sub
+    Using dlgSave As New SaveFileDialog
+      dlgSave.Filter = CRP_FILTER
+      dlgSave.InitialDirectory = Path.GetDirectoryName(strResultDb)
+      dlgSave.FileName = Path.GetFileName(strResultDb)
+      If (dlgSave.ShowDialog() <> DialogResult.OK) Then Exit Sub
+      If (TrySaveResDb(dlgSave.FileName)) Then Logging("Saved the results database as " & dlgSave.FileName)
+    End Using
+  End Sub
+
+  Private Sub mnuCorpusTimbl_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorpusTimbl.Click
+    Dim strMethod As String
+    Dim strTrain As String = "70"
+    Dim strPeriods As String
+    Dim strReport As String = ""
+
+    If (Not CorpusLoaded()) Then Exit Sub
+    strMethod = InputBox("one = split, ten = tenfold, pla = plain", "Timbl method", "ten")
+    If (strMethod = "") Then Exit Sub
+    If (strMethod = "one") Then
+      strTrain = InputBox("Percentage for the training set", "Timbl", strTrain)
+      If (Not IsNumeric(strTrain)) Then Exit Sub
+    End If
+    strPeriods = InputBox("Periods to take (separated by ;)", "Timbl",
+                          Join(GetResFieldValues(tdlResults.Tables("Result").Select(), "Period", True), ";"))
+    If (strPeriods = "") Then Exit Sub
+    Using dlgSave As New SaveFileDialog
+      dlgSave.Title = "Name of the Timbl files (.train, .test or .timbl are added)"
+      dlgSave.InitialDirectory = Path.GetDirectoryName(strResultDb)
+      If (dlgSave.ShowDialog() <> DialogResult.OK) Then Exit Sub
+      If (Not CorpusPrepareTimbl(dlgSave.FileName, strMethod, CInt(strTrain), Split(strPeriods, ";"), strReport)) Then Exit Sub
+    End Using
+    wbReport.DocumentText = strReport
+    TabControl1.SelectedTab = tpReport
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuDict*_Click
+  ' Goal:   The dictionary conversions; each reads and writes the fixed files its code names
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuDictSfmToXml_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDictSfmToXml.Click
+    DictJobDone("OE dictionary from SFM to XML", modMorph.MorphDictSfmToXml(),
+                "d:\data files\corpora\dictionaries\OEdict_input.sfm")
+  End Sub
+
+  Private Sub mnuDictMakeSfm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDictMakeSfm.Click
+    DictJobDone("OE dictionary text to SFM", modMorph.MorphMakeDict(),
+                "d:\data files\corpora\dictionaries\2013_OEdict_db.txt")
+  End Sub
+
+  Private Sub mnuDictAnalyzer_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDictAnalyzer.Click
+    DictJobDone("OE analyzer SQL dump", modMorph.ReadMorphOEanalyzer(), "d:\xampp\htdocs\analyzer.sql")
+  End Sub
+
+  Private Sub mnuDictWebster_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDictWebster.Click
+    DictJobDone("Webster to modern English dictionary", modLemmatize.MorphDictWebsterToTdl(),
+                "D:\Data files\Corpora\Dictionaries\GCIDE\CIDE.?.txt")
+  End Sub
+
+  Private Sub mnuDictMedExtend_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDictMedExtend.Click
+    ' On success the job shows its report of what it could not place
+    If Not modLemmatize.MEDextend(Me.wbReport) Then
+      DictJobDone("Extend the MED lexicon", False, "d:\Data Files\Research\2013\V2_ME\Data\MED_combined.xml")
+    End If
+  End Sub
+
+  Private Sub mnuDictMedVerbs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDictMedVerbs.Click
+    Dim strPeriod As String = Trim(InputBox("Period (e.g. ME):", "MED verbs into MorphDict<period>.xml", "ME"))
+
+    If (strPeriod = "") Then Exit Sub
+    DictJobDone("MED verbs into MorphDict" & strPeriod, modLemmatize.MorphDictXmlToTdlMED(strPeriod),
+                "U:\Data Files\Research\2013\V2_ME\Data\MED_combined.xml")
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   DictJobDone
+  ' Goal:   Tell in the log how a dictionary job ended, and name its input when it failed
+  ' ------------------------------------------------------------------------------------
+  Private Sub DictJobDone(ByVal strJob As String, ByVal bDone As Boolean, ByVal strInput As String)
+    If (bDone) Then
+      Logging(strJob & ": done", True)
+    Else
+      Logging(strJob & ": stopped (input " & strInput & "; see the log)", True)
+    End If
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuLemma..._Click
+  ' Goal:   The lemmatizing jobs of the Lemma menu. They work on the morphology dictionary
+  '           (MorphDictOE.xml in the documents folder) and its remaining words (the
+  '           remains file MorphDictOE_Remain.xml beside it); a job that changed the
+  '           dictionary saves it.
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuLemmaByDict_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaByDict.Click
+    If LemmaJobStart() AndAlso modMorph.MorphLemmatizeByDict() Then LemmaDictSave()
+    TabControl1.SelectedTab = tpSource
+  End Sub
+
+  Private Sub mnuLemmaBestMatch_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaBestMatch.Click
+    Dim intNum As Integer = 0
+
+    If LemmaJobStart() Then modMorph.MorphLemmatizeBestMatch(intNum)
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuLemmaRewrite_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaRewrite.Click
+    If LemmaJobStart() AndAlso modMorph.MorphLemmatizeRewrite() Then LemmaDictSave()
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuLemmaSweep_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaSweep.Click
+    If LemmaJobStart() AndAlso modMorph.MorphSweep() Then LemmaDictSave()
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuLemmaResolveBT_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaResolveBT.Click
+    Dim bChanged As Boolean = False
+
+    If LemmaJobStart() Then
+      If Not modMorph.MorphResolveVernPosBT("OE", bChanged) Then Logging("Could not resolve the [VernPos] lemmas from Bosworth-Toller", True)
+      If Not modMorph.MorphResolveBT("OE", bChanged) Then Logging("Could not resolve the remaining words from Bosworth-Toller", True)
+      If bChanged Then LemmaDictSave()
+    End If
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuLemmaVernposReport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaVernposReport.Click
+    Dim strLang As String = LemmaAskLanguage("VernPos report")
+    Dim strFile As String = ""
+
+    If (strLang <> "") AndAlso modMorph.MakeVernposReport(strLang, strFile) Then Logging("VernPos report: " & strFile, True)
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuLemmaDictReport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaDictReport.Click
+    Dim strLang As String = LemmaAskLanguage("Dictionary report")
+    Dim strFile As String = ""
+
+    If (strLang <> "") AndAlso modMorph.MakeDictReport(strLang, strFile) Then
+      Logging("Dictionary report: " & strFile, True)
+      wbReport.DocumentText = File.ReadAllText(strFile)
+      TabControl1.SelectedTab = tpReport
+    Else
+      TabControl1.SelectedTab = tpLog
+    End If
+  End Sub
+
+  Private Sub mnuLemmaAsk_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaAsk.Click
+    Dim strVern As String
+    Dim strLemma As String = ""
+    Dim strAlt As String = ""
+    Dim dtrRemain() As DataRow
+
+    If Not LemmaJobStart() Then Exit Sub
+    strVern = Trim(InputBox("The remaining word to give a lemma:", "Ask for a lemma"))
+    If (strVern = "") Then Exit Sub
+    dtrRemain = tdlRemain.Tables("Remain").Select("Vern='" & strVern.Replace("'", "''") & "'", "Freq DESC")
+    If (dtrRemain.Length = 0) Then
+      Logging("Not among the remaining words: " & strVern, True)
+    Else
+      With dtrRemain(0)
+        If modMorph.AskOEdictEntry(strVern, .Item("Pos").ToString, .Item("File").ToString, CInt(.Item("forestId")), CInt(.Item("eTreeId")), strLemma) Then
+          Logging(strVern & " (" & .Item("Pos").ToString & ") l=" & strLemma, True)
+          If modMorph.GetOEdictEntryAlt(strVern, strLemma, .Item("Pos").ToString, 4, strAlt) Then Logging("Alternative dictionary lemma: " & strAlt, True)
+        End If
+      End With
+    End If
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  ' Start a lemmatizing job: no interrupt yet, and the (OE) dictionary with its remains loaded
+  Private Function LemmaJobStart() As Boolean
+    LemmaDictLoad(strMorphDictName)
+    Return (tdlMorphDict IsNot Nothing)
+  End Function
+
+  ' Load the dictionary strName from the documents folder, unless it is the one loaded
+  Private Sub LemmaDictLoad(ByVal strName As String)
+    bInterrupt = False
+    If (Not strMorphDictFile.EndsWith("\" & strName)) Then tdlMorphDict = Nothing
+    modMain.MorphDictIni(False, strName)
+  End Sub
+
+  ' Save the dictionary when a job changed it
+  Private Sub LemmaDictSave()
+    If (Not tdlMorphDict.HasChanges()) Then Exit Sub
+    tdlMorphDict.WriteXml(strMorphDictFile)
+    tdlMorphDict.AcceptChanges()
+    Logging("Saved the dictionary: " & strMorphDictFile, True)
+  End Sub
+
+  ' Ask for the language of a report and load its dictionary (MorphDict<lang>.xml); "" when
+  '   the user gives none
+  Private Function LemmaAskLanguage(ByVal strTitle As String) As String
+    Dim strLang As String = Trim(InputBox("Language (OE, ME, eModE, LmodE):", strTitle, "OE"))
+
+    If (strLang = "") Then Return ""
+    LemmaDictLoad("MorphDict" & strLang & ".xml")
+    Return strLang
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuAdaptTagged_Click
+  ' Goal:   Import the morphology of the tagged OE corpus into the open text: each forest
+  '           after a CODE leaf <T0...> gets the features of the tagged files that the
+  '           TorCam rows (OEtagpos.xml.txt) give for that code; remarks go to the log
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuAdaptTagged_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptTagged.Click
+    Dim bChanged As Boolean = False
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    bInterrupt = False
+    If modAdapt.OneTaggedFeaturesPdx(pdxCurrentFile, bChanged) Then
+      Logging("Tagged OE morphology: " & If(bChanged, "features added", "no features added (see the TorCam rows in OEtagpos.xml.txt)"), True)
+    Else
+      Logging("Tagged OE morphology: stopped (see the log)", True)
+    End If
+    If bChanged Then SetDirty(True)
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuChart..._Click
+  ' Goal:   The Chart menu: the word order or the slot chart of the open text (or of the
+  '           section shown), written beside the text and shown on the report tab
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuChartWordOrder_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuChartWordOrder.Click
+    ChartJob("WordOrder")
+  End Sub
+
+  Private Sub mnuChartChart_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuChartChart.Click
+    ChartJob("Chart")
+  End Sub
+
+  ' Ask what MakeChart takes (the percentages only for the slot chart, which alone uses them)
+  Private Sub ChartJob(ByVal strOutType As String)
+    Dim mbrAll, mbrSub As MsgBoxResult
+    Dim arPtc() As String = {"0", "0", "0"}
+
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    mbrAll = MsgBox("Chart the whole text? (No: only the section shown)", MsgBoxStyle.YesNoCancel, strOutType)
+    If (mbrAll = MsgBoxResult.Cancel) Then Exit Sub
+    mbrSub = MsgBox("Chart the subclauses as clauses of their own?", MsgBoxStyle.YesNoCancel, strOutType)
+    If (mbrSub = MsgBoxResult.Cancel) Then Exit Sub
+    If (strOutType = "Chart") Then
+      arPtc = Split(InputBox("Cut-off % of the V1, V2 and S slots (a;b;c):", strOutType, "50;50;50"), ";")
+      If (arPtc.Length <> 3) OrElse (Not arPtc.All(Function(s) IsNumeric(s))) Then Exit Sub
+    End If
+    If MakeChart(mbrSub = MsgBoxResult.Yes, mbrAll = MsgBoxResult.Yes, strOutType, CInt(arPtc(0)), CInt(arPtc(1)), CInt(arPtc(2))) Then
+      TabControl1.SelectedTab = tpReport
+    End If
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuToolsFeatDict_Click
+  ' Goal:   Load one category of the feature dictionary (Verb and VbType from a file of
+  '           vern;src;type lines, PrepNorm from vern;type lines, Adverb from the settings'
+  '           Adv-* categories) and show in the log what it holds for the words asked
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuToolsFeatDict_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuToolsFeatDict.Click
+    Dim strCat As String = Trim(InputBox("Category (Verb, VbType, PrepNorm or Adverb):", "Feature dictionary", CAT_VB))
+    Dim strFile As String = ""
+    Dim strWord As String
+
+    If (strCat = "") Then Exit Sub
+    If (strCat <> CAT_ADV) AndAlso (Not GetFileName(OpenFileDialog1, strWorkDir, strFile,
+                                                     "Text files (*.txt)|*.txt|All files (*.*)|*.*")) Then Exit Sub
+    TabControl1.SelectedTab = tpLog
+    If Not MakeFeatDict(strCat, strFile) Then Logging("Could not load the feature dictionary " & strCat & " " & strFile) : Exit Sub
+    Logging("Feature dictionary " & strCat & ": " & tblFeatDict.Rows.Count & " entries " & strFile)
+    Do
+      strWord = Trim(InputBox("Word to look up (none to stop):", "Feature dictionary " & strCat))
+      If (strWord = "") Then Exit Do
+      Logging(strWord & ": entry """ & GetFeatEntry(strCat, strWord) & """, like:" & vbCrLf & GetFeatLike(strCat, strWord), False)
+    Loop
   End Sub
 
   ' ------------------------------------------------------------------------------------
@@ -25,23 +486,204 @@ Public Class frmMain
     Me.Text = "Cesax" & If(strCurrentFile = "", "", " - " & Path.GetFileName(strCurrentFile)) & If(bDirty, " *", "")
   End Sub
 
-  Public Function LoadPsdx(ByVal strFile As String, ByVal bShow As Boolean, ByVal intSection As Integer) As Boolean
-    Throw New NotImplementedException()
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphDictOpen
+  ' Goal:   Make sure a MorphDict is open: when none is, let the user choose one in the
+  '           documents folder (where MorphDictIni looks for it)
+  ' ------------------------------------------------------------------------------------
+  Private Function MorphDictOpen() As Boolean
+    Dim strFile As String = ""
+
+    If (tdlMorphDict IsNot Nothing) Then Return True
+    If (Not GetFileName(Me.OpenFileDialog1, GetDocDir(), strFile, "MorphDict (MorphDict*.xml)|MorphDict*.xml")) Then Return False
+    If (Not String.Equals(Path.GetDirectoryName(strFile), GetDocDir(), StringComparison.OrdinalIgnoreCase)) Then
+      MsgBox("The MorphDict must lie in " & GetDocDir())
+      Return False
+    End If
+    MorphDictIni(False, Path.GetFileName(strFile))
+    Return (tdlMorphDict IsNot Nothing)
   End Function
 
+  ' Lemma menu: reconcile the open MorphDict with MED, step by step (verbs only or all)
+  Private Sub mnuLemmaMedAdapt_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaMedAdapt.Click
+    Dim strType As String
+
+    If (Not MorphDictOpen()) Then Exit Sub
+    Select Case MsgBox("Adapt the MorphDict to MED for the verbs only (Yes) or for all entries (No)?", MsgBoxStyle.YesNoCancel)
+      Case MsgBoxResult.Yes : strType = "verbs"
+      Case MsgBoxResult.No : strType = "all"
+      Case Else : Exit Sub
+    End Select
+    Me.TabControl1.SelectedTab = Me.tpLog
+    If (Not MorphDictAdaptMed(strType)) Then Status("The MorphDict was not fully adapted to MED")
+  End Sub
+
+  ' Lemma menu: build the [VernPos] table of the open MorphDict from its [Morph] table
+  Private Sub mnuLemmaVernPosCreate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaVernPosCreate.Click
+    If (Not MorphDictOpen()) Then Exit Sub
+    Me.TabControl1.SelectedTab = Me.tpLog
+    If (MorphDictCreateVernPos()) Then
+      Logging("[VernPos] has " & tdlMorphDict.Tables("VernPos").Rows.Count & " rows, saved in " & strMorphDictFile, True)
+    Else
+      Status("Could not create [VernPos]")
+    End If
+  End Sub
+
+  ' Lemma menu: give the texts of a folder the lemmas and features of [VernPos]
+  Private Sub mnuLemmaVernPosSpread_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuLemmaVernPosSpread.Click
+    Dim strDirIn As String
+    Dim strDirOut As String
+    Dim strLng As String
+    Dim strTags As String
+
+    If (Not MorphDictOpen()) Then Exit Sub
+    Using dlgDir As New FolderBrowserDialog
+      dlgDir.Description = "Folder with the .psdx texts"
+      dlgDir.SelectedPath = GetDocDir()
+      If (dlgDir.ShowDialog() <> DialogResult.OK) Then Exit Sub
+      strDirIn = dlgDir.SelectedPath
+      dlgDir.Description = "Folder for the texts with lemmas"
+      If (dlgDir.ShowDialog() <> DialogResult.OK) Then Exit Sub
+      strDirOut = dlgDir.SelectedPath
+    End Using
+    strLng = InputBox("Language of the texts (OE, ME, eModE)", "Spread VernPos", "ME")
+    If (strLng = "") Then Exit Sub
+    strTags = InputBox("Tags to do (e.g. VB*|N*; * for all)", "Spread VernPos", "*")
+    If (strTags = "") Then Exit Sub
+    Me.TabControl1.SelectedTab = Me.tpLog
+    If (MorphSpreadVernPos(strDirIn, strDirOut, strLng, strTags)) Then
+      Status("Texts with lemmas written to " & strDirOut)
+    End If
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   LoadPsdx
+  ' Goal:   Open the text (.psdx): it becomes pdxCurrentFile/strCurrentFile, its forests,
+  '           ids and sections are set up (ShowPsdx), the translation languages listed,
+  '           and with [bShow] the sections are listed and section [intSection] is shown
+  ' ------------------------------------------------------------------------------------
+  Public Function LoadPsdx(ByVal strFile As String, ByVal bShow As Boolean, ByVal intSection As Integer) As Boolean
+    Dim pdxThis As XmlDocument = Nothing
+    Dim bChanged As Boolean = False
+
+    Try
+      Status("Loading " & strFile)
+      If Not ReadPsdxDoc(strFile, pdxThis) Then Return False
+      pdxCurrentFile = pdxThis
+      strCurrentFile = strFile
+      intLastTransLine = -1
+      intCurrentSection = -1
+      litTree.Nodes.Clear()
+      SetDirty(False)
+      If Not ShowPsdx(tbEdtMain, bChanged) Then Return False
+      If bChanged Then SetDirty(True)
+      ' The translation language: "eng" where the text has it
+      TransLangInit(cboTransLang)
+      strCurrentTransLang = If(cboTransLang.SelectedIndex >= 0, cboTransLang.SelectedItem, "eng")
+      If bShow Then
+        If (intSection < 0) OrElse (intSection >= pdxSection.Count) Then intSection = 0
+        bLoadBusy = True
+        SectionsLoad(lboSection)
+        lboSection.SelectedIndex = intSection
+        bLoadBusy = False
+        If Not ShowSection(tbEdtMain, intSection) Then Return False
+        TabControl1.SelectedTab = tpEdit
+      End If
+      Status("Loaded: " & strFile)
+      Return True
+    Catch ex As Exception
+      HandleErr("frmMain/LoadPsdx error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      bLoadBusy = False
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CheckRecent
+  ' Goal:   Show the recent texts (settings Recent1..Recent5) as the File menu's items 1..5
+  ' ------------------------------------------------------------------------------------
   Public Sub CheckRecent()
-    Throw New NotImplementedException()
+    Dim arMenu() As ToolStripMenuItem = {mnuFileRecent1, mnuFileRecent2, mnuFileRecent3, mnuFileRecent4, mnuFileRecent5}
+    Dim strFile As String
+
+    Try
+      mnuFileSepRecent.Visible = False
+      For intI As Integer = 1 To 5
+        strFile = GetTableSetting(tdlSettings, "Recent" & intI, "")
+        With arMenu(intI - 1)
+          .Visible = (strFile <> "")
+          .Text = "&" & intI & " " & Path.GetFileName(strFile)
+          .ToolTipText = strFile
+          .Tag = strFile
+        End With
+        If strFile <> "" Then mnuFileSepRecent.Visible = True
+      Next intI
+    Catch ex As Exception
+      HandleErr("frmMain/CheckRecent error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GotoTransLine
+  ' Goal:   Show line [intLine] (of the whole text) on the translation tab: the lines before,
+  '           the line and the lines after (of the section only when mnuTransSection is
+  '           checked), in the original and translated, with the translation to edit
+  ' ------------------------------------------------------------------------------------
   Public Sub GotoTransLine(ByVal intLine As Integer)
-    Throw New NotImplementedException()
+    Dim strPrevOrg As String = "", strPrevTrn As String = ""
+    Dim strThisOrg As String = "", strThisTrn As String = ""
+    Dim strNextOrg As String = "", strNextTrn As String = ""
+
+    Try
+      If (pdxList Is Nothing) OrElse (intLine < 0) OrElse (intLine >= pdxList.Count) Then Exit Sub
+      If mnuTransSection.Checked AndAlso ((intLine < intSectFirst) OrElse (intLine > intSectLast)) Then Exit Sub
+      tbTransEdit.Text = GetTextTrans(intLine, mnuTransSection.Checked, strPrevOrg, strPrevTrn, strThisOrg, strThisTrn, strNextOrg, strNextTrn)
+      TransLinesShow(tbTransOrg, strPrevOrg, strThisOrg, strNextOrg)
+      TransLinesShow(tbTransTrn, strPrevTrn, strThisTrn, strNextTrn)
+    Catch ex As Exception
+      HandleErr("frmMain/GotoTransLine error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   SectionText
+  ' Goal:   Show which section is shown ("Section n/m") in the status bar
+  ' ------------------------------------------------------------------------------------
   Public Sub SectionText(ByVal strText As String)
-    Throw New NotImplementedException()
+    tslSection.Text = strText
   End Sub
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   litTreeKey
+  ' Goal:   Move through the tree on the tree tab: Up to the parent, Down to the first
+  '           child, Left and Right to the previous and next sister, Escape to the top
+  ' ------------------------------------------------------------------------------------
   Public Sub litTreeKey(ByVal e As KeyEventArgs)
-    Throw New NotImplementedException()
+    Dim tnThis As TreeNode = litTree.SelectedNode
+    Dim tnNew As TreeNode = Nothing
+
+    Try
+      If litTree.Nodes.Count = 0 Then Exit Sub
+      If tnThis Is Nothing Then
+        tnNew = litTree.Nodes(0)
+      Else
+        Select Case e.KeyCode
+          Case Keys.Up
+            tnNew = tnThis.Parent
+          Case Keys.Down
+            If tnThis.Nodes.Count > 0 Then tnNew = tnThis.Nodes(0)
+          Case Keys.Left
+            tnNew = tnThis.PrevNode
+          Case Keys.Right
+            tnNew = tnThis.NextNode
+          Case Keys.Escape
+            tnNew = litTree.Nodes(0)
+        End Select
+      End If
+      If tnNew IsNot Nothing Then litTree.SelectedNode = tnNew
+      e.Handled = True
+    Catch ex As Exception
+      HandleErr("frmMain/litTreeKey error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 End Class

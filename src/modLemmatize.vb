@@ -235,6 +235,8 @@ Partial Module modLemmatize
 
       ' Make a list of all the files that are there
       loc_arFiles = Directory.GetFiles(loc_strPathTdlData, "CIDE.?.txt", SearchOption.TopDirectoryOnly)
+      ' In letter order: the first file gets the header and the letters are combined as A, B, ...
+      Array.Sort(loc_arFiles)
       ' Visit all the files in there and transform them into an XML whole
       For iFile = 0 To loc_arFiles.Length - 1
         ' Get the filename
@@ -507,7 +509,10 @@ Partial Module modLemmatize
                   ' Get the first sibling [pos] before this [er]
                   loc_xPos = loc_xRd(idxSub).SelectSingleNode("./preceding-sibling::pos[1]")
                   If loc_xPos IsNot Nothing Then
-                    WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, loc_xPos.InnerText, loc_xRd(idxSub).InnerText)
+                    If Not DoWebsterPos(loc_xPos.InnerText, arTdlPos) Then Return False
+                    For idxPos = 0 To arTdlPos.Length - 1
+                      WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), loc_xRd(idxSub).InnerText)
+                    Next idxPos
                     If loc_xRd(idxSub).InnerText = "" Then Stop
                   End If
                 Next idxSub
@@ -524,6 +529,26 @@ Partial Module modLemmatize
               End If
             End If
           Loop
+          ' The last entry of the letter has no next <ent> to write it
+          If strMaster <> "" AndAlso strPos <> "" Then
+            If Not DoWebsterPos(strPos, arTdlPos) Then Return False
+            loc_colOutput.Add("  <Entry EntryId=""" & fLem & """ l=""" & strMaster & """ Pos=""" & arTdlPos(0) & """" & IIf(strFlect = "", "", " f=""" & strFlect & """") & ">", "")
+            For idxPos = 1 To arTdlPos.Length - 1
+              WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), strMaster)
+            Next idxPos
+            If strMasterPrev <> "" Then
+              arPos = Split(strMasterPrev, ";")
+              For idxRd = 0 To arPos.Length - 1
+                For idxPos = 0 To arTdlPos.Length - 1
+                  WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), arPos(idxRd))
+                Next idxPos
+              Next idxRd
+            End If
+            For idxPos = 0 To loc_colPosLemmaFun.Count - 1
+              loc_colOutput.Add(loc_colPosLemmaFun(idxPos), "")
+            Next
+            loc_colOutput.Add("  </Entry>", "")
+          End If
           ' The last file gets the closing tags
           If iFile = loc_arFiles.Length - 1 Then
             loc_colOutput.Add(" </EntryList>", "")
@@ -927,8 +952,8 @@ Partial Module modLemmatize
       strIn = strIn.Replace("æ", "ae")
       strIn = strIn.Replace("ð", "dh")
       strIn = strIn.Replace("þ", "th")
-      strIn = strIn.Replace("&eth", "dh")
-      strIn = strIn.Replace("&thorn", "th")
+      strIn = strIn.Replace("&eth;", "dh")
+      strIn = strIn.Replace("&thorn;", "th")
 
       ' Check if we have an alternative
       n1 = InStr(strIn, "(")
@@ -1163,11 +1188,12 @@ Partial Module modLemmatize
             End If
 
             ' The same relative path is tried on U: first and then on D:, so when both exist the
-            ' U: copy is used.
-            If File.Exists("U:" & strMedFile) Then
-                strMedFile = "U:" & strMedFile
-            ElseIf File.Exists("D:" & strMedFile) Then
-                strMedFile = "D:" & strMedFile
+            ' U: copy is used. GetFullPath leaves these paths as they are on Windows; under Mono
+            ' it puts them below the working folder, where File.Exists can find them.
+            If File.Exists(Path.GetFullPath("U:" & strMedFile)) Then
+                strMedFile = Path.GetFullPath("U:" & strMedFile)
+            ElseIf File.Exists(Path.GetFullPath("D:" & strMedFile)) Then
+                strMedFile = Path.GetFullPath("D:" & strMedFile)
             Else
                 Logging("Could not find MED dictionary: " & strMedFile, True)
                 MorphDictAdaptMed = False
@@ -1434,7 +1460,7 @@ Partial Module modLemmatize
                                             dtrCurrent("Pos") = strCurrentPos
                                             dtrCurrent("Label") = strCurrentPos
                                             dtrCurrent("l") = strPrevious
-                                            dtrCurrent("f") = strInvs
+                                            dtrCurrent("f") = "s=" & strMED
                                             dtrCurrent("t") = "l"
                                             intMorphId = dtrCurrent("MorphId").ToString
                                             intToDelete += 1
@@ -1557,10 +1583,9 @@ Partial Module modLemmatize
                                 '-------------------------------------------------------------------------------------------------------------
                                 ' Look for the same lemmas in VernPos, and change the [VernPos].f (only if no [OM]ED identifiers are used there)
                                 '-------------------------------------------------------------------------------------------------------------
-                                lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strPrevious & "'")
-                                ' [VernPos] rows are selected by the new lemma from field 3, not
-                                ' the old one. Only rows already using the new spelling are
-                                ' updated here.
+                                lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strCurrent & "'")
+                                ' [VernPos] rows are selected by the old lemma from field 2 and
+                                ' get the new lemma from field 3.
                                 For intJ = 0 To lxrpos.Length - 1
                                     With lxrpos(intJ)
                                         strInvs = .Item("f").ToString
@@ -1568,7 +1593,7 @@ Partial Module modLemmatize
                                             AddSemiStack(strInvs, "s=" & strMED, False, ";")
                                             .Item("f") = strInvs
                                             .Item("l") = strPrevious
-                                            If .Item("MorphId").ToString <> intMorphId Then
+                                            If .Item("MorphId").ToString <> intMorphId.ToString Then
                                                 .Item("MorphId") = intMorphId
                                             End If
                                             intChanged += 1
@@ -1694,6 +1719,7 @@ Partial Module modLemmatize
                                     AddSemiStack(strInvs, "s=" & strMED, False, ";")
                                     .Item("f") = strInvs
                                     .Item("l") = strPrevious
+                                    intMorphId = .Item("MorphId").ToString
                                     intToDelete += 1
 
                                     ' strCurrent may already be the dash-free form if the first
@@ -1715,7 +1741,7 @@ Partial Module modLemmatize
                                     '-------------------------------------------------------------------------------------------------------------
                                     ' Look for the same lemmas in VernPos, and change the [VernPos].f (only if no [OM]ED identifiers are used there)
                                     '-------------------------------------------------------------------------------------------------------------
-                                    lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strPrevious & "'")
+                                    lxrpos = tdlMorphDict.Tables("VernPos").Select("l='" & strCurrent & "'")
                                     For intJ = 0 To lxrpos.Length - 1
                                         With lxrpos(intJ)
                                             strInvs = .Item("f").ToString
@@ -1723,7 +1749,7 @@ Partial Module modLemmatize
                                                 AddSemiStack(strInvs, "s=" & strMED, False, ";")
                                                 .Item("f") = strInvs
                                                 .Item("l") = strPrevious
-                                                If .Item("MorphId").ToString <> intMorphId Then
+                                                If .Item("MorphId").ToString <> intMorphId.ToString Then
                                                     .Item("MorphId") = intMorphId
                                                 End If
                                                 intChanged += 1
@@ -1819,7 +1845,7 @@ Partial Module modLemmatize
                                         ' own f. Every [VernPos] row with this lemma is linked to
                                         ' the lemma row, including rows whose f already had a
                                         ' number.
-                                        If .Item("MorphId").ToString <> intMorphId Then
+                                        If .Item("MorphId").ToString <> intMorphId.ToString Then
                                             .Item("MorphId") = intMorphId
                                         End If
                                     End With
@@ -1844,6 +1870,7 @@ Partial Module modLemmatize
                             strPrevious = .Item("l").ToString
                             If DoLike(strInvs, "*s=MED*") Then ' This row can be adapted
                                 strMED = Regex.Match(strInvs, "MED\d+").Value
+                                intMorphId = .Item("MorphId").ToString
 
                                 ' First get the Morph rows with the same lemma
                                 lxrRows = tdlMorphDict.Tables("Morph").Select("l='" & strPrevious & "' AND t<>'l'")
@@ -1867,7 +1894,7 @@ Partial Module modLemmatize
                                             .Item("f") = strInvs
                                         End If
 
-                                        If .Item("MorphId").ToString <> intMorphId Then
+                                        If .Item("MorphId").ToString <> intMorphId.ToString Then
                                             .Item("MorphId") = intMorphId
                                         End If
                                     End With
@@ -2101,7 +2128,7 @@ Partial Module modLemmatize
                                                     dtrCurrent("Pos") = strCurrentPos
                                                     dtrCurrent("Label") = strCurrentPos
                                                     dtrCurrent("l") = strPrevious
-                                                    dtrCurrent("f") = strInvs
+                                                    dtrCurrent("f") = "s=" & strMED
                                                     dtrCurrent("t") = "l"
                                                     intMorphId = dtrCurrent("MorphId").ToString
                                                     intToDelete += 1
@@ -2150,6 +2177,8 @@ Partial Module modLemmatize
                     MorphDictAdaptMed = False
                     Exit Function
                 Case MsgBoxResult.Yes
+                    intToDelete = 0
+                    intChanged = 0
                     ' Get all MED entries with condition strConstr
                     lxrentries = tdlOEdict.Tables("Entry").Select(strConstr)
                     ' intMax is the entry count. The progress below uses intL, because intML
@@ -2309,6 +2338,8 @@ Partial Module modLemmatize
                     MorphDictAdaptMed = False
                     Exit Function
                 Case MsgBoxResult.Yes
+                    intToDelete = 0
+                    intChanged = 0
                     ' Step 8 takes every [Morph] row without s=MED or s=OED and asks
                     ' TryGetMEDlemma for an entry. A False return ends the function with False.
                     lxrRows = tdlMorphDict.Tables("Morph").Select("(f NOT LIKE '*s=MED*') AND (f NOT LIKE '*s=OED*') ")
@@ -2368,6 +2399,8 @@ Partial Module modLemmatize
                 ' when its Label equals the Pos from the file.
                 If GetFileName(frmMain.OpenFileDialog1, GetDocDir, strFile, "tab-separated text file (*.csv)|*.csv") Then
                     strLines = File.ReadAllLines(strFile)
+                    intToDelete = 0
+                    intChanged = 0
                     For intML = 0 To strLines.Length - 1
                         ' Read the line
                         If Trim(strLines(intML)) <> "" Then
@@ -2448,6 +2481,7 @@ Partial Module modLemmatize
                                     For intJ = lxrpos.Length - 1 To 0 Step -1
                                         lxrpos(intJ).Delete()
                                     Next intJ
+                                    intChanged += lxrpos.Length
                                     tdlMorphDict.AcceptChanges()
                                 End If
                             Else
@@ -2582,8 +2616,8 @@ Partial Module modLemmatize
                         Status("MorphDictAdaptMed " & Left(strPrevious, 3) & " " & intMD & "%", intMD)
                         lxrAll = tdlMorphDict.Tables("Morph").Select("Vern='" & strCurrVern & "' AND Label='" & strCurrentPos & "'")
                         If lxrAll.Count > 0 Then
-                            dtrCurrent("l") = strPrevious
-                            dtrCurrent("f") = strInvs
+                            dtrCurrent("l") = lxrAll(0)("l").ToString
+                            dtrCurrent("f") = lxrAll(0)("f").ToString
                             intChanged += 1
                         End If
                     Next intML
@@ -2759,12 +2793,12 @@ Partial Module modLemmatize
             ' table unchanged.
             If strVern = "" OrElse strLabel = "" OrElse strF = "" OrElse strMEDorOED = "" Then Return False
             ' 20170827
-            Dim dtrMorph As DataRow() = tdlMorphDict.Tables("Morph").Select($"Vern='{strVern}' AND Label='{strLabel}'")
+            Dim dtrMorph As DataRow() = tdlMorphDict.Tables("Morph").Select($"Vern='{strVern.Replace("'", "''")}' AND Label='{strLabel.Replace("'", "''")}'")
             ' 20220317
-            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, True)}' AND Label='{strLabel}'")
+            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, True).Replace("'", "''")}' AND Label='{strLabel.Replace("'", "''")}'")
             ' The StringOEtoTagged conversions of the form are tried only when the previous lookup
             ' found nothing.
-            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, False)}' AND Label='{strLabel}'")
+            If dtrMorph.Length = 0 Then dtrMorph = tdlMorphDict.Tables("Morph").Select($"Vern='{StringOEtoTagged(strVern, False).Replace("'", "''")}' AND Label='{strLabel.Replace("'", "''")}'")
             Dim bFound As Boolean = False
             ' A match needs the same dictionary number in f and the same lemma; the first match
             ' ends the search.
@@ -3142,7 +3176,7 @@ Partial Module modLemmatize
                                     .Item("Lev") = 1
                                     ' EntryId -1 marks a Morph row without an entry; only rows
                                     ' with an entry get a link.
-                                    If i1 >= 0 Then .Item("Src") = "LinkToMorphId=" & i1
+                                    If i1 >= 0 Then .Item("Src") = "LinkToMorphId=" & colSub(i).Item("MorphId").ToString
                                     .Item("v") = s1
                                 End With
                             End If
@@ -3477,7 +3511,7 @@ NextI:
 
       If arPrefix Is Nothing Then
         If tdlMorphDict.Tables("Prefix") Is Nothing Then
-          arPrefix = Nothing
+          arPrefix = New DataRow() {}
         Else
           arPrefix = tdlMorphDict.Tables("Prefix").Select("", "Size DESC")
         End If
@@ -3653,40 +3687,348 @@ NextI:
     End Try
   End Function
 
+  ' ======================================= InitMEDpos ==================================================
+  ' Purpose:   Load the table that turns MED grammar labels into tags (MEDpos.txt beside the program)
+  '            Each line: word class of the headword (n, v, adj, adv...) TAB grammar label TAB tags
+  '            The tags are separated by ","; a tag carries its features after "|" (VBP|number=pl)
+  ' ======================================= InitMEDpos ==================================================
   Private Function InitMEDpos() As Boolean
-    Throw New NotImplementedException()
+    Dim strFile As String = SchemaPath("MEDpos.txt")
+    Dim arField() As String
+
+    Try
+      colMEDpos.Clear()
+      If Not File.Exists(strFile) Then
+        Logging("Could not find the MED grammar table: " & strFile, True)
+        Return False
+      End If
+      For Each strLine As String In File.ReadAllLines(strFile, Encoding.UTF8)
+        ' Skip empty lines and comments
+        If Trim(strLine) = "" OrElse Left(strLine, 1) = "#" Then Continue For
+        arField = Split(strLine, vbTab)
+        If arField.Length >= 3 Then
+          ' Key "class label", e.g. "v pt. pl.", with the tags as its example
+          colMEDpos.Add(Trim(arField(0)) & " " & MEDgrammar(arField(1)), Trim(arField(2)))
+        End If
+      Next
+      Return (colMEDpos.Count > 0)
+    Catch ex As Exception
+      HandleErr("modLemmatize/InitMEDpos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ======================================= GetMEDpos ===================================================
+  ' Purpose:   Turn MED grammar text (e.g. "pl.", "pt. & ppl.") of a headword of class [strEngP]
+  '            (e.g. "v.", "n.") into tags, one per array item, features after "|"
+  '            Labels that are not in the table go to the report [colMis]
+  '            No tags are given for a headword with a capital ([bAdd] True)
+  ' ======================================= GetMEDpos ===================================================
   Private Function GetMEDpos(ByVal strText As String, ByVal bAdd As Boolean, ByVal strEngP As String) As String()
-    Throw New NotImplementedException()
+    Dim colTag As New StringColl
+    Dim strClass As String
+    Dim strKey As String
+    Dim bFound As Boolean
+    Dim arTag() As String
+
+    Try
+      ' Headwords starting with a capital get no tags
+      If bAdd Then Return New String() {}
+      ' The class is the first abbreviation: "v." or "v.tr." gives "v"
+      strClass = LCase(Split(Trim(strEngP), ".")(0))
+      ' Several labels may share the forms that follow: "pt. & ppl.", "pt., ppl."
+      For Each strPart As String In Regex.Split(strText, "&|,| and ")
+        strPart = MEDgrammar(strPart)
+        If strPart = "" Then Continue For
+        strKey = strClass & " " & strPart
+        bFound = False
+        For intI As Integer = 0 To colMEDpos.Count - 1
+          If colMEDpos(intI) = strKey Then
+            For Each strTag As String In Split(colMEDpos.Exmp(intI), ",")
+              If Trim(strTag) <> "" Then colTag.AddUnique(Trim(strTag))
+            Next
+            bFound = True
+            Exit For
+          End If
+        Next
+        ' Report what cannot be placed
+        If Not bFound Then colMis.AddUnique(Trim(strEngP) & " " & strPart)
+      Next
+      ReDim arTag(colTag.Count - 1)
+      For intI As Integer = 0 To colTag.Count - 1
+        arTag(intI) = colTag(intI)
+      Next
+      Return arTag
+    Catch ex As Exception
+      HandleErr("modLemmatize/GetMEDpos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return New String() {}
+    End Try
   End Function
 
+  ' ======================================= MEDgrammar ==================================================
+  ' Purpose:   One way of writing a MED grammar label: lower case, one space after each ".",
+  '            no trailing ":" or ";" ("P.ppl.:" gives "p. ppl.")
+  ' ======================================= MEDgrammar ==================================================
+  Private Function MEDgrammar(ByVal strLabel As String) As String
+    strLabel = LCase(Trim(strLabel)).Replace(".", ". ")
+    strLabel = Regex.Replace(strLabel, "\s+", " ")
+    Return Trim(Trim(strLabel).TrimEnd(":"c, ";"c))
+  End Function
+
+  ' ======================================= AddLexFunItem ===============================================
+  ' Purpose:   Add the form [strForm] with tag(s) [strPos] as a <LexFun> child of the MED entry
+  '            [ndEntry], under sense number [intSense]; a form with the same tag is added once
+  ' ======================================= AddLexFunItem ===============================================
   Private Function AddLexFunItem(ByRef ndEntry As XmlNode, ByVal intEntryId As Integer, ByVal intSense As Integer, ByVal strPos As String, ByVal strForm As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndLexFun As XmlElement
+
+    Try
+      strForm = Trim(strForm)
+      If strForm = "" Then Return True
+      ' Is this form already there with this tag?
+      For Each ndChild As XmlNode In ndEntry.ChildNodes
+        If ndChild.Name = "LexFun" AndAlso GetAttrValue(ndChild, "lv") = strForm AndAlso GetAttrValue(ndChild, "lf") = strPos Then Return True
+      Next
+      ' The entry belongs to the lexicon, so the node is made in the entry's own document
+      ndLexFun = ndEntry.OwnerDocument.CreateElement("LexFun")
+      ndLexFun.SetAttribute("EntryId", intEntryId.ToString)
+      ndLexFun.SetAttribute("N", intSense.ToString)
+      ndLexFun.SetAttribute("lf", strPos)
+      ndLexFun.SetAttribute("lv", strForm)
+      ndEntry.AppendChild(ndLexFun)
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/AddLexFunItem error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ======================================= DoWebsterPos ================================================
+  ' Purpose:   Convert a Webster part of speech (e.g. "v. t." or "imp. & p. p.") into tags with their
+  '            features ("NNS;number=pl") through the WebsterPos table
+  '            A category that is in the table as a whole is taken as a whole, otherwise each part
+  '            between "&" is looked up. An unknown category stops the conversion (False), so that
+  '            it can be added to the table first
+  ' ======================================= DoWebsterPos ================================================
   Private Function DoWebsterPos(ByVal strPos As String, ByRef arTdlPos() As String) As Boolean
-    Throw New NotImplementedException()
+    Dim colPos As New StringColl
+    Dim arPart() As String
+    Dim intIdx As Integer
+
+    Try
+      If GetWebsterPosEntry(strPos) >= 0 Then
+        arPart = {strPos}
+      Else
+        arPart = Split(strPos, "&")
+      End If
+      For Each strPart As String In arPart
+        intIdx = GetWebsterPosEntry(strPart)
+        If intIdx < 0 Then
+          Logging("Webster part of speech [" & Trim(strPart) & "] of [" & strPos & "] is not in " & loc_strWebsterPosFile, True)
+          Return False
+        End If
+        ' One category may stand for several tags
+        With arWebster(intIdx)
+          For Each strTag As String In Split(.pos, ",")
+            If Trim(strTag) <> "" Then colPos.AddUnique(Trim(strTag) & IIf(Trim(.feats) = "", "", ";" & Trim(.feats)))
+          Next
+        End With
+      Next
+      If colPos.Count = 0 Then
+        Logging("Webster part of speech [" & strPos & "] has no tag in " & loc_strWebsterPosFile, True)
+        Return False
+      End If
+      ReDim arTdlPos(colPos.Count - 1)
+      For intIdx = 0 To colPos.Count - 1
+        arTdlPos(intIdx) = colPos(intIdx)
+      Next
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/DoWebsterPos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ======================================= WebsterAddLexFun ============================================
+  ' Purpose:   Add the XML line of one <LexFun> (form [strForm] with tag [strPos]) of entry [intEntryId]
+  ' ======================================= WebsterAddLexFun ============================================
   Private Sub WebsterAddLexFun(ByRef colThis As StringColl, ByVal intEntryId As Integer, ByRef intFunId As Integer, ByVal strPos As String, ByVal strForm As String)
-    Throw New NotImplementedException()
+    Try
+      ' The lemma comes in as XML text already, the other forms as plain text
+      strForm = strForm.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
+      intFunId += 1
+      colThis.Add("    <LexFun LexFunId=""" & intFunId & """ EntryId=""" & intEntryId & """ lf=""" & XmlString(strPos) &
+                  """ lv=""" & XmlString(LCase(Trim(strForm))) & """ />", "")
+    Catch ex As Exception
+      HandleErr("modLemmatize/WebsterAddLexFun error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ======================================= WebsterAddSense =============================================
+  ' Purpose:   Add the XML line of one <Sense> of entry [intEntryId]: [intSenseId] counts all senses,
+  '            [intCount] the senses of this entry; [strDef] is "-" when there is no definition
+  ' ======================================= WebsterAddSense =============================================
   Private Sub WebsterAddSense(ByRef colThis As StringColl, ByVal intEntryId As Integer, ByRef intSenseId As Integer, ByVal strPos As String, ByVal strLemma As String, ByRef intCount As Integer, ByVal strDef As String)
-    Throw New NotImplementedException()
+    Try
+      ' The lemma comes in as XML text already
+      strLemma = strLemma.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
+      intSenseId += 1
+      intCount += 1
+      colThis.Add("    <Sense SenseId=""" & intSenseId & """ EntryId=""" & intEntryId & """ l=""" & XmlString(strLemma) &
+                  """ N=""" & intCount & """ Pos=""" & XmlString(strPos) & """" &
+                  IIf(strDef = "-", "", " Def=""" & XmlString(Trim(strDef)) & """") & " />", "")
+    Catch ex As Exception
+      HandleErr("modLemmatize/WebsterAddSense error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+    End Try
   End Sub
 
+  ' ======================================= WebsterString ===============================================
+  ' Purpose:   Make one (combined) line of the GCIDE text into XML that loads below <webster>:
+  '            comments and paragraph tags go, "<br/" becomes "<br/>", characters written as
+  '            "<name/" (e.g. "<ae/", "<eacute/") become the character, a bare "&" becomes "&amp;"
+  ' ======================================= WebsterString ===============================================
   Private Function WebsterString(ByVal strLine As String) As String
-    Throw New NotImplementedException()
+    Try
+      strLine = Regex.Replace(strLine, "<--.*?-->", "")
+      strLine = Regex.Replace(strLine, "</?p>", "")
+      strLine = Regex.Replace(strLine, "<br/(?!>)", "<br/>")
+      strLine = Regex.Replace(strLine, "<([^<>/\s]+)/(?!>)",
+        Function(mtThis As Match) As String
+          Dim strName As String = mtThis.Groups(1).Value
+          Dim mtDia As Match = Regex.Match(strName, "^([A-Za-z])(acute|grave|circ|cir|uml|tilde|til|cedil|ced|mac|cr|dot|ring)$")
+          ' A letter with a diacritic: the letter plus the combining mark
+          If mtDia.Success Then
+            Dim strMark As String = ""
+            Select Case mtDia.Groups(2).Value
+              Case "acute" : strMark = ChrW(&H301)
+              Case "grave" : strMark = ChrW(&H300)
+              Case "circ", "cir" : strMark = ChrW(&H302)
+              Case "uml" : strMark = ChrW(&H308)
+              Case "tilde", "til" : strMark = ChrW(&H303)
+              Case "cedil", "ced" : strMark = ChrW(&H327)
+              Case "mac" : strMark = ChrW(&H304)
+              Case "cr" : strMark = ChrW(&H306)
+              Case "dot" : strMark = ChrW(&H307)
+              Case "ring" : strMark = ChrW(&H30A)
+            End Select
+            Return (mtDia.Groups(1).Value & strMark).Normalize(NormalizationForm.FormC)
+          End If
+          Select Case strName
+            Case "ae" : Return "æ"
+            Case "AE" : Return "Æ"
+            Case "oe" : Return "œ"
+            Case "OE" : Return "Œ"
+            Case "eth", "edh" : Return "ð"
+            Case "thorn" : Return "þ"
+            Case "szlig" : Return "ß"
+            Case "frac12" : Return "½"
+            Case "frac14" : Return "¼"
+            Case "frac34" : Return "¾"
+            Case "deg" : Return "°"
+            Case "pound" : Return "£"
+            Case "cent" : Return "¢"
+            Case "sect" : Return "§"
+            Case "para" : Return "¶"
+            Case "middot" : Return "·"
+            Case "times" : Return "×"
+            Case "?" : Return "?"
+            Case Else : Return ""
+          End Select
+        End Function)
+      ' A bare "&" (GCIDE writes "imp. & p. p.")
+      strLine = Regex.Replace(strLine, "&(?!(#[0-9]+|#x[0-9a-fA-F]+|[A-Za-z]+);)", "&amp;")
+      Return strLine
+    Catch ex As Exception
+      HandleErr("modLemmatize/WebsterString error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
-  Public Function MorphAddOneVernPos(ByVal strVern As String, ByVal strLemma As String, ByVal strPos As String, ByVal strF As String, ByVal strSrc As String, ByVal bFlag As Boolean, ByVal intMorphId As Integer) As Boolean
-    Throw New NotImplementedException()
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphAddOneVernPos
+  ' Goal:   Add a [VernPos] row for form [strVern] with tag [strPos], lemma [strLemma] and
+  '           features [strF], taken from [strSrc] and linked to the [Morph] row [intMorphId].
+  '           [bLemmaAmbi] marks the lemma as ambiguous. A row with the same form, tag and
+  '           lemma is not added a second time.
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphAddOneVernPos(ByVal strVern As String, ByVal strLemma As String, ByVal strPos As String, ByVal strF As String, ByVal strSrc As String, ByVal bLemmaAmbi As Boolean, ByVal intMorphId As Integer) As Boolean
+    Try
+      If (tdlMorphDict.Tables("VernPos").Select("Vern='" & strVern.Replace("'", "''") & "' AND Pos='" & strPos.Replace("'", "''") &
+                                                "' AND l='" & strLemma.Replace("'", "''") & "'").Length > 0) Then Return True
+      With AddOneDataRow(tdlMorphDict, "VernPos", "VernPosId", "VernPosList", True)
+        .Item("Vern") = strVern
+        .Item("Pos") = strPos
+        .Item("Type") = If(bLemmaAmbi, "LemmaAmbi", If(strF = "", "LemmaOnly", "LemmaFeat"))
+        .Item("l") = strLemma
+        .Item("f") = strF
+        .Item("Lev") = 1
+        .Item("Src") = strSrc
+        .Item("v") = strVern
+        .Item("MorphId") = intMorphId
+      End With
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/MorphAddOneVernPos error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   OneMorphPropaDict
+  ' Goal:   Give each word of the text [strFileIn] whose tag fits [strDoTags] (a DoLike
+  '           pattern such as "VB*|N*"; empty for every tag) the lemma and the features of
+  '           its [VernPos] row (same form, same tag) in its feature set M, and write the
+  '           text to [strFileOut]. The form is looked up in its tagged spelling
+  '           (StringOEtoTagged); for a language other than "OE" also with yogh as "3".
+  '           With several rows the lemmas are joined by ";" and the numbers by "|", as in
+  '           OneTaggedCheckPdx.
+  ' ------------------------------------------------------------------------------------
   Public Function OneMorphPropaDict(ByVal strFileIn As String, ByVal strFileOut As String, ByVal strLngAbbr As String, ByVal strDoTags As String) As Boolean
-    Throw New NotImplementedException()
+    Dim pdxThis As XmlDocument = Nothing  ' The text
+    Dim dtrFound() As DataRow             ' The [VernPos] rows of one word
+    Dim colVern As New StringColl         ' The spellings to look up
+    Dim strPos As String                  ' Tag of the word
+    Dim strText As String                 ' Text of the word
+    Dim strLemma As String                ' Lemma(s) of the word
+    Dim strSrc As String                  ' Dictionary number(s) of the word
+    Dim intI As Integer                   ' Counter
+
+    Try
+      If (Not ReadXmlDoc(strFileIn, pdxThis)) Then Return False
+      For Each ndxTree As XmlNode In pdxThis.SelectNodes("//eTree[child::eLeaf[1][@Type='Vern']]")
+        strPos = GetAttrValue(ndxTree, "Label")
+        If (strDoTags <> "") AndAlso (Not DoLike(strPos, strDoTags)) Then Continue For
+        strText = GetAttrValue(ndxTree.SelectSingleNode("./child::eLeaf[1]"), "Text")
+        colVern.Clear()
+        colVern.Add(StringOEtoTagged(strText, False).Replace("$", ""), "")
+        If (strLngAbbr <> "OE") Then colVern.AddUnique(StringOEtoTagged(strText, True).Replace("$", ""), "")
+        dtrFound = New DataRow() {}
+        For intI = 0 To colVern.Count - 1
+          dtrFound = tdlMorphDict.Tables("VernPos").Select("Vern='" & colVern(intI).Replace("'", "''") & "' AND Pos='" & strPos.Replace("'", "''") & "'")
+          If (dtrFound.Length > 0) Then Exit For
+        Next intI
+        Select Case dtrFound.Length
+          Case 0
+            ' This word is not in [VernPos]
+          Case 1
+            If (Not AddFeature(pdxThis, ndxTree, "M", "l", dtrFound(0).Item("l").ToString)) Then Return False
+            If (Not AddFeatureSet(ndxTree, "M", dtrFound(0).Item("f").ToString)) Then Return False
+          Case Else
+            strLemma = "" : strSrc = ""
+            For intI = 0 To dtrFound.Length - 1
+              AddSemiStack(strLemma, dtrFound(intI).Item("l").ToString, True, ";")
+              If (GetMEDorOED(dtrFound(intI).Item("f").ToString) <> "") Then AddSemiStack(strSrc, GetMEDorOED(dtrFound(intI).Item("f").ToString), True, "|")
+            Next intI
+            If (Not AddFeature(pdxThis, ndxTree, "M", "l", strLemma)) Then Return False
+            If (strSrc <> "") AndAlso (Not AddFeature(pdxThis, ndxTree, "M", "s", strSrc)) Then Return False
+        End Select
+      Next ndxTree
+      pdxThis.Save(strFileOut)
+      Return True
+    Catch ex As Exception
+      HandleErr("modLemmatize/OneMorphPropaDict error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
 End Module

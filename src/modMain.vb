@@ -570,6 +570,10 @@ Partial Module modMain
           End If
         End If
       End If
+      ' The remains file sits beside the dictionary: MorphDictOE.xml has MorphDictOE_Remain.xml.
+      ' Without that file the remains start empty.
+      If (strMorphRemainFile = "") AndAlso (strMorphDictFile <> "") Then strMorphRemainFile = Path.ChangeExtension(strMorphDictFile, Nothing) & "_Remain.xml"
+      If (tdlRemain Is Nothing) AndAlso (strMorphRemainFile <> "") AndAlso (Not File.Exists(strMorphRemainFile)) Then modXML.CreateDataSet(strMorphDictScheme, tdlRemain)
       ' Read the remains dictionary
       If (tdlRemain Is Nothing) AndAlso (strMorphRemainFile <> "") AndAlso
          (Not modXML.ReadDataset(strMorphDictScheme, strMorphRemainFile, tdlRemain)) Then
@@ -777,7 +781,7 @@ Partial Module modMain
       If tblFeatDict Is Nothing Then Return "" ' The dictionary has not yet been loaded
 
       ' Normalize the word that comes in
-      If BareAndSeek(strWord, strBare, strSeek) = False Then Return False
+      If BareAndSeek(strWord, strBare, strSeek) = False Then Return ""
       ' Get all the matching rows
       Dim arRows() As DataRow = tblFeatDict.Select("Seek LIKE '" & strSeek.Replace("'", "''") & "'", "Bare ASC")
       Dim i As Integer
@@ -963,7 +967,7 @@ Partial Module modMain
       Status("Reading translation information...")
 
       ' Read the translation file
-      If ReadXmlDoc(strFile, xdThis) Then
+      If ReadPsdxDoc(strFile, xdThis) Then
         ' Make sure the translations are observable (and writable)
         If DoTransRead(xdThis) Then
           ShowTranslation(True)
@@ -1077,7 +1081,7 @@ Partial Module modMain
         ' Only TEI files are loaded. Other types return False before the recent list is touched.
         Case "TEI"
           ' Open the file
-          frmMain.LoadPsdx(strFile, True, 0)
+          If Not frmMain.LoadPsdx(strFile, True, 0) Then Return False
           ' Log this action in the TryAppendLog() procedure
           TryAppendLog("psdx", strFile)
         Case "CrpOview"
@@ -1134,8 +1138,8 @@ Partial Module modMain
         XmlSaveSettings(strSetFile)
       End If
       ' Replace 1
-      If strCurrentFile <> GetTableSetting(tdlSettings, "Recent1", "") Then
-        SetTableSetting(tdlSettings, "Recent1", strCurrentFile)
+      If strFile <> GetTableSetting(tdlSettings, "Recent1", "") Then
+        SetTableSetting(tdlSettings, "Recent1", strFile)
         XmlSaveSettings(strSetFile)
       End If
       ' Return positively
@@ -1415,15 +1419,15 @@ Partial Module modMain
   '
   ' ==========================================================================================
   Function ShowTranslation(ByVal bShowHtml As Boolean) As Boolean
-    Dim intLine As Integer   ' Number of the *Rtf* line to show (zero-based)
+    Dim intLine As Integer   ' Number of the line to show (zero-based, in the whole text)
 
     ' The translation window is moved to the line even when no HTML is built.
     Try
       ' IS there anything to show at all?
       If pdxList.Count = 0 Then Return False
 
-      ' Get the current rtf line number we are in
-      intLine = GetEdtLine()
+      ' Get the line the caret is in: its rtf line number within the shown section
+      intLine = GetEdtLine() + intSectFirst
 
       ' Go to the location in the translation [wbTrans] window
       frmMain.GotoTransLine(intLine)
@@ -1632,9 +1636,9 @@ Partial Module modMain
         Dim colstrLabels As StringColl = New StringColl
 
         Try
-            If tdlChart Is Nothing Then Return (False)
-            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return (False)
-            If tdlChart.Tables("Const").Rows.Count = 0 Then Return (False)
+            If tdlChart Is Nothing Then Return ("")
+            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return ("")
+            If tdlChart.Tables("Const").Rows.Count = 0 Then Return ("")
 
             strOut.Add("<h3>Chart quantities</h3><table><tr><td><b>Slot</b></td><td><b>Entropy</b></td><td><b>Usage</b></td><td><b>Fit</b></td></tr>", "")
 
@@ -1693,9 +1697,9 @@ Partial Module modMain
         Dim strOut As StringColl = New StringColl
 
         Try
-            If tdlChart Is Nothing Then Return (False)
-            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return (False)
-            If tdlChart.Tables("Const").Rows.Count = 0 Then Return (False)
+            If tdlChart Is Nothing Then Return ("")
+            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return ("")
+            If tdlChart.Tables("Const").Rows.Count = 0 Then Return ("")
 
             strOut.Add("<table><tr class=""bottom""><td><b>LocId</b></td>", "")
             Dim drowC(), drowSo() As DataRow
@@ -2236,7 +2240,7 @@ Partial Module modMain
 
       Return True
     Catch ex As Exception
-      HandleErr("modMain/DoChartSlots error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      HandleErr("modMain/GetChartSlot error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return False
     End Try
   End Function
@@ -2256,9 +2260,10 @@ Partial Module modMain
       ' ClauseId find the row.
       dtr.Item("SlotNo") = -1
       dtr.Item("ClauseId") = dtrParent.Item("ClauseId")
+      Return True
 
     Catch ex As Exception
-      HandleErr("modMain/MakeChart error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      HandleErr("modMain/AddChartConst error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return False
     End Try
   End Function
@@ -2353,12 +2358,12 @@ Partial Module modMain
                     If DoLike(strLabel, strFiniteVerb) Then
                         clsHead.Add("V1", "")
                         AddChartConst(dtrParent, "V1", strText)
-                        intVerbPos = ii
+                        intVerbPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, strAnyVerb) Then
                         clsHead.Add("V2", "")
                         AddChartConst(dtrParent, "V2", strText)
-                        intModPos = ii
+                        intModPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, "*NOM*|*SBJ*") AndAlso (Not strLabel Like "*PRD*") Then
                         ' subject can be "hidden"
@@ -2378,7 +2383,7 @@ Partial Module modMain
                         clsHead.Add("O1", "")
                         AddChartConst(dtrParent, "O1", strText)
 
-                    ElseIf strLabel Like "NP*OB2*|NP-DAT*|NP-INS*" Then
+                    ElseIf DoLike(strLabel, "NP*OB2*|NP-DAT*|NP-INS*") Then
                         clsHead.Add("O2", "")
                         AddChartConst(dtrParent, "O2", strText)
 
@@ -2415,7 +2420,7 @@ Partial Module modMain
                         AddChartConst(dtrParent, "AdjP", strText)
                         ' ADJP takes the V2 position only when no non-finite verb has been seen
                         ' earlier in the clause.
-                        If intModPos < 0 Then intModPos = ii
+                        If intModPos < 0 Then intModPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, "CP-REL*|CP-CLF*") Then
                         clsHead.Add("RC", "")
@@ -2465,7 +2470,7 @@ Partial Module modMain
                             AddChartConst(dtrParent, "AdvCl", strText)
                         End If
 
-                    ElseIf strLabel Like "CP-INF*|IP-INF*" Then
+                    ElseIf DoLike(strLabel, "CP-INF*|IP-INF*") Then
                         'infinitive clause
                         If bDoSub Then
                             dtrChild = AddOneDataRow(tdlChart, "Clause", "ClauseId", "", True)
@@ -2535,7 +2540,7 @@ Partial Module modMain
 
             ' Children are joined with spaces. A bracket opens before the finite verb's entry and
             ' closes after the V2/AdjP entry. For children S, V1, V2, O1 this gives "S [V1 V2]
-            ' O1". Positions are child indices, and the first entry never gets a bracket.
+            ' O1". Positions are entry indices, and the first entry never gets a bracket.
             If clsHead.Count() > 0 Then
                 strResult = clsHead.Item(0)
                 For ii = 1 To clsHead.Count() - 1
@@ -2821,12 +2826,12 @@ Partial Module modMain
                     intSectSize = intSectLast - intSectFirst + 1
                 End If
             Else
-                ' For a section that is not the last, intSectLast is the first index of the next
-                ' section, so intSectSize = last - first. For ids 1 and 40 that gives first 0,
-                ' last 39 and size 39, covering 0..38. In the last section intSectLast is
-                ' inclusive instead. intSectSize is the line count in both cases.
-                intSectLast = CInt(pdxSection(intSection + 1).Attributes("forestId").Value - 1)
-                intSectSize = intSectLast - intSectFirst
+                ' For a section that is not the last, intSectLast is the index before the first
+                ' one of the next section. For ids 1 and 40 that gives first 0, last 38 and size
+                ' 39, covering 0..38. intSectLast is inclusive and intSectSize is the line count
+                ' in both cases.
+                intSectLast = CInt(pdxSection(intSection + 1).Attributes("forestId").Value - 1) - 1
+                intSectSize = intSectLast - intSectFirst + 1
             End If
             Return True
 
@@ -2908,7 +2913,9 @@ Partial Module modMain
             ' helpers work on text already present.
             rtbThis.Clear()
             rtbThis.SelectionColor = Color.Black
-            rtbThis.Text = clsText.Text
+            ' The lines are joined by a single LF, the one character per break that arLeft counts
+            ' (a RichTextBox may keep a CRLF as two).
+            rtbThis.Text = clsText.Text.Replace(vbCrLf, vbLf)
             rtbThis.Font = New Font(rtbThis.Font, FontStyle.Regular)
             rtbThis.SelectionFont = rtbThis.Font
 
@@ -3740,7 +3747,7 @@ Partial Module modMain
     Dim intPercentage As Integer
 
     Try
-      If pdxList Is Nothing Then Return ""
+      If pdxList Is Nothing Then Return -1
       For n As Integer = 0 To pdxList.Count - 1
         ' Example: at n=0 of 4 segments this gives (1*100)\4 = 25%.
         intPercentage = ((n + 1) * 100) \ pdxList.Count
@@ -3964,7 +3971,7 @@ Partial Module modMain
       Loop
       strIn = Mid(strIn, intI)
       intI = strIn.Length()
-      Do While intI > 1 AndAlso (InStr(tcsTrim, Mid(strIn, intI - 1, 1), vbBinaryCompare) > 0 AndAlso intI <= strIn.Length)
+      Do While intI > 1 AndAlso (InStr(tcsTrim, Mid(strIn, intI, 1), vbBinaryCompare) > 0 AndAlso intI <= strIn.Length)
         intI -= 1
       Loop
       strIn = Left(strIn, intI)
@@ -3981,7 +3988,11 @@ Partial Module modMain
     Try
       ' The check is on the DataSet, but what gets written is pdxCrpDbase.
       If tdlResults Is Nothing Then Return False
-      pdxCrpDbase.Save(strFile)
+      ' Rows added to the tables (CorpusAddFile) make the XmlDataDocument put a DataSet element
+      ' above CrpOview, so CrpOview is written as the root of the file.
+      Using wrThis As XmlWriter = XmlWriter.Create(strFile, New XmlWriterSettings With {.Indent = True})
+        pdxCrpDbase.SelectSingleNode("//CrpOview").WriteTo(wrThis)
+      End Using
       Status("Saved results database " & strFile & " at: " & Format(Now, "g"), -1)
       Return True
 
@@ -6118,8 +6129,9 @@ Partial Module modMain
       If ipStart = 0 Then Return ""
       ipEnd = InStr(strFirst, ">")
       If ipEnd = 0 Then Return ""
-      ' For the line "<TEI>", ipStart = 1 and ipEnd = 5, so Mid(s, 2, 3) gives "TEI".
-      Return Mid(strFirst, ipStart + 1, ipEnd - ipStart - 1)
+      ' For the line "<TEI>", ipStart = 1 and ipEnd = 5, so Mid(s, 2, 3) gives "TEI". The name
+      ' ends at the first space, so "<TEI xmlns=...>" also gives "TEI".
+      Return Split(Mid(strFirst, ipStart + 1, ipEnd - ipStart - 1), " ")(0)
     Catch ex As System.Exception
       ' Error in XMLFileType
       HandleErr("modMain/XmlFileType error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
@@ -6217,8 +6229,85 @@ Partial Module modMain
     End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   eTreeSentence
+  ' Goal:   Re-derive the sentence of the forest from its trees: the texts of its eLeaf
+  '           elements in order, separated by spaces, leaving out the empty ones (Type Star
+  '           or Zero) and those below a CODE node.
+  '           [bDoOrg]: the sentence becomes the seg of the org layer
+  '           [bDoEng]: an empty seg of the eng layer gets the sentence (in letters)
+  '           [bAdapt]: each eTree gets the @from/@to positions (1-based, within the
+  '             sentence) of its first and last character; one without words loses them
+  '           [ndxTarget] is the node the caller works from; the sentence is made from
+  '           [ndxForest] alone.
+  '         Returns True when the forest has changed
+  ' ------------------------------------------------------------------------------------
   Public Function eTreeSentence(ByRef ndxForest As XmlNode, ByRef ndxTarget As XmlNode, ByVal bDoOrg As Boolean, ByVal bDoEng As Boolean, ByVal bAdapt As Boolean) As Boolean
-    Throw New NotImplementedException()
+    Dim colPos As New Dictionary(Of XmlNode, Integer) ' Start (1-based) of each word leaf
+    Dim strSent As String = ""  ' The sentence
+    Dim strText As String       ' Text of one leaf
+    Dim bChanged As Boolean = False
+    Dim intFrom As Integer
+    Dim intTo As Integer
+    Dim ndxSeg As XmlNode
+
+    Try
+      If (ndxForest Is Nothing) Then Return False
+      For Each ndxLeaf As XmlNode In ndxForest.SelectNodes("./descendant::eLeaf")
+        strText = GetAttrValue(ndxLeaf, "Text")
+        If (strText = "") OrElse DoLike(GetAttrValue(ndxLeaf, "Type"), "Star|Zero") OrElse
+           (ndxLeaf.SelectSingleNode("./ancestor::eTree[@Label='CODE']") IsNot Nothing) Then Continue For
+        If (strSent <> "") Then strSent &= " "
+        colPos(ndxLeaf) = strSent.Length + 1
+        strSent &= strText
+      Next
+      SetXmlDocument(ndxForest.OwnerDocument, "")
+      ' The layers
+      If (bDoOrg) Then
+        ndxSeg = ndxForest.SelectSingleNode("./div[@lang='org']/seg")
+        If (ndxSeg Is Nothing) Then
+          AddXmlChild(ndxForest, "div", "lang", "org", "attribute", "seg", strSent, "child")
+          bChanged = True
+        ElseIf (ndxSeg.InnerText <> strSent) Then
+          ndxSeg.InnerText = strSent
+          bChanged = True
+        End If
+      End If
+      If (bDoEng) Then
+        ndxSeg = ndxForest.SelectSingleNode("./div[@lang='eng']/seg")
+        If (ndxSeg Is Nothing) Then
+          AddXmlChild(ndxForest, "div", "lang", "eng", "attribute", "seg", VernToEnglish(strSent), "child")
+          bChanged = True
+        ElseIf (ndxSeg.InnerText = "") AndAlso (strSent <> "") Then
+          ndxSeg.InnerText = VernToEnglish(strSent)
+          bChanged = True
+        End If
+      End If
+      ' The positions of the constituents
+      If (bAdapt) Then
+        For Each ndxTree As XmlNode In ndxForest.SelectNodes("./descendant::eTree")
+          intFrom = 0 : intTo = 0
+          For Each ndxLeaf As XmlNode In ndxTree.SelectNodes("./descendant::eLeaf")
+            If (colPos.ContainsKey(ndxLeaf)) Then
+              If (intFrom = 0) Then intFrom = colPos(ndxLeaf)
+              intTo = colPos(ndxLeaf) + GetAttrValue(ndxLeaf, "Text").Length - 1
+            End If
+          Next
+          If (intFrom = 0) Then
+            If (ndxTree.Attributes("from") IsNot Nothing) Then ndxTree.Attributes.RemoveNamedItem("from") : bChanged = True
+            If (ndxTree.Attributes("to") IsNot Nothing) Then ndxTree.Attributes.RemoveNamedItem("to") : bChanged = True
+          ElseIf (GetAttrValue(ndxTree, "from") <> CStr(intFrom)) OrElse (GetAttrValue(ndxTree, "to") <> CStr(intTo)) Then
+            AddXmlAttribute(ndxForest.OwnerDocument, ndxTree, "from", intFrom)
+            AddXmlAttribute(ndxForest.OwnerDocument, ndxTree, "to", intTo)
+            bChanged = True
+          End If
+        Next
+      End If
+      Return bChanged
+    Catch ex As Exception
+      HandleErr("modMain/eTreeSentence error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
   Public Function TravEtreeBack(ByRef nodThis As XmlNode, ByRef colNodes As NodeColl, ByRef tdlThis As DataSet) As Boolean
@@ -6573,12 +6662,162 @@ Partial Module modMain
     End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetResultsDbaseFeatures
+  ' Goal:   Put the [strAttr] values of the <Feature> children of the <Result> [ndxRes] in
+  '           [arPreds], in the order of the feature names in the ";"-list [strPreds]. An
+  '           empty [strPreds] gets the names of this Result's features, so that the next
+  '           Results give their values in the same columns; a feature a Result lacks gives ""
+  ' ------------------------------------------------------------------------------------
   Public Function GetResultsDbaseFeatures(ByRef strPreds As String, ByRef arPreds() As String, ByVal strAttr As String, ByRef ndxRes As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    Dim arName() As String  ' Names of the features, one per column
+    Dim intI As Integer     ' Counter
+
+    Try
+      If (ndxRes Is Nothing) Then Return False
+      If (strPreds = "") Then
+        For Each ndxFeat As XmlNode In ndxRes.SelectNodes("./Feature")
+          AddSemiStack(strPreds, GetAttrValue(ndxFeat, "Name"), True, ";")
+        Next
+      End If
+      arName = Split(strPreds, ";")
+      ReDim arPreds(arName.Length - 1)
+      For intI = 0 To arName.Length - 1
+        arPreds(intI) = ""
+        For Each ndxFeat As XmlNode In ndxRes.SelectNodes("./Feature")
+          If (GetAttrValue(ndxFeat, "Name") = arName(intI)) Then
+            arPreds(intI) = GetAttrValue(ndxFeat, strAttr)
+            Exit For
+          End If
+        Next
+      Next intI
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/GetResultsDbaseFeatures error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CorpusLoad
+  ' Goal:   Read the corpus results database [strFile] (root CrpOview) with its schema into
+  '           tdlResults, with pdxCrpDbase the same data as an XML document, and remember it
+  '           as the last corpus file (setting CrpLast)
+  ' ------------------------------------------------------------------------------------
+  Public Function CorpusLoad(ByVal strFile As String) As Boolean
+    Dim tdlThis As DataSet = Nothing      ' The results tables
+    Dim pdxThis As XmlDataDocument        ' The same data as XML
+
+    Try
+      If (strFile = "") OrElse (Not File.Exists(strFile)) Then
+        Status("Cannot find the corpus results database " & strFile)
+        Return False
+      End If
+      Status("Loading corpus results database " & strFile & "...")
+      If (Not CreateDataSet(strCrpResults, tdlThis)) Then Return False
+      ' The XmlDataDocument keeps the XML and the tables one; the XML may only be edited
+      ' (CorpusOrderBy) when the constraints are not enforced
+      tdlThis.EnforceConstraints = False
+      pdxThis = New XmlDataDocument(tdlThis)
+      pdxThis.Load(strFile)
+      If (pdxThis.DocumentElement Is Nothing) OrElse (pdxThis.DocumentElement.Name <> "CrpOview") Then
+        Status("Not a corpus results database: " & strFile)
+        Return False
+      End If
+      tdlResults = tdlThis
+      pdxResults = pdxThis
+      pdxCrpDbase = pdxThis
+      strResultDb = strFile
+      ' Remember it for the next start
+      strCrpLast = strFile
+      SetTableSetting(tdlSettings, "CrpLast", strCrpLast)
+      XmlSaveSettings(strSetFile)
+      Logging("Corpus results database " & strFile & " holds " & tdlResults.Tables("Result").Rows.Count & " results")
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/CorpusLoad error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   CorpusPrepareTimbl
+  ' Goal:   Write Timbl training and test files [strFile]... from the Results of the
+  '           database of the periods [arPerSel], by method "one" (one split with [intTrain]
+  '           percent for training), "ten" (tenfold) or "pla" (plain); log the files written
+  ' ------------------------------------------------------------------------------------
+  Public Function CorpusPrepareTimbl(ByVal strFile As String, ByVal strMethod As String, ByVal intTrain As Integer,
+                                     ByRef arPerSel() As String, ByRef strReport As String) As Boolean
+    Dim objTimbl As New Timbl   ' The preparer
+    Dim ndxRes As XmlNode       ' First Result
+    Dim intNum As Integer       ' Number of nodes Prepare visits
+    Dim intI As Integer         ' Counter
+
+    Try
+      strReport = ""
+      If (pdxCrpDbase Is Nothing) OrElse (strFile = "") Then Return False
+      ndxRes = pdxCrpDbase.SelectSingleNode("//Result")
+      If (ndxRes Is Nothing) Then Return False
+      ' Prepare walks the siblings of the first Result
+      intNum = ndxRes.ParentNode.ChildNodes.Count
+      objTimbl.Method = strMethod
+      objTimbl.Train = intTrain
+      bInterrupt = False
+      If (Not objTimbl.Prepare(strFile, ndxRes, intNum, arPerSel, strReport)) Then
+        Status("Timbl preparation failed")
+        Return False
+      End If
+      ' Log the files written
+      Select Case strMethod
+        Case "one"
+          Logging("Timbl files written: " & strFile & ".train, " & strFile & ".test", False)
+        Case "ten"
+          For intI = 1 To 10
+            Logging("Timbl files written: " & strFile & "_" & intI & ".train, " & strFile & "_" & intI & ".test", False)
+          Next intI
+        Case "pla"
+          Logging("Timbl file written: " & strFile & ".timbl", False)
+      End Select
+      Status("Timbl files ready")
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/CorpusPrepareTimbl error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   ClauseToHtml
+  ' Goal:   The HTML of the clause around the node (the nearest IP at or above it, else its
+  '           forest): the location, then the words of the clause, with the words of the
+  '           node itself in bold red
+  ' ------------------------------------------------------------------------------------
   Public Function ClauseToHtml(ByRef ndxThis As XmlNode) As String
-    Throw New NotImplementedException()
+    Dim ndxClause As XmlNode
+    Dim lstOwn As New List(Of XmlNode)
+    Dim colHtml As New StringColl
+    Dim strWord As String
+
+    Try
+      If (ndxThis Is Nothing) Then Return ""
+      ndxClause = ndxThis.SelectSingleNode("./ancestor-or-self::eTree[starts-with(@Label,'IP')][1]")
+      If (ndxClause Is Nothing) Then ndxClause = ndxThis.SelectSingleNode("./ancestor-or-self::forest[1]")
+      If (ndxClause Is Nothing) Then ndxClause = ndxThis
+      For Each ndxLeaf As XmlNode In ndxThis.SelectNodes("./descendant-or-self::eLeaf")
+        lstOwn.Add(ndxLeaf)
+      Next
+      For Each ndxLeaf As XmlNode In ndxClause.SelectNodes("./descendant-or-self::eLeaf")
+        If (DoLike(GetAttrValue(ndxLeaf, "Type"), "Star|Zero")) Then Continue For
+        strWord = Net.WebUtility.HtmlEncode(VernToEnglish(GetAttrValue(ndxLeaf, "Text")))
+        If (lstOwn.Contains(ndxLeaf)) Then strWord = "<b><font color='red'>" & strWord & "</font></b>"
+        colHtml.Add(strWord)
+      Next
+      Return "<html><body><p><small>[" & Net.WebUtility.HtmlEncode(GetAttrValue(ndxThis.SelectSingleNode("./ancestor-or-self::forest[1]"), "Location")) &
+        "]</small></p><p>" & colHtml.Text.Replace(vbCrLf, " ") & "</p></body></html>"
+    Catch ex As Exception
+      HandleErr("modMain/ClauseToHtml error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
   Public Function AddRevDesc(ByRef pdxThis As XmlDocument, ByVal strUser As String, ByVal strDate As String, ByVal strWhat As String) As Boolean
