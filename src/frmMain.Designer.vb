@@ -61,6 +61,9 @@ Partial Class frmMain
     Me.mnuChart = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChartWordOrder = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChartChart = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCoref = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorefAuto = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorefAsk = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTools = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuToolsFeatDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
@@ -117,7 +120,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuTools})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuCoref, Me.mnuTools})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -403,6 +406,22 @@ Partial Class frmMain
     Me.mnuChartChart.Name = "mnuChartChart"
     Me.mnuChartChart.Text = "&Chart..."
     '
+    'mnuCoref
+    '
+    Me.mnuCoref.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorefAuto, Me.mnuCorefAsk})
+    Me.mnuCoref.Name = "mnuCoref"
+    Me.mnuCoref.Text = "C&oreference"
+    '
+    'mnuCorefAuto
+    '
+    Me.mnuCorefAuto.Name = "mnuCorefAuto"
+    Me.mnuCorefAuto.Text = "Resolve &automatically"
+    '
+    'mnuCorefAsk
+    '
+    Me.mnuCorefAsk.Name = "mnuCorefAsk"
+    Me.mnuCorefAsk.Text = "Resolve with &questions"
+    '
     'mnuTools
     '
     Me.mnuTools.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuToolsFeatDict})
@@ -648,6 +667,9 @@ Partial Class frmMain
   Friend WithEvents mnuChart As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChartWordOrder As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChartChart As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCoref As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorefAuto As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorefAsk As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuToolsFeatDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem

@@ -454,6 +454,27 @@ Public Class frmMain
   End Sub
 
   ' ------------------------------------------------------------------------------------
+  ' Name:   mnuCoref..._Click
+  ' Goal:   The Coreference menu: resolve the coreference of the open text automatically,
+  '           or with questions on doubtful antecedents; the report goes to the log, and the
+  '           editor shows the links in the colours of their RefType
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuCorefAuto_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorefAuto.Click
+    CorefJob(True)
+  End Sub
+
+  Private Sub mnuCorefAsk_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorefAsk.Click
+    CorefJob(False)
+  End Sub
+
+  Private Sub CorefJob(ByVal bFullyAuto As Boolean)
+    If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
+    modAuto.AutoPopulate(bFullyAuto)
+    ShowSection(tbEdtMain, intCurrentSection)
+    TabControl1.SelectedTab = tpEdit
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   mnuToolsFeatDict_Click
   ' Goal:   Load one category of the feature dictionary (Verb and VbType from a file of
   '           vern;src;type lines, PrepNorm from vern;type lines, Adverb from the settings'

@@ -7,9 +7,7 @@ Public Class CorefTests
   Private Sub OpenText(ByVal strName As String)
     TestEnv.NewDocDir()
     Assert.True(modUtil.InitSettings())
-    Assert.True(modXML.ReadXmlDoc(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "coref", strName & ".psdx"),
-                                  modMain.pdxCurrentFile, ""))
-    Assert.True(modMain.InitCurrentFile())
+    Assert.True(modMain.LoadOneFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "coref", strName & ".psdx")))
   End Sub
 
   Private Function Coref(ByVal intId As Integer, ByVal strName As String) As String
@@ -43,16 +41,15 @@ Public Class CorefTests
 
   <Fact>
   Public Sub ChainDictionaryLetsAHeadReferToAnother()
+    ' "John came in. The king sat down.": without an entry "The king" (NP 8) is New
     OpenText("dict")
-    ' Without an entry "The king" (NP 8) cannot refer back to "John" (NP 2)
     Assert.True(modAuto.AutoPopulate(True))
     Assert.Equal("New", Coref(8, "RefType"))
 
+    ' The chain dictionary lets "king" refer back to "John" (NP 2)
     File.WriteAllText(modMain.strChainDict, "<ChainDictionary><Entry EntryId='1' Head='king' Ant='John' /></ChainDictionary>")
     Assert.True(modDict.TryReadChainDict())
-    Assert.True(modDict.ChainDictHas("king", "John", ""))
-    OpenText("dict")
-    Assert.True(modDict.TryReadChainDict())
+    Assert.True(modMain.LoadOneFile(modMain.strCurrentFile))
     Assert.True(modAuto.AutoPopulate(True))
     Assert.Equal("Identity", Coref(8, "RefType"))
     Assert.Equal("2", Coref(8, "Ref"))
