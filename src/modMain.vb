@@ -6824,14 +6824,35 @@ Partial Module modMain
     Throw New NotImplementedException()
   End Function
 
+  ' ----------- The eTrees of the open text by Id, for IdToNode ------------------------------
+  Private loc_pdxIdIndex As XmlDocument = Nothing
+  Private loc_dicIdIndex As Dictionary(Of Integer, XmlNode) = Nothing
+
   ' ------------------------------------------------------------------------------------
   ' Name:   IdToNode
-  ' Goal:   The eTree of the open text with this Id, or Nothing
+  ' Goal:   The eTree of the open text with this Id (the first one), or Nothing. The eTrees
+  '           are indexed by Id once (the coreference resolution looks up thousands of them);
+  '           the index is made again for another text, or when a node is not found or no
+  '           longer in the text with that Id.
   ' ------------------------------------------------------------------------------------
   Public Function IdToNode(ByVal objId As Object) As XmlNode
+    Dim ndxThis As XmlNode = Nothing
+    Dim intId As Integer
+
     Try
       If (pdxCurrentFile Is Nothing) OrElse (Not IsNumeric(objId)) Then Return Nothing
-      Return pdxCurrentFile.SelectSingleNode("//eTree[@Id=" & CInt(objId) & "]")
+      intId = CInt(objId)
+      If (loc_pdxIdIndex Is pdxCurrentFile) AndAlso (loc_dicIdIndex.TryGetValue(intId, ndxThis)) AndAlso
+         (ndxThis.ParentNode IsNot Nothing) AndAlso (Val(GetAttrValue(ndxThis, "Id")) = intId) Then Return ndxThis
+      loc_dicIdIndex = New Dictionary(Of Integer, XmlNode)
+      For Each ndxNode As XmlNode In pdxCurrentFile.SelectNodes("//eTree[@Id]")
+        If (IsNumeric(ndxNode.Attributes("Id").Value)) AndAlso (Not loc_dicIdIndex.ContainsKey(CInt(ndxNode.Attributes("Id").Value))) Then
+          loc_dicIdIndex(CInt(ndxNode.Attributes("Id").Value)) = ndxNode
+        End If
+      Next
+      loc_pdxIdIndex = pdxCurrentFile
+      If (loc_dicIdIndex.TryGetValue(intId, ndxThis)) Then Return ndxThis
+      Return Nothing
     Catch ex As Exception
       HandleErr("modMain/IdToNode error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return Nothing
