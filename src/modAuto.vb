@@ -3808,14 +3808,16 @@ linkCreated:
 
     ' ------------------------------------------------------------------------------------
     ' Name:   IsInAntChain
-    ' Goal:   Whether the node is in the chain of a row of the antecedent stack (the row's
-    '           node, or one its links lead back to); [intBestAnt] is the index of the latest
-    '           such row
+    ' Goal:   Whether the node is in the chain of a row of the antecedent stack that may be
+    '           an antecedent (the row's node, or one its links lead back to, not passing
+    '           through a node of the source stack, which would close a circle); [intBestAnt]
+    '           is the index of the latest such row
     ' ------------------------------------------------------------------------------------
     Public Function IsInAntChain(ByRef ndxThis As XmlNode, ByRef intBestAnt As Integer) As Boolean
         Dim ndxChain As XmlNode
         Dim ndxNext As XmlNode
         Dim intId As Integer
+        Dim bIsLocal As Boolean
 
         Try
             intBestAnt = -1
@@ -3823,6 +3825,7 @@ linkCreated:
             intId = CInt(ndxThis.Attributes("Id").Value)
             For intI As Integer = tblAntStack.Rows.Count - 1 To 0 Step -1
                 If tblAntStack.Rows(intI).RowState = DataRowState.Deleted Then Continue For
+                If Not IsPossibleAntecedent(tblAntStack.Rows(intI), bIsLocal) Then Continue For
                 ndxChain = IdToNode(tblAntStack.Rows(intI)("Id"))
                 ' Links lead back in the text, so the walk ends
                 Do While ndxChain IsNot Nothing
@@ -3830,6 +3833,7 @@ linkCreated:
                         intBestAnt = intI
                         Return True
                     End If
+                    If GetSrcStack(ndxChain) >= 0 Then Exit Do
                     ndxNext = CorefDst(ndxChain)
                     If ndxNext IsNot Nothing AndAlso CInt(ndxNext.Attributes("Id").Value) >= CInt(ndxChain.Attributes("Id").Value) Then Exit Do
                     ndxChain = ndxNext

@@ -82,4 +82,18 @@ Public Class CorefTests
     Assert.Equal("", Coref(15, "Ref"))
     Assert.Equal("New", Coref(8, "RefType"))
   End Sub
+
+  <Fact>
+  Public Sub ResolvingAgainKeepsTheLinks()
+    ' "John came in. John loved his mother.": NP 8 refers to NP 2, "his" (12) to NP 8
+    OpenText("rerun")
+    Assert.True(modAuto.AutoPopulate(True))
+    Assert.Equal("2", Coref(8, "Ref"))
+    Assert.Equal("8", Coref(12, "Ref"))
+
+    ' A second run keeps them ("his" is resolved first, and its chain leads back through NP 8)
+    Assert.True(modAuto.AutoPopulate(True))
+    Assert.Equal("2", Coref(8, "Ref"))
+    Assert.Equal("8", Coref(12, "Ref"))
+  End Sub
 End Class
