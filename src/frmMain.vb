@@ -468,10 +468,14 @@ Public Class frmMain
   End Sub
 
   Private Sub CorefJob(ByVal bFullyAuto As Boolean)
+    Dim bDone As Boolean
+
     If pdxCurrentFile Is Nothing Then Status("First open a text") : Exit Sub
-    modAuto.AutoPopulate(bFullyAuto)
+    If bAutoBusy Then Exit Sub
+    bDone = modAuto.AutoPopulate(bFullyAuto)
     ShowSection(tbEdtMain, intCurrentSection)
     TabControl1.SelectedTab = tpEdit
+    Status(If(bDone, "Coreference resolved (the report is in the log)", "Coreference resolution stopped (see the log)"))
   End Sub
 
   ' ------------------------------------------------------------------------------------
