@@ -78,6 +78,13 @@ Partial Class frmMain
     Me.mnuLemmaVernPosCreate = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaVernPosSpread = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdaptTagged = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChains = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsText = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsSummary = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsOverlap = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsAnimacy = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
@@ -120,7 +127,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuCoref, Me.mnuTools})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuCoref, Me.mnuTools, Me.mnuChains})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -433,6 +440,42 @@ Partial Class frmMain
     Me.mnuToolsFeatDict.Name = "mnuToolsFeatDict"
     Me.mnuToolsFeatDict.Text = "&Feature dictionary..."
     '
+    'mnuChains
+    '
+    Me.mnuChains.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuChainsReport, Me.mnuChainsSave, Me.mnuChainsText, Me.mnuChainsSummary, Me.mnuChainsOverlap, Me.mnuChainsAnimacy})
+    Me.mnuChains.Name = "mnuChains"
+    Me.mnuChains.Text = "Chai&ns"
+    '
+    'mnuChainsReport
+    '
+    Me.mnuChainsReport.Name = "mnuChainsReport"
+    Me.mnuChainsReport.Text = "Chain &report"
+    '
+    'mnuChainsSave
+    '
+    Me.mnuChainsSave.Name = "mnuChainsSave"
+    Me.mnuChainsSave.Text = "&Save chains"
+    '
+    'mnuChainsText
+    '
+    Me.mnuChainsText.Name = "mnuChainsText"
+    Me.mnuChainsText.Text = "Chain &text..."
+    '
+    'mnuChainsSummary
+    '
+    Me.mnuChainsSummary.Name = "mnuChainsSummary"
+    Me.mnuChainsSummary.Text = "S&ummary over texts..."
+    '
+    'mnuChainsOverlap
+    '
+    Me.mnuChainsOverlap.Name = "mnuChainsOverlap"
+    Me.mnuChainsOverlap.Text = "Check &overlap..."
+    '
+    'mnuChainsAnimacy
+    '
+    Me.mnuChainsAnimacy.Name = "mnuChainsAnimacy"
+    Me.mnuChainsAnimacy.Text = "&Animacy along a chain..."
+    '
     'StatusStrip1
     '
     Me.StatusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tslStatus, Me.tspProgress, Me.tslSection})
@@ -684,6 +727,13 @@ Partial Class frmMain
   Friend WithEvents mnuLemmaVernPosCreate As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaVernPosSpread As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdaptTagged As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChains As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsText As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsSummary As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsOverlap As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsAnimacy As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar
