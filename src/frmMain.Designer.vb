@@ -35,6 +35,14 @@ Partial Class frmMain
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptPropaVerb = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptPropaText = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptPropaDict = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptLemmaCheck = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptLemmaEmpty = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptCatReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptTagReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptRemainReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictSfmToXml = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictMakeSfm = New System.Windows.Forms.ToolStripMenuItem()
@@ -205,8 +213,49 @@ Partial Class frmMain
     '
     'mnuAdapt
     '
+    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptPropaVerb, Me.mnuAdaptPropaText, Me.mnuAdaptPropaDict, Me.mnuAdaptLemmaCheck, Me.mnuAdaptLemmaEmpty, Me.mnuAdaptCatReport, Me.mnuAdaptTagReport, Me.mnuAdaptRemainReport})
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
+    '
+    'mnuAdaptPropaVerb
+    '
+    Me.mnuAdaptPropaVerb.Name = "mnuAdaptPropaVerb"
+    Me.mnuAdaptPropaVerb.Text = "Propagate lemmas into texts: &verbs..."
+    '
+    'mnuAdaptPropaText
+    '
+    Me.mnuAdaptPropaText.Name = "mnuAdaptPropaText"
+    Me.mnuAdaptPropaText.Text = "Propagate lemmas into texts: &all words..."
+    '
+    'mnuAdaptPropaDict
+    '
+    Me.mnuAdaptPropaDict.Name = "mnuAdaptPropaDict"
+    Me.mnuAdaptPropaDict.Text = "Propagate lemmas into texts from the &MorphDict..."
+    '
+    'mnuAdaptLemmaCheck
+    '
+    Me.mnuAdaptLemmaCheck.Name = "mnuAdaptLemmaCheck"
+    Me.mnuAdaptLemmaCheck.Text = "&Check and fill the lemmas of the open text..."
+    '
+    'mnuAdaptLemmaEmpty
+    '
+    Me.mnuAdaptLemmaEmpty.Name = "mnuAdaptLemmaEmpty"
+    Me.mnuAdaptLemmaEmpty.Text = "&Remove the lemmas of the run of 25-4-2013 from the open text"
+    '
+    'mnuAdaptCatReport
+    '
+    Me.mnuAdaptCatReport.Name = "mnuAdaptCatReport"
+    Me.mnuAdaptCatReport.Text = "Cate&gories report of a folder..."
+    '
+    'mnuAdaptTagReport
+    '
+    Me.mnuAdaptTagReport.Name = "mnuAdaptTagReport"
+    Me.mnuAdaptTagReport.Text = "&Tagging report of a folder..."
+    '
+    'mnuAdaptRemainReport
+    '
+    Me.mnuAdaptRemainReport.Name = "mnuAdaptRemainReport"
+    Me.mnuAdaptRemainReport.Text = "R&emain report of a folder..."
     '
     'mnuDict
     '
@@ -400,6 +449,14 @@ Partial Class frmMain
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptPropaVerb As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptPropaText As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptPropaDict As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptLemmaCheck As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptLemmaEmpty As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptCatReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptTagReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptRemainReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictSfmToXml As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictMakeSfm As System.Windows.Forms.ToolStripMenuItem

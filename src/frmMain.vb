@@ -276,6 +276,197 @@ Public Class frmMain
   End Function
 
   ' ------------------------------------------------------------------------------------
+  ' Name:   mnuAdapt..._Click
+  ' Goal:   The Adapt menu: propagate the lemmas of the morphology dictionary into the
+  '           texts the user chooses, check and fill the lemmas of the open text, and the
+  '           reports of a folder of texts
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuAdaptPropaVerb_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptPropaVerb.Click
+    Dim arFiles() As String = AdaptAskTexts("Texts whose verbs get their lemma")
+
+    If (arFiles Is Nothing) OrElse (Not LemmaJobStart()) Then Exit Sub
+    For Each strFile As String In arFiles
+      If bInterrupt Then Exit For
+      AdaptLog("Lemmas of the verbs", strFile, modAdapt.OneMorphPropaVerb(strFile))
+    Next
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuAdaptPropaText_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptPropaText.Click
+    Dim arFiles() As String = AdaptAskTexts("Texts whose words get their lemma")
+    Dim bDataset As Boolean = False
+    Dim bChanged As Boolean = False
+
+    If (arFiles Is Nothing) OrElse (Not LemmaJobStart()) Then Exit Sub
+    For Each strFile As String In arFiles
+      If bInterrupt Then Exit For
+      AdaptLog("Lemmas of the words", strFile, modAdapt.OneMorphPropaText(strFile, bDataset))
+      bChanged = bChanged OrElse bDataset
+    Next
+    If bChanged Then LemmaDictSave()
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuAdaptPropaDict_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptPropaDict.Click
+    Dim arFiles() As String = AdaptAskTexts("Texts whose words get their lemma from the MorphDict")
+    Dim strDirOut As String
+    Dim strOut As String
+    Dim bAsk As Boolean
+    Dim bDone As Boolean
+
+    If (arFiles Is Nothing) Then Exit Sub
+    strDirOut = AdaptAskFolder("Folder for the adapted texts")
+    If (strDirOut = "") OrElse (Not LemmaJobStart()) Then Exit Sub
+    bAsk = (MsgBox("Ask which entry to take when a word has more than one?", MsgBoxStyle.YesNo, "Propagate lemmas") = MsgBoxResult.Yes)
+    For Each strFile As String In arFiles
+      If bInterrupt Then Exit For
+      strOut = Path.Combine(strDirOut, Path.GetFileName(strFile))
+      bDone = modAdapt.OneMorphPropaFile(strFile, strOut, bAsk)
+      If bDone AndAlso (Not File.Exists(strOut)) Then
+        Logging("No lemma to add in " & strFile, True)
+      Else
+        AdaptLog("Lemmas from the MorphDict", strOut, bDone)
+      End If
+    Next
+    LemmaDictSave()
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuAdaptLemmaCheck_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptLemmaCheck.Click
+    Dim strLang As String
+    Dim intDone As Integer = 0
+    Dim intNeed As Integer = 0
+
+    If (Not AdaptTextOpen()) Then Exit Sub
+    strLang = AdaptAskLanguage("Check and fill the lemmas")
+    If (strLang = "") Then Exit Sub
+    If modAdapt.OneTaggedCheckPdx(pdxCurrentFile, intDone, intNeed, "", strLang) Then
+      Logging("Lemmas (" & strLang & ") of " & strCurrentFile & ": " & intDone & " words had one, " & intNeed & " had none", True)
+      LemmaDictSave()
+    Else
+      Logging("Could not check the lemmas of " & strCurrentFile, True)
+    End If
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuAdaptLemmaEmpty_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptLemmaEmpty.Click
+    Dim bChanged As Boolean = False
+
+    If (Not AdaptTextOpen()) Then Exit Sub
+    If (Not modAdapt.OneEmptyLemmaCheck(pdxCurrentFile, bChanged)) Then
+      Logging("Could not remove the lemmas from " & strCurrentFile, True)
+    ElseIf bChanged Then
+      SetDirty(True)
+      Logging("Removed the lemmas of the run of 25-4-2013 from " & strCurrentFile & " (not saved yet)", True)
+    Else
+      Logging("No lemmas of the run of 25-4-2013 in " & strCurrentFile, True)
+    End If
+    TabControl1.SelectedTab = tpLog
+  End Sub
+
+  Private Sub mnuAdaptCatReport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptCatReport.Click
+    Dim strDir As String = AdaptAskFolder("Folder of texts for the categories report")
+    Dim strFile As String = ""
+
+    If (strDir = "") OrElse (Not LemmaJobStart()) Then Exit Sub
+    AdaptReport("Categories report", modAdapt.MorphCategories(strDir, strFile), strFile)
+  End Sub
+
+  Private Sub mnuAdaptTagReport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptTagReport.Click
+    Dim strDir As String = AdaptAskFolder("Folder of texts for the tagging report (their lemmas are checked and filled)")
+    Dim strLang As String
+    Dim strLabels As String = ""
+    Dim strFile As String = ""
+
+    If (strDir = "") Then Exit Sub
+    strLang = AdaptAskLanguage("Tagging report")
+    If (strLang = "") Then Exit Sub
+    Select Case MsgBox("Only the verbs?", MsgBoxStyle.YesNoCancel, "Tagging report")
+      Case MsgBoxResult.Yes : strLabels = strVerbAffirm
+      Case MsgBoxResult.Cancel : Exit Sub
+    End Select
+    AdaptReport("Tagging report", modAdapt.MakeTaggingReport(strDir, strFile, strLabels, strLang), strFile)
+  End Sub
+
+  Private Sub mnuAdaptRemainReport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptRemainReport.Click
+    Dim strDir As String = AdaptAskFolder("Folder of texts for the remain report")
+    Dim strLang As String
+    Dim strFile As String = ""
+
+    If (strDir = "") Then Exit Sub
+    strLang = AdaptAskLanguage("Remain report")
+    If (strLang = "") Then Exit Sub
+    AdaptReport("Remain report", modAdapt.MakeRemainReport(strDir, strFile, strLang), strFile)
+  End Sub
+
+  ' The texts (.psdx) the user chooses, or Nothing
+  Private Function AdaptAskTexts(ByVal strTitle As String) As String()
+    With OpenFileDialog1
+      .Title = strTitle
+      .InitialDirectory = strWorkDir
+      .Filter = "Texts (*.psdx)|*.psdx|All files (*.*)|*.*"
+      .FileName = ""
+      .Multiselect = True
+      Try
+        If (.ShowDialog() <> DialogResult.OK) Then Return Nothing
+        Return .FileNames
+      Finally
+        .Multiselect = False
+        .Title = ""
+      End Try
+    End With
+  End Function
+
+  ' The folder the user chooses, or ""
+  Private Function AdaptAskFolder(ByVal strTitle As String) As String
+    Using dlgFolder As New FolderBrowserDialog
+      dlgFolder.Description = strTitle
+      dlgFolder.SelectedPath = strWorkDir
+      If (dlgFolder.ShowDialog() <> DialogResult.OK) Then Return ""
+      Return dlgFolder.SelectedPath
+    End Using
+  End Function
+
+  ' Ask for the dictionary of the lemmas (OEB, OED or MED) and load the MorphDict they are
+  '   looked up in: MorphDictME.xml for MED, the OE dictionary for the others; "" for none
+  Private Function AdaptAskLanguage(ByVal strTitle As String) As String
+    Dim strLang As String = UCase(Trim(InputBox("Dictionary of the lemmas (OEB, OED or MED):", strTitle, "OEB")))
+
+    If (strLang = "") Then Return ""
+    If (strLang <> "OEB") AndAlso (strLang <> "OED") AndAlso (strLang <> "MED") Then
+      Status("The dictionary is OEB, OED or MED")
+      Return ""
+    End If
+    LemmaDictLoad(If(strLang = "MED", "MorphDictME.xml", strMorphDictName))
+    If (tdlMorphDict Is Nothing) Then Return ""
+    Return strLang
+  End Function
+
+  ' The jobs on the open text need one
+  Private Function AdaptTextOpen() As Boolean
+    If (pdxCurrentFile IsNot Nothing) AndAlso (strCurrentFile <> "") Then Return True
+    Status("First open a text")
+    Return False
+  End Function
+
+  ' Log how a job on a text ended
+  Private Sub AdaptLog(ByVal strJob As String, ByVal strFile As String, ByVal bDone As Boolean)
+    Logging(strJob & If(bDone, ": done in ", ": stopped in ") & strFile, True)
+  End Sub
+
+  ' Log the report file and show the report
+  Private Sub AdaptReport(ByVal strJob As String, ByVal bDone As Boolean, ByVal strFile As String)
+    If (bDone) Then
+      Logging(strJob & ": " & strFile, True)
+      wbReport.DocumentText = File.ReadAllText(strFile)
+      TabControl1.SelectedTab = tpReport
+    Else
+      Logging(strJob & ": stopped (see the log)", True)
+      TabControl1.SelectedTab = tpLog
+    End If
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   SetDirty
   ' Goal:   Mark the open text as changed (or saved): the title shows a "*" while it is
   ' ------------------------------------------------------------------------------------

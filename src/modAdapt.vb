@@ -298,7 +298,7 @@ Partial Module modAdapt
                 Loop
 
                 If bDo Then
-                    If AddRevDesc(pdxCurrentFile, strUserName, Format(Now, "g"), "MorphPropagate Verb") Then
+                    If AddRevDesc(pdxCurrentFile, strUserName, Format(Now, "g"), "MorphPropagate Text") Then
                         strLabel = "Saving adapted file..."
                         Status(strLabel, -1)
                         pdxCurrentFile.Save(strInFile)
@@ -457,7 +457,7 @@ Partial Module modAdapt
                                             Case "restr"
                                                 ' --- si la feature-structure correspond à celle reçue, on prend
                                                 AddSemiStack(strMbr, arrR(0).Item("l"), False, ";")
-                                                If Not MorphDictAdd(strVern, strPos, strLg, arrR(0).Item("l"), arrR(0).Item("f") & "h=restr", False, -1, False) Then
+                                                If Not MorphDictAdd(strVern, strPos, strLg, arrR(0).Item("l"), arrR(0).Item("f") & ";h=restr", False, -1, False) Then
                                                     Logging("OneMorphPropaFile problem #2", True)
                                                     Return False
                                                 End If
@@ -587,7 +587,7 @@ Partial Module modAdapt
                     If AddRevDesc(pdxCurrentFile, strUserName, Format(Now, "g"), "MorphPropagation") Then
                         strLabel = "Saving adapted file..."
                         Status(strLabel, -1)
-                        pdxCurrentFile.Save(strInFile)
+                        pdxCurrentFile.Save(strOutFile)
                     End If
                 End If
 
@@ -610,14 +610,17 @@ Partial Module modAdapt
   ''' <summary>
   ''' loc_arOEfrom and loc_arOEto are parallel arrays. Entry i of the first is replaced by entry i
   ''' of the second, so the second must be at least as long as the first.
+  ''' They hold the spellings of the tagged form (StringOEtoTagged) that stand for one another:
+  ''' eth and thorn, yogh written "3" or "y"/"gh", and wynn.
   ''' </summary>
-  Private loc_arOEfrom() As String
-  Private loc_arOEto() As String
+  Private loc_arOEfrom() As String = {"dh", "3", "3", "uu", "ð", "þ", "ƿ"}
+  Private loc_arOEto() As String = {"th", "y", "gh", "w", "th", "th", "w"}
   ''' <summary>
   ''' This text is placed inside XPath predicates, so it must be a valid XPath boolean expression.
   ''' In the restricted query it is wrapped in parentheses and combined with "and".
+  ''' It takes the leaves of the words: vernacular text, not in a CODE node nor in a foreign word.
   ''' </summary>
-  Public strLeafCondition_NoFW As String
+  Public strLeafCondition_NoFW As String = "@Type='Vern' and not(parent::eTree[@Label='CODE' or starts-with(@Label,'FW')])"
 
   ''' <summary>
   ''' The first file that fails stops the run and returns False. No report is written and the
@@ -882,8 +885,8 @@ Partial Module modAdapt
 
   ''' <summary>
   ''' intDone and intNeed are reset here, so they hold only this document's counts. The document is
-  ''' saved only if a feature set was added, and the first failing step returns False without
-  ''' saving.
+  ''' saved only if a feature set or a default lemma was added, and the first failing step returns
+  ''' False without saving.
   ''' </summary>
   Public Function OneTaggedCheckPdx(ByRef pdxFile As XmlDocument,
                                     ByRef intDone As Integer, ByRef intNeed As Integer,
@@ -1019,10 +1022,12 @@ Partial Module modAdapt
                       ' Make a default correction
                       AddFeature(pdxCurrentFile, nM, "M", "l", "beon")
                       AddFeature(pdxCurrentFile, nM, "M", "s", "BT3713")
+                      bFeatSetAdded = True
                     ElseIf DoLike(strPos, "HV*|*+HV*") Then
                       ' Make a default correction
                       AddFeature(pdxCurrentFile, nM, "M", "l", "habban")
                       AddFeature(pdxCurrentFile, nM, "M", "s", "BT17802")
+                      bFeatSetAdded = True
                     End If
                   Case 1
                     ' Retrieve the data and add it in a complete featureset
@@ -1106,14 +1111,17 @@ Partial Module modAdapt
                       ' Make a default correction
                       AddFeature(pdxCurrentFile, nM, "M", "l", "ben")
                       AddFeature(pdxCurrentFile, nM, "M", "s", "MED4048")
+                      bFeatSetAdded = True
                     ElseIf DoLike(strPos, "HV*|*+HV*") Then
                       ' Make a default correction
                       AddFeature(pdxCurrentFile, nM, "M", "l", "haven")
                       AddFeature(pdxCurrentFile, nM, "M", "s", "MED20173")
+                      bFeatSetAdded = True
                     ElseIf DoLike(strPos, "D[OA]*|*+D[OA]*") Then
                       ' Make a default correction
                       AddFeature(pdxCurrentFile, nM, "M", "l", "don")
                       AddFeature(pdxCurrentFile, nM, "M", "s", "MED12367")
+                      bFeatSetAdded = True
                     ElseIf strPos = "MD" Then
                       ' What am I?
                       strLemmaSrc = ""
@@ -1151,6 +1159,7 @@ Partial Module modAdapt
                         ' Make a default correction
                         AddFeature(pdxCurrentFile, nM, "M", "l", strLemma)
                         AddFeature(pdxCurrentFile, nM, "M", "s", strLemmaSrc)
+                        bFeatSetAdded = True
                       End If
                     End If
                   Case 1
@@ -1590,9 +1599,9 @@ NextForest:
     Dim arOEtaggedEnc As String() = {"+t", "+a", "+d", "+g", "+e", "+T", "+A", "+D", "+G", "+E",
       "ǽ", "Æ", "æ", "ð", "đ", "þ", "Þ", "Đ", "ȝ", "Ȝ", "á", "à", "é", "è", "ë", "í", "ì", "ó", "ò", "ú", "ù", "ý", "Á", "É"}
     Dim arOEtaggedDec As String() = {"th", "ae", "dh", "gh", "e", "Th", "Ae", "Dh", "Gh", "E",
-      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "y", "Y", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "o", "y", "A", "E"}
+      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "y", "Y", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "u", "y", "A", "E"}
     Dim arOEtagged3Dec As String() = {"th", "ae", "dh", "3", "e", "Th", "Ae", "Dh", "3", "E",
-      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "3", "3", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "o", "y", "A", "E"}
+      "ae", "Ae", "ae", "dh", "dh", "th", "Th", "Dh", "3", "3", "a", "a", "e", "e", "e", "i", "i", "o", "o", "u", "u", "y", "A", "E"}
     Dim intCnt As Integer
 
     Try
@@ -2530,25 +2539,205 @@ NextForest:
       Return False
     End Try
   End Function
-    Public Function OneMorphCatFile(ByVal strFile As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
 
-    Public Function OneTaggingReportFile(ByVal strFile As String, ByRef intDone As Integer, ByRef intNeed As Integer, ByVal strLabels As String, ByVal strLngAbbr As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
+  ' The texts of the tagging report made now: the file title, with "done;need" as example
+  Private loc_colTagFiles As New StringColl
 
-    Public Function OneRemainReportFile(ByVal strFile As String, ByVal strLngAbbr As String, ByVal strLabels As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   OneMorphCatFile
+  ' Goal:   Count the words of one text by their tag in the Cat table of the MorphDict: one
+  '           more (Freq) for each word; a tag that is not there yet gets the main category
+  '           of the tag (MorphCatMain) as its Head
+  ' ------------------------------------------------------------------------------------
+  Public Function OneMorphCatFile(ByVal strFile As String) As Boolean
+    Dim ndxForest As XmlNode = Nothing  ' Forest of the text
+    Dim dtrCat() As DataRow             ' Row of the tag
+    Dim dtrNew As DataRow               ' New row
+    Dim strPos As String                ' Tag of the word
 
-    Public Function TagReport() As String
-        Throw New NotImplementedException()
-    End Function
+    Try
+      If tdlMorphDict Is Nothing Then Return False
+      If Not ReadXmlDoc(strFile, pdxFile, "") Then Return False
+      If Not GetFirstForest(pdxFile, ndxForest) Then Return False
+      Do While ndxForest IsNot Nothing
+        For Each ndxWord As XmlNode In ndxForest.SelectNodes("./descendant::eTree[child::eLeaf[" & strLeafCondition_NoFW & "]]")
+          strPos = GetAttrValue(ndxWord, "Label")
+          dtrCat = tdlMorphDict.Tables("Cat").Select("Pos='" & strPos.Replace("'", "''") & "'")
+          If dtrCat.Length > 0 Then
+            dtrCat(0)("Freq") = If(IsDBNull(dtrCat(0)("Freq")), 0, dtrCat(0)("Freq")) + 1
+          Else
+            dtrNew = tdlMorphDict.Tables("Cat").NewRow
+            dtrNew("Pos") = strPos
+            dtrNew("Head") = MorphCatMain(strPos, False)
+            dtrNew("Freq") = 1
+            tdlMorphDict.Tables("Cat").Rows.Add(dtrNew)
+          End If
+        Next
+        ndxForest = ndxForest.NextSibling
+      Loop
+      Return True
+    Catch ex As Exception
+      HandleErr("modAdapt/OneMorphCatFile error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
 
-    Public Function RemainReport() As String
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   OneTaggingReportFile
+  ' Goal:   Check and fill the lemmas of one text (OneTaggedCheckPdx, which saves it when
+  '           it changed), give its counts of words done and still needed, and keep them for
+  '           the table of texts (TagReport)
+  ' ------------------------------------------------------------------------------------
+  Public Function OneTaggingReportFile(ByVal strFile As String, ByRef intDone As Integer, ByRef intNeed As Integer, ByVal strLabels As String, ByVal strLngAbbr As String) As Boolean
+    Try
+      intDone = 0 : intNeed = 0
+      If Not ReadXmlDoc(strFile, pdxFile, "") Then Return False
+      strCurrentFile = strFile
+      pdxCurrentFile = pdxFile
+      If Not OneTaggedCheckPdx(pdxFile, intDone, intNeed, strLabels, strLngAbbr) Then Return False
+      loc_colTagFiles.Add(Path.GetFileNameWithoutExtension(strFile), intDone & ";" & intNeed)
+      Return True
+    Catch ex As Exception
+      HandleErr("modAdapt/OneTaggingReportFile error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   OneRemainReportFile
+  ' Goal:   Put the words of one text that have no lemma yet in the remains (tdlRemain):
+  '           one row per form, tag and text, with its count (Freq) and its first place
+  '           (forestId, eTreeId, Clause). A word remains as OneTaggedCheckPdx counts it:
+  '           for OEB without a Bosworth-Toller source, else without a lemma feature set.
+  '           The rows of an earlier report on the text are replaced.
+  ' ------------------------------------------------------------------------------------
+  Public Function OneRemainReportFile(ByVal strFile As String, ByVal strLngAbbr As String, ByVal strLabels As String) As Boolean
+    Dim ndxForest As XmlNode = Nothing  ' Forest of the text
+    Dim ndxWord As XmlNode              ' The eTree of a word
+    Dim ndxClause As XmlNode            ' Its clause
+    Dim ndlLeaves As XmlNodeList        ' The leaves of the words of a forest
+    Dim dtrRemain() As DataRow          ' Row of the word
+    Dim dtrNew As DataRow               ' New row
+    Dim strName As String               ' Title of the text
+    Dim strVern As String               ' Form of the word
+    Dim strPos As String                ' Its tag
+    Dim bRemains As Boolean             ' The word has no lemma yet
+
+    Try
+      If tdlRemain Is Nothing Then Return False
+      If Not ReadXmlDoc(strFile, pdxFile, "") Then Return False
+      strCurrentFile = strFile
+      pdxCurrentFile = pdxFile
+      strName = Path.GetFileNameWithoutExtension(strFile)
+      For Each dtrOld As DataRow In tdlRemain.Tables("Remain").Select("File='" & strName.Replace("'", "''") & "'")
+        dtrOld.Delete()
+      Next
+      If Not GetFirstForest(pdxFile, ndxForest) Then Return False
+      Do While ndxForest IsNot Nothing
+        If strLabels = "" Then
+          ndlLeaves = ndxForest.SelectNodes("./descendant::eLeaf[" & strLeafCondition_NoFW & "]")
+        Else
+          ndlLeaves = ndxForest.SelectNodes("./descendant::eLeaf[(" & strLeafCondition_NoFW & ") and parent::eTree[tb:matches(@Label, '" & strLabels & "')]]", conTb)
+        End If
+        For Each ndxLeaf As XmlNode In ndlLeaves
+          ndxWord = ndxLeaf.ParentNode
+          If strLngAbbr = "OEB" Then
+            bRemains = Not Regex.IsMatch(GetFeature(ndxWord, "M", "s"), "BT\d+")
+          Else
+            bRemains = (ndxWord.SelectSingleNode("./child::fs[@type='M']") Is Nothing)
+          End If
+          If bRemains Then
+            strVern = StringOEtoTagged(LCase(GetAttrValue(ndxLeaf, "Text")), False).Replace("$", "")
+            strPos = GetAttrValue(ndxWord, "Label")
+            dtrRemain = tdlRemain.Tables("Remain").Select("Vern='" & strVern.Replace("'", "''") & "' AND Pos='" & strPos.Replace("'", "''") &
+                                                          "' AND File='" & strName.Replace("'", "''") & "'")
+            If dtrRemain.Length > 0 Then
+              dtrRemain(0)("Freq") = dtrRemain(0)("Freq") + 1
+            Else
+              ndxClause = ndxWord.SelectSingleNode("./ancestor::eTree[starts-with(@Label,'IP')][1]")
+              If ndxClause Is Nothing Then ndxClause = ndxForest
+              dtrNew = tdlRemain.Tables("Remain").NewRow
+              dtrNew("Vern") = strVern
+              dtrNew("Pos") = strPos
+              dtrNew("Freq") = 1
+              dtrNew("File") = strName
+              dtrNew("forestId") = GetAttrValue(ndxForest, "forestId")
+              dtrNew("eTreeId") = GetAttrValue(ndxWord, "Id")
+              dtrNew("Clause") = NodeText(ndxClause, True)
+              tdlRemain.Tables("Remain").Rows.Add(dtrNew)
+            End If
+          End If
+        Next
+        ndxForest = ndxForest.NextSibling
+      Loop
+      Return True
+    Catch ex As Exception
+      HandleErr("modAdapt/OneRemainReportFile error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   TagReport
+  ' Goal:   The HTML table of the texts of the tagging report made now (OneTaggingReportFile):
+  '           words done and needed, and the percentage done; the list starts anew after it
+  ' ------------------------------------------------------------------------------------
+  Public Function TagReport() As String
+    Dim colHtml As New StringColl   ' The HTML
+    Dim arCount() As String         ' Done and need of a text
+    Dim intTotal As Integer         ' Words of a text
+    Dim intI As Integer             ' Counter
+
+    Try
+      colHtml.Add("<h2>Texts</h2><table><tr><td>Text</td><td>Done</td><td>Need</td><td>Percentage</td></tr>")
+      For intI = 0 To loc_colTagFiles.Count - 1
+        arCount = Split(loc_colTagFiles.Exmp(intI), ";")
+        intTotal = CInt(arCount(0)) + CInt(arCount(1))
+        colHtml.Add("<tr><td>" & Net.WebUtility.HtmlEncode(loc_colTagFiles(intI)) & "</td><td align='right'>" & arCount(0) &
+                    "</td><td align='right'>" & arCount(1) & "</td><td align='right'>" &
+                    If(intTotal = 0, "-", Format(100 * CInt(arCount(0)) / intTotal, "0.00")) & "</td></tr>")
+      Next intI
+      colHtml.Add("</table>")
+      loc_colTagFiles.Clear()
+      Return colHtml.Text
+    Catch ex As Exception
+      HandleErr("modAdapt/TagReport error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   RemainReport
+  ' Goal:   The HTML of the remains (tdlRemain): how many forms and words have no lemma
+  '           yet, and a table of them by tag and form, each with its count, text, forest
+  '           and clause
+  ' ------------------------------------------------------------------------------------
+  Public Function RemainReport() As String
+    Dim colHtml As New StringColl   ' The HTML
+    Dim dtrRemain() As DataRow      ' The remains
+    Dim intWords As Integer = 0     ' Number of words
+
+    Try
+      If tdlRemain Is Nothing Then Return ""
+      dtrRemain = tdlRemain.Tables("Remain").Select("", "Pos ASC, Vern ASC, File ASC")
+      For Each dtrThis As DataRow In dtrRemain
+        If IsNumeric(dtrThis("Freq")) Then intWords += CInt(dtrThis("Freq"))
+      Next
+      colHtml.Add("<h1>Remain report</h1><p>" & dtrRemain.Length & " forms (" & intWords & " words) have no lemma yet</p>")
+      colHtml.Add("<table><tr><td>Form</td><td>POS</td><td>Freq</td><td>Text</td><td>Forest</td><td>Clause</td></tr>")
+      For Each dtrThis As DataRow In dtrRemain
+        colHtml.Add("<tr><td>" & Net.WebUtility.HtmlEncode(dtrThis("Vern").ToString) & "</td><td>" & Net.WebUtility.HtmlEncode(dtrThis("Pos").ToString) &
+                    "</td><td align='right'>" & dtrThis("Freq").ToString & "</td><td>" & Net.WebUtility.HtmlEncode(dtrThis("File").ToString) &
+                    "</td><td align='right'>" & dtrThis("forestId").ToString & "</td><td>" &
+                    Net.WebUtility.HtmlEncode(VernToEnglish(dtrThis("Clause").ToString)) & "</td></tr>")
+      Next
+      colHtml.Add("</table>")
+      Return colHtml.Text
+    Catch ex As Exception
+      HandleErr("modAdapt/RemainReport error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
 
     Public Sub TagComment(ByVal strMsg As String)
         Throw New NotImplementedException()

@@ -3368,7 +3368,7 @@ linkCreated:
   ' ----------- Label patterns (DoLike) of verbs ---------------------------------------------
   Public strFiniteVerb As String = ""
   Public strAnyVerb As String = ""
-  Public strVerbAffirm As String = ""
+  Public strVerbAffirm As String = "VB*|VA*|BE*|BA*|HV*|HA*|AX*|MD*|DO*|DA*|RP+VB*|RP+VA*|RP+BE*|RP+HV*|RP+AX*|RP+DO*"
   Public strVerbBe As String = "BE*|BA*|*+BE*|*+BA*"
   Public strVerbHv As String = "HV*|HA*|*+HV*|*+HA*"
   Public strVerbDo As String = "DO*|DA*|*+DO*|*+DA*"

@@ -6514,8 +6514,37 @@ Partial Module modMain
     End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   AddRevDesc
+  ' Goal:   Note a revision of the text in its header: a <change who= when=>what</change>
+  '           in teiHeader/revisionDesc, each made when the text has none yet
+  ' ------------------------------------------------------------------------------------
   Public Function AddRevDesc(ByRef pdxThis As XmlDocument, ByVal strUser As String, ByVal strDate As String, ByVal strWhat As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxRoot As XmlNode    ' The document element (TEI)
+    Dim ndxHeader As XmlNode  ' Its teiHeader
+    Dim ndxRevDesc As XmlNode ' The revisionDesc of the header
+    Dim ndxChange As XmlNode  ' The new change
+
+    Try
+      If (pdxThis Is Nothing) OrElse (pdxThis.DocumentElement Is Nothing) Then Return False
+      ndxRoot = pdxThis.DocumentElement
+      ndxHeader = ndxRoot.SelectSingleNode("./*[local-name()='teiHeader']")
+      If (ndxHeader Is Nothing) Then
+        ndxHeader = ndxRoot.PrependChild(pdxThis.CreateElement("teiHeader", ndxRoot.NamespaceURI))
+      End If
+      ndxRevDesc = ndxHeader.SelectSingleNode("./*[local-name()='revisionDesc']")
+      If (ndxRevDesc Is Nothing) Then
+        ndxRevDesc = ndxHeader.AppendChild(pdxThis.CreateElement("revisionDesc", ndxRoot.NamespaceURI))
+      End If
+      ndxChange = ndxRevDesc.AppendChild(pdxThis.CreateElement("change", ndxRoot.NamespaceURI))
+      If (Not AddXmlAttribute(pdxThis, ndxChange, "who", strUser)) OrElse
+         (Not AddXmlAttribute(pdxThis, ndxChange, "when", strDate)) Then Return False
+      ndxChange.InnerText = strWhat
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/AddRevDesc error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
   ' ------------------------------------------------------------------------------------

@@ -4425,17 +4425,90 @@ Partial Module modMorph
     End Try
   End Function
 
-    Public Function MorphDictGenType(ByVal strPos As String, ByVal strLabel As String) As String
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphDictGenType
+  ' Goal:   How the MorphDict entries of a form with tag strPos are taken over to a word
+  '           whose parent has label strLabel, when the dictionary has them under other
+  '           parents only: "full" (lemma and features), "restr" (lemma only), or "" when
+  '           the Gen table has no decision for them yet
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphDictGenType(ByVal strPos As String, ByVal strLabel As String) As String
+    Dim dtrGen() As DataRow
 
-    Public Function MorphDictGenAdd(ByVal strPos As String, ByVal strLabel As String, ByVal strType As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
+    Try
+      If tdlMorphDict Is Nothing OrElse tdlMorphDict.Tables("Gen") Is Nothing Then Return ""
+      dtrGen = tdlMorphDict.Tables("Gen").Select("Pos='" & strPos.Replace("'", "''") & "' AND PrntLabel='" & strLabel.Replace("'", "''") & "'")
+      If dtrGen.Length = 0 Then Return ""
+      Return dtrGen(0)("Type").ToString
+    Catch ex As Exception
+      HandleErr("modMorph/MorphDictGenType error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
 
-    Public Function MorphVernPosParentAsk(ByVal strVern As String, ByVal strPos As String, ByVal strLabel As String, ByRef arRows() As DataRow, ByRef ndxThis As XmlNode, ByRef strFeat As String, ByRef strScope As String) As Integer
-        Throw New NotImplementedException()
-    End Function
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphDictGenAdd
+  ' Goal:   Store in the Gen table the decision strType ("full" or "restr") for tag strPos
+  '           under a parent with label strLabel, replacing an earlier one
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphDictGenAdd(ByVal strPos As String, ByVal strLabel As String, ByVal strType As String) As Boolean
+    Dim dtrGen() As DataRow
+    Dim dtrNew As DataRow
+
+    Try
+      If tdlMorphDict Is Nothing OrElse tdlMorphDict.Tables("Gen") Is Nothing Then Return False
+      dtrGen = tdlMorphDict.Tables("Gen").Select("Pos='" & strPos.Replace("'", "''") & "' AND PrntLabel='" & strLabel.Replace("'", "''") & "'")
+      If dtrGen.Length > 0 Then
+        dtrGen(0)("Type") = strType
+      Else
+        dtrNew = tdlMorphDict.Tables("Gen").NewRow
+        dtrNew("Pos") = strPos
+        dtrNew("PrntLabel") = strLabel
+        dtrNew("Type") = strType
+        tdlMorphDict.Tables("Gen").Rows.Add(dtrNew)
+      End If
+      Return True
+    Catch ex As Exception
+      HandleErr("modMorph/MorphDictGenAdd error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   MorphVernPosParentAsk
+  ' Goal:   Ask the user (frmMorph) which of the MorphDict rows arRows of form strVern (tag
+  '           strPos, found under other parents than strLabel) fits the word ndxThis, and
+  '           what goes for this tag under such a parent: strScope "full" (lemma and
+  '           features), "restr" (lemma only) or "word" (this word only, with the features
+  '           strFeat the user gives). Returns the index of the row chosen, or -1 when the
+  '           word is skipped; Cancel also stops the run (bInterrupt).
+  ' ------------------------------------------------------------------------------------
+  Public Function MorphVernPosParentAsk(ByVal strVern As String, ByVal strPos As String, ByVal strLabel As String, ByRef arRows() As DataRow, ByRef ndxThis As XmlNode, ByRef strFeat As String, ByRef strScope As String) As Integer
+    Try
+      strFeat = "" : strScope = ""
+      If arRows Is Nothing OrElse arRows.Length = 0 Then Return -1
+      With frmMorph
+        .Sentence = ClauseToHtml(ndxThis)
+        .SetChoices(arRows)
+        .AskScope(strVern, strPos, strLabel)
+        Select Case .ShowDialog()
+          Case DialogResult.OK
+            If .Choice < 0 Then Return -1
+            strScope = .Scope
+            strFeat = .Feat
+            Return .Choice
+          Case DialogResult.Cancel
+            bInterrupt = True
+            Return -1
+          Case Else
+            Return -1
+        End Select
+      End With
+    Catch ex As Exception
+      HandleErr("modMorph/MorphVernPosParentAsk error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return -1
+    End Try
+  End Function
 
     ' ------------------------------------------------------------------------------------
     ' Name:   MorphReadTaggedLexicon
