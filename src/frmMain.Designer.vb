@@ -21,6 +21,15 @@ Partial Class frmMain
   Private Sub InitializeComponent()
     Me.MenuStrip1 = New System.Windows.Forms.MenuStrip()
     Me.mnuFile = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileOpen = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileSepRecent = New System.Windows.Forms.ToolStripSeparator()
+    Me.mnuFileRecent1 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent2 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent3 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent4 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileRecent5 = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuFileSepExit = New System.Windows.Forms.ToolStripSeparator()
     Me.mnuFileExit = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorpus = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorpusRecent1 = New System.Windows.Forms.ToolStripMenuItem()
@@ -33,6 +42,13 @@ Partial Class frmMain
     Me.mnuCorpusSep1 = New System.Windows.Forms.ToolStripSeparator()
     Me.mnuTrans = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTransSection = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransRead = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransShow = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransEdit = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransStore = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransCheck = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTransHtml = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdaptPropaVerb = New System.Windows.Forms.ToolStripMenuItem()
@@ -50,6 +66,11 @@ Partial Class frmMain
     Me.mnuDictWebster = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictMedExtend = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictMedVerbs = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChart = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChartWordOrder = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChartChart = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuTools = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuToolsFeatDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaBestMatch = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaRewrite = New System.Windows.Forms.ToolStripMenuItem()
@@ -58,14 +79,32 @@ Partial Class frmMain
     Me.mnuLemmaVernposReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaDictReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaAsk = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaMedAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernPosCreate = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuLemmaVernPosSpread = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptTagged = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChains = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsSave = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsText = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsSummary = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsOverlap = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuChainsAnimacy = New System.Windows.Forms.ToolStripMenuItem()
     Me.StatusStrip1 = New System.Windows.Forms.StatusStrip()
     Me.tslStatus = New System.Windows.Forms.ToolStripStatusLabel()
     Me.tspProgress = New System.Windows.Forms.ToolStripProgressBar()
+    Me.tslSection = New System.Windows.Forms.ToolStripStatusLabel()
     Me.TabControl1 = New Cesax.TabArrow()
     Me.tpEdit = New System.Windows.Forms.TabPage()
     Me.tbEdtMain = New System.Windows.Forms.RichTextBox()
     Me.lboSection = New System.Windows.Forms.ListBox()
     Me.tpTree = New System.Windows.Forms.TabPage()
+    Me.litTree = New System.Windows.Forms.TreeView()
+    Me.tpTrans = New System.Windows.Forms.TabPage()
+    Me.tbTransTrn = New System.Windows.Forms.RichTextBox()
+    Me.tbTransOrg = New System.Windows.Forms.RichTextBox()
+    Me.tbTransEdit = New System.Windows.Forms.TextBox()
+    Me.cboTransLang = New System.Windows.Forms.ComboBox()
     Me.tpReport = New System.Windows.Forms.TabPage()
     Me.wbReport = New System.Windows.Forms.WebBrowser()
     Me.tpError = New System.Windows.Forms.TabPage()
@@ -77,10 +116,13 @@ Partial Class frmMain
     Me.tpRevision = New System.Windows.Forms.TabPage()
     Me.tbGenRevision = New System.Windows.Forms.RichTextBox()
     Me.OpenFileDialog1 = New System.Windows.Forms.OpenFileDialog()
+    Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
     Me.MenuStrip1.SuspendLayout()
     Me.StatusStrip1.SuspendLayout()
     Me.TabControl1.SuspendLayout()
     Me.tpEdit.SuspendLayout()
+    Me.tpTree.SuspendLayout()
+    Me.tpTrans.SuspendLayout()
     Me.tpReport.SuspendLayout()
     Me.tpError.SuspendLayout()
     Me.tpLog.SuspendLayout()
@@ -90,7 +132,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuTools, Me.mnuChains})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -98,9 +140,60 @@ Partial Class frmMain
     '
     'mnuFile
     '
-    Me.mnuFile.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFileExit})
+    Me.mnuFile.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFileOpen, Me.mnuFileSave, Me.mnuFileSepRecent, Me.mnuFileRecent1, Me.mnuFileRecent2, Me.mnuFileRecent3, Me.mnuFileRecent4, Me.mnuFileRecent5, Me.mnuFileSepExit, Me.mnuFileExit})
     Me.mnuFile.Name = "mnuFile"
     Me.mnuFile.Text = "&File"
+    '
+    'mnuFileOpen
+    '
+    Me.mnuFileOpen.Name = "mnuFileOpen"
+    Me.mnuFileOpen.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.O), System.Windows.Forms.Keys)
+    Me.mnuFileOpen.Text = "&Open..."
+    '
+    'mnuFileSave
+    '
+    Me.mnuFileSave.Name = "mnuFileSave"
+    Me.mnuFileSave.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.S), System.Windows.Forms.Keys)
+    Me.mnuFileSave.Text = "&Save"
+    '
+    'mnuFileSepRecent
+    '
+    Me.mnuFileSepRecent.Name = "mnuFileSepRecent"
+    Me.mnuFileSepRecent.Visible = False
+    '
+    'mnuFileRecent1
+    '
+    Me.mnuFileRecent1.Name = "mnuFileRecent1"
+    Me.mnuFileRecent1.Text = "&1"
+    Me.mnuFileRecent1.Visible = False
+    '
+    'mnuFileRecent2
+    '
+    Me.mnuFileRecent2.Name = "mnuFileRecent2"
+    Me.mnuFileRecent2.Text = "&2"
+    Me.mnuFileRecent2.Visible = False
+    '
+    'mnuFileRecent3
+    '
+    Me.mnuFileRecent3.Name = "mnuFileRecent3"
+    Me.mnuFileRecent3.Text = "&3"
+    Me.mnuFileRecent3.Visible = False
+    '
+    'mnuFileRecent4
+    '
+    Me.mnuFileRecent4.Name = "mnuFileRecent4"
+    Me.mnuFileRecent4.Text = "&4"
+    Me.mnuFileRecent4.Visible = False
+    '
+    'mnuFileRecent5
+    '
+    Me.mnuFileRecent5.Name = "mnuFileRecent5"
+    Me.mnuFileRecent5.Text = "&5"
+    Me.mnuFileRecent5.Visible = False
+    '
+    'mnuFileSepExit
+    '
+    Me.mnuFileSepExit.Name = "mnuFileSepExit"
     '
     'mnuFileExit
     '
@@ -155,7 +248,7 @@ Partial Class frmMain
     '
     'mnuTrans
     '
-    Me.mnuTrans.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuTransSection})
+    Me.mnuTrans.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuTransRead, Me.mnuTransShow, Me.mnuTransSection, Me.mnuTransEdit, Me.mnuTransStore, Me.mnuTransCheck, Me.mnuTransSave, Me.mnuTransHtml})
     Me.mnuTrans.Name = "mnuTrans"
     Me.mnuTrans.Text = "T&ranslation"
     '
@@ -165,9 +258,45 @@ Partial Class frmMain
     Me.mnuTransSection.Name = "mnuTransSection"
     Me.mnuTransSection.Text = "Current &section only"
     '
+    'mnuTransRead
+    '
+    Me.mnuTransRead.Name = "mnuTransRead"
+    Me.mnuTransRead.Text = "&Read translation file..."
+    '
+    'mnuTransShow
+    '
+    Me.mnuTransShow.Name = "mnuTransShow"
+    Me.mnuTransShow.Text = "Show translation &table"
+    '
+    'mnuTransEdit
+    '
+    Me.mnuTransEdit.Name = "mnuTransEdit"
+    Me.mnuTransEdit.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.T), System.Windows.Forms.Keys)
+    Me.mnuTransEdit.Text = "&Edit translation of the caret's line"
+    '
+    'mnuTransStore
+    '
+    Me.mnuTransStore.Name = "mnuTransStore"
+    Me.mnuTransStore.Text = "St&ore the edited line (Enter)"
+    '
+    'mnuTransCheck
+    '
+    Me.mnuTransCheck.Name = "mnuTransCheck"
+    Me.mnuTransCheck.Text = "&Add missing org/eng layers"
+    '
+    'mnuTransSave
+    '
+    Me.mnuTransSave.Name = "mnuTransSave"
+    Me.mnuTransSave.Text = "Save translation &without trees..."
+    '
+    'mnuTransHtml
+    '
+    Me.mnuTransHtml.Name = "mnuTransHtml"
+    Me.mnuTransHtml.Text = "E&xport language layer as HTML"
+    '
     'mnuLemma
     '
-    Me.mnuLemma.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuLemmaByDict, Me.mnuLemmaBestMatch, Me.mnuLemmaRewrite, Me.mnuLemmaSweep, Me.mnuLemmaResolveBT, Me.mnuLemmaVernposReport, Me.mnuLemmaDictReport, Me.mnuLemmaAsk})
+    Me.mnuLemma.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuLemmaByDict, Me.mnuLemmaBestMatch, Me.mnuLemmaRewrite, Me.mnuLemmaSweep, Me.mnuLemmaResolveBT, Me.mnuLemmaVernposReport, Me.mnuLemmaDictReport, Me.mnuLemmaAsk, Me.mnuLemmaMedAdapt, Me.mnuLemmaVernPosCreate, Me.mnuLemmaVernPosSpread})
     Me.mnuLemma.Name = "mnuLemma"
     Me.mnuLemma.Text = "&Lemma"
     '
@@ -211,11 +340,31 @@ Partial Class frmMain
     Me.mnuLemmaAsk.Name = "mnuLemmaAsk"
     Me.mnuLemmaAsk.Text = "&Ask for the lemma of a remaining word..."
     '
+    'mnuLemmaMedAdapt
+    '
+    Me.mnuLemmaMedAdapt.Name = "mnuLemmaMedAdapt"
+    Me.mnuLemmaMedAdapt.Text = "Adapt MorphDict to &MED..."
+    '
+    'mnuLemmaVernPosCreate
+    '
+    Me.mnuLemmaVernPosCreate.Name = "mnuLemmaVernPosCreate"
+    Me.mnuLemmaVernPosCreate.Text = "Create &VernPos from Morph"
+    '
+    'mnuLemmaVernPosSpread
+    '
+    Me.mnuLemmaVernPosSpread.Name = "mnuLemmaVernPosSpread"
+    Me.mnuLemmaVernPosSpread.Text = "&Spread VernPos lemmas over texts..."
+    '
     'mnuAdapt
     '
-    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptPropaVerb, Me.mnuAdaptPropaText, Me.mnuAdaptPropaDict, Me.mnuAdaptLemmaCheck, Me.mnuAdaptLemmaEmpty, Me.mnuAdaptCatReport, Me.mnuAdaptTagReport, Me.mnuAdaptRemainReport})
+    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptPropaVerb, Me.mnuAdaptPropaText, Me.mnuAdaptPropaDict, Me.mnuAdaptLemmaCheck, Me.mnuAdaptLemmaEmpty, Me.mnuAdaptCatReport, Me.mnuAdaptTagReport, Me.mnuAdaptRemainReport, Me.mnuAdaptTagged})
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
+    '
+    'mnuAdaptTagged
+    '
+    Me.mnuAdaptTagged.Name = "mnuAdaptTagged"
+    Me.mnuAdaptTagged.Text = "Import &morphology from the tagged OE corpus"
     '
     'mnuAdaptPropaVerb
     '
@@ -230,7 +379,7 @@ Partial Class frmMain
     'mnuAdaptPropaDict
     '
     Me.mnuAdaptPropaDict.Name = "mnuAdaptPropaDict"
-    Me.mnuAdaptPropaDict.Text = "Propagate lemmas into texts from the &MorphDict..."
+    Me.mnuAdaptPropaDict.Text = "Propagate lemmas into texts from the Morph&Dict..."
     '
     'mnuAdaptLemmaCheck
     '
@@ -293,9 +442,72 @@ Partial Class frmMain
     Me.mnuDictMedVerbs.Name = "mnuDictMedVerbs"
     Me.mnuDictMedVerbs.Text = "MED &verbs into a MorphDict..."
     '
+    'mnuChart
+    '
+    Me.mnuChart.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuChartWordOrder, Me.mnuChartChart})
+    Me.mnuChart.Name = "mnuChart"
+    Me.mnuChart.Text = "C&hart"
+    '
+    'mnuChartWordOrder
+    '
+    Me.mnuChartWordOrder.Name = "mnuChartWordOrder"
+    Me.mnuChartWordOrder.Text = "&Word order..."
+    '
+    'mnuChartChart
+    '
+    Me.mnuChartChart.Name = "mnuChartChart"
+    Me.mnuChartChart.Text = "&Chart..."
+    '
+    'mnuTools
+    '
+    Me.mnuTools.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuToolsFeatDict})
+    Me.mnuTools.Name = "mnuTools"
+    Me.mnuTools.Text = "&Tools"
+    '
+    'mnuToolsFeatDict
+    '
+    Me.mnuToolsFeatDict.Name = "mnuToolsFeatDict"
+    Me.mnuToolsFeatDict.Text = "&Feature dictionary..."
+    '
+    'mnuChains
+    '
+    Me.mnuChains.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuChainsReport, Me.mnuChainsSave, Me.mnuChainsText, Me.mnuChainsSummary, Me.mnuChainsOverlap, Me.mnuChainsAnimacy})
+    Me.mnuChains.Name = "mnuChains"
+    Me.mnuChains.Text = "Chai&ns"
+    '
+    'mnuChainsReport
+    '
+    Me.mnuChainsReport.Name = "mnuChainsReport"
+    Me.mnuChainsReport.Text = "Chain &report"
+    '
+    'mnuChainsSave
+    '
+    Me.mnuChainsSave.Name = "mnuChainsSave"
+    Me.mnuChainsSave.Text = "&Save chains"
+    '
+    'mnuChainsText
+    '
+    Me.mnuChainsText.Name = "mnuChainsText"
+    Me.mnuChainsText.Text = "Chain &text..."
+    '
+    'mnuChainsSummary
+    '
+    Me.mnuChainsSummary.Name = "mnuChainsSummary"
+    Me.mnuChainsSummary.Text = "S&ummary over texts..."
+    '
+    'mnuChainsOverlap
+    '
+    Me.mnuChainsOverlap.Name = "mnuChainsOverlap"
+    Me.mnuChainsOverlap.Text = "Check &overlap..."
+    '
+    'mnuChainsAnimacy
+    '
+    Me.mnuChainsAnimacy.Name = "mnuChainsAnimacy"
+    Me.mnuChainsAnimacy.Text = "&Animacy along a chain..."
+    '
     'StatusStrip1
     '
-    Me.StatusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tslStatus, Me.tspProgress})
+    Me.StatusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tslStatus, Me.tspProgress, Me.tslSection})
     Me.StatusStrip1.Name = "StatusStrip1"
     Me.StatusStrip1.TabIndex = 2
     '
@@ -311,10 +523,15 @@ Partial Class frmMain
     Me.tspProgress.Size = New System.Drawing.Size(150, 16)
     Me.tspProgress.Visible = False
     '
+    'tslSection
+    '
+    Me.tslSection.Name = "tslSection"
+    '
     'TabControl1
     '
     Me.TabControl1.Controls.Add(Me.tpEdit)
     Me.TabControl1.Controls.Add(Me.tpTree)
+    Me.TabControl1.Controls.Add(Me.tpTrans)
     Me.TabControl1.Controls.Add(Me.tpReport)
     Me.TabControl1.Controls.Add(Me.tpError)
     Me.TabControl1.Controls.Add(Me.tpLog)
@@ -347,8 +564,52 @@ Partial Class frmMain
     '
     'tpTree
     '
+    Me.tpTree.Controls.Add(Me.litTree)
     Me.tpTree.Name = "tpTree"
     Me.tpTree.Text = "Tree"
+    '
+    'litTree
+    '
+    Me.litTree.Dock = System.Windows.Forms.DockStyle.Fill
+    Me.litTree.HideSelection = False
+    Me.litTree.Name = "litTree"
+    '
+    'tpTrans
+    '
+    Me.tpTrans.Controls.Add(Me.tbTransTrn)
+    Me.tpTrans.Controls.Add(Me.tbTransOrg)
+    Me.tpTrans.Controls.Add(Me.tbTransEdit)
+    Me.tpTrans.Controls.Add(Me.cboTransLang)
+    Me.tpTrans.Name = "tpTrans"
+    Me.tpTrans.Text = "Translation"
+    '
+    'tbTransTrn
+    '
+    Me.tbTransTrn.Dock = System.Windows.Forms.DockStyle.Fill
+    Me.tbTransTrn.HideSelection = False
+    Me.tbTransTrn.Name = "tbTransTrn"
+    Me.tbTransTrn.ReadOnly = True
+    Me.tbTransTrn.WordWrap = False
+    '
+    'tbTransOrg
+    '
+    Me.tbTransOrg.Dock = System.Windows.Forms.DockStyle.Left
+    Me.tbTransOrg.HideSelection = False
+    Me.tbTransOrg.Name = "tbTransOrg"
+    Me.tbTransOrg.ReadOnly = True
+    Me.tbTransOrg.Width = 440
+    Me.tbTransOrg.WordWrap = False
+    '
+    'tbTransEdit
+    '
+    Me.tbTransEdit.Dock = System.Windows.Forms.DockStyle.Bottom
+    Me.tbTransEdit.Name = "tbTransEdit"
+    '
+    'cboTransLang
+    '
+    Me.cboTransLang.Dock = System.Windows.Forms.DockStyle.Top
+    Me.cboTransLang.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+    Me.cboTransLang.Name = "cboTransLang"
     '
     'tpReport
     '
@@ -424,6 +685,9 @@ Partial Class frmMain
     Me.StatusStrip1.PerformLayout()
     Me.TabControl1.ResumeLayout(False)
     Me.tpEdit.ResumeLayout(False)
+    Me.tpTree.ResumeLayout(False)
+    Me.tpTrans.ResumeLayout(False)
+    Me.tpTrans.PerformLayout()
     Me.tpReport.ResumeLayout(False)
     Me.tpError.ResumeLayout(False)
     Me.tpLog.ResumeLayout(False)
@@ -436,6 +700,15 @@ Partial Class frmMain
   Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
   Friend WithEvents mnuFile As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuFileExit As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileOpen As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileSepRecent As System.Windows.Forms.ToolStripSeparator
+  Friend WithEvents mnuFileRecent1 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent2 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent3 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent4 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileRecent5 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuFileSepExit As System.Windows.Forms.ToolStripSeparator
   Friend WithEvents mnuCorpus As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorpusRecent1 As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorpusLoad As System.Windows.Forms.ToolStripMenuItem
@@ -447,6 +720,13 @@ Partial Class frmMain
   Friend WithEvents mnuCorpusSep1 As System.Windows.Forms.ToolStripSeparator
   Friend WithEvents mnuTrans As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTransSection As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransRead As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransShow As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransEdit As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransStore As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransCheck As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTransHtml As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdaptPropaVerb As System.Windows.Forms.ToolStripMenuItem
@@ -464,6 +744,11 @@ Partial Class frmMain
   Friend WithEvents mnuDictWebster As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictMedExtend As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictMedVerbs As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChart As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChartWordOrder As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChartChart As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuToolsFeatDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaBestMatch As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaRewrite As System.Windows.Forms.ToolStripMenuItem
@@ -472,14 +757,32 @@ Partial Class frmMain
   Friend WithEvents mnuLemmaVernposReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaDictReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaAsk As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaMedAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernPosCreate As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuLemmaVernPosSpread As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptTagged As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChains As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsSave As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsText As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsSummary As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsOverlap As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuChainsAnimacy As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
   Friend WithEvents tslStatus As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents tspProgress As System.Windows.Forms.ToolStripProgressBar
+  Friend WithEvents tslSection As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents TabControl1 As Cesax.TabArrow
   Friend WithEvents tpEdit As System.Windows.Forms.TabPage
   Friend WithEvents tbEdtMain As System.Windows.Forms.RichTextBox
   Friend WithEvents lboSection As System.Windows.Forms.ListBox
   Friend WithEvents tpTree As System.Windows.Forms.TabPage
+  Friend WithEvents litTree As System.Windows.Forms.TreeView
+  Friend WithEvents tpTrans As System.Windows.Forms.TabPage
+  Friend WithEvents tbTransTrn As System.Windows.Forms.RichTextBox
+  Friend WithEvents tbTransOrg As System.Windows.Forms.RichTextBox
+  Friend WithEvents tbTransEdit As System.Windows.Forms.TextBox
+  Friend WithEvents cboTransLang As System.Windows.Forms.ComboBox
   Friend WithEvents tpReport As System.Windows.Forms.TabPage
   Friend WithEvents wbReport As System.Windows.Forms.WebBrowser
   Friend WithEvents tpError As System.Windows.Forms.TabPage
@@ -491,4 +794,5 @@ Partial Class frmMain
   Friend WithEvents tpRevision As System.Windows.Forms.TabPage
   Friend WithEvents tbGenRevision As System.Windows.Forms.RichTextBox
   Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+  Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
 End Class

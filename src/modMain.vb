@@ -781,7 +781,7 @@ Partial Module modMain
       If tblFeatDict Is Nothing Then Return "" ' The dictionary has not yet been loaded
 
       ' Normalize the word that comes in
-      If BareAndSeek(strWord, strBare, strSeek) = False Then Return False
+      If BareAndSeek(strWord, strBare, strSeek) = False Then Return ""
       ' Get all the matching rows
       Dim arRows() As DataRow = tblFeatDict.Select("Seek LIKE '" & strSeek.Replace("'", "''") & "'", "Bare ASC")
       Dim i As Integer
@@ -967,7 +967,7 @@ Partial Module modMain
       Status("Reading translation information...")
 
       ' Read the translation file
-      If ReadXmlDoc(strFile, xdThis) Then
+      If ReadPsdxDoc(strFile, xdThis) Then
         ' Make sure the translations are observable (and writable)
         If DoTransRead(xdThis) Then
           ShowTranslation(True)
@@ -1081,7 +1081,7 @@ Partial Module modMain
         ' Only TEI files are loaded. Other types return False before the recent list is touched.
         Case "TEI"
           ' Open the file
-          frmMain.LoadPsdx(strFile, True, 0)
+          If Not frmMain.LoadPsdx(strFile, True, 0) Then Return False
           ' Log this action in the TryAppendLog() procedure
           TryAppendLog("psdx", strFile)
         Case "CrpOview"
@@ -1138,8 +1138,8 @@ Partial Module modMain
         XmlSaveSettings(strSetFile)
       End If
       ' Replace 1
-      If strCurrentFile <> GetTableSetting(tdlSettings, "Recent1", "") Then
-        SetTableSetting(tdlSettings, "Recent1", strCurrentFile)
+      If strFile <> GetTableSetting(tdlSettings, "Recent1", "") Then
+        SetTableSetting(tdlSettings, "Recent1", strFile)
         XmlSaveSettings(strSetFile)
       End If
       ' Return positively
@@ -1419,15 +1419,15 @@ Partial Module modMain
   '
   ' ==========================================================================================
   Function ShowTranslation(ByVal bShowHtml As Boolean) As Boolean
-    Dim intLine As Integer   ' Number of the *Rtf* line to show (zero-based)
+    Dim intLine As Integer   ' Number of the line to show (zero-based, in the whole text)
 
     ' The translation window is moved to the line even when no HTML is built.
     Try
       ' IS there anything to show at all?
       If pdxList.Count = 0 Then Return False
 
-      ' Get the current rtf line number we are in
-      intLine = GetEdtLine()
+      ' Get the line the caret is in: its rtf line number within the shown section
+      intLine = GetEdtLine() + intSectFirst
 
       ' Go to the location in the translation [wbTrans] window
       frmMain.GotoTransLine(intLine)
@@ -1636,9 +1636,9 @@ Partial Module modMain
         Dim colstrLabels As StringColl = New StringColl
 
         Try
-            If tdlChart Is Nothing Then Return (False)
-            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return (False)
-            If tdlChart.Tables("Const").Rows.Count = 0 Then Return (False)
+            If tdlChart Is Nothing Then Return ("")
+            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return ("")
+            If tdlChart.Tables("Const").Rows.Count = 0 Then Return ("")
 
             strOut.Add("<h3>Chart quantities</h3><table><tr><td><b>Slot</b></td><td><b>Entropy</b></td><td><b>Usage</b></td><td><b>Fit</b></td></tr>", "")
 
@@ -1697,9 +1697,9 @@ Partial Module modMain
         Dim strOut As StringColl = New StringColl
 
         Try
-            If tdlChart Is Nothing Then Return (False)
-            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return (False)
-            If tdlChart.Tables("Const").Rows.Count = 0 Then Return (False)
+            If tdlChart Is Nothing Then Return ("")
+            If tdlChart.Tables("Clause").Rows.Count = 0 Then Return ("")
+            If tdlChart.Tables("Const").Rows.Count = 0 Then Return ("")
 
             strOut.Add("<table><tr class=""bottom""><td><b>LocId</b></td>", "")
             Dim drowC(), drowSo() As DataRow
@@ -2240,7 +2240,7 @@ Partial Module modMain
 
       Return True
     Catch ex As Exception
-      HandleErr("modMain/DoChartSlots error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      HandleErr("modMain/GetChartSlot error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return False
     End Try
   End Function
@@ -2260,9 +2260,10 @@ Partial Module modMain
       ' ClauseId find the row.
       dtr.Item("SlotNo") = -1
       dtr.Item("ClauseId") = dtrParent.Item("ClauseId")
+      Return True
 
     Catch ex As Exception
-      HandleErr("modMain/MakeChart error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      HandleErr("modMain/AddChartConst error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return False
     End Try
   End Function
@@ -2357,12 +2358,12 @@ Partial Module modMain
                     If DoLike(strLabel, strFiniteVerb) Then
                         clsHead.Add("V1", "")
                         AddChartConst(dtrParent, "V1", strText)
-                        intVerbPos = ii
+                        intVerbPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, strAnyVerb) Then
                         clsHead.Add("V2", "")
                         AddChartConst(dtrParent, "V2", strText)
-                        intModPos = ii
+                        intModPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, "*NOM*|*SBJ*") AndAlso (Not strLabel Like "*PRD*") Then
                         ' subject can be "hidden"
@@ -2382,7 +2383,7 @@ Partial Module modMain
                         clsHead.Add("O1", "")
                         AddChartConst(dtrParent, "O1", strText)
 
-                    ElseIf strLabel Like "NP*OB2*|NP-DAT*|NP-INS*" Then
+                    ElseIf DoLike(strLabel, "NP*OB2*|NP-DAT*|NP-INS*") Then
                         clsHead.Add("O2", "")
                         AddChartConst(dtrParent, "O2", strText)
 
@@ -2419,7 +2420,7 @@ Partial Module modMain
                         AddChartConst(dtrParent, "AdjP", strText)
                         ' ADJP takes the V2 position only when no non-finite verb has been seen
                         ' earlier in the clause.
-                        If intModPos < 0 Then intModPos = ii
+                        If intModPos < 0 Then intModPos = clsHead.Count() - 1
 
                     ElseIf DoLike(strLabel, "CP-REL*|CP-CLF*") Then
                         clsHead.Add("RC", "")
@@ -2469,7 +2470,7 @@ Partial Module modMain
                             AddChartConst(dtrParent, "AdvCl", strText)
                         End If
 
-                    ElseIf strLabel Like "CP-INF*|IP-INF*" Then
+                    ElseIf DoLike(strLabel, "CP-INF*|IP-INF*") Then
                         'infinitive clause
                         If bDoSub Then
                             dtrChild = AddOneDataRow(tdlChart, "Clause", "ClauseId", "", True)
@@ -2539,7 +2540,7 @@ Partial Module modMain
 
             ' Children are joined with spaces. A bracket opens before the finite verb's entry and
             ' closes after the V2/AdjP entry. For children S, V1, V2, O1 this gives "S [V1 V2]
-            ' O1". Positions are child indices, and the first entry never gets a bracket.
+            ' O1". Positions are entry indices, and the first entry never gets a bracket.
             If clsHead.Count() > 0 Then
                 strResult = clsHead.Item(0)
                 For ii = 1 To clsHead.Count() - 1
@@ -2825,12 +2826,12 @@ Partial Module modMain
                     intSectSize = intSectLast - intSectFirst + 1
                 End If
             Else
-                ' For a section that is not the last, intSectLast is the first index of the next
-                ' section, so intSectSize = last - first. For ids 1 and 40 that gives first 0,
-                ' last 39 and size 39, covering 0..38. In the last section intSectLast is
-                ' inclusive instead. intSectSize is the line count in both cases.
-                intSectLast = CInt(pdxSection(intSection + 1).Attributes("forestId").Value - 1)
-                intSectSize = intSectLast - intSectFirst
+                ' For a section that is not the last, intSectLast is the index before the first
+                ' one of the next section. For ids 1 and 40 that gives first 0, last 38 and size
+                ' 39, covering 0..38. intSectLast is inclusive and intSectSize is the line count
+                ' in both cases.
+                intSectLast = CInt(pdxSection(intSection + 1).Attributes("forestId").Value - 1) - 1
+                intSectSize = intSectLast - intSectFirst + 1
             End If
             Return True
 
@@ -2912,7 +2913,9 @@ Partial Module modMain
             ' helpers work on text already present.
             rtbThis.Clear()
             rtbThis.SelectionColor = Color.Black
-            rtbThis.Text = clsText.Text
+            ' The lines are joined by a single LF, the one character per break that arLeft counts
+            ' (a RichTextBox may keep a CRLF as two).
+            rtbThis.Text = clsText.Text.Replace(vbCrLf, vbLf)
             rtbThis.Font = New Font(rtbThis.Font, FontStyle.Regular)
             rtbThis.SelectionFont = rtbThis.Font
 
@@ -3744,7 +3747,7 @@ Partial Module modMain
     Dim intPercentage As Integer
 
     Try
-      If pdxList Is Nothing Then Return ""
+      If pdxList Is Nothing Then Return -1
       For n As Integer = 0 To pdxList.Count - 1
         ' Example: at n=0 of 4 segments this gives (1*100)\4 = 25%.
         intPercentage = ((n + 1) * 100) \ pdxList.Count
@@ -4535,6 +4538,7 @@ Partial Module modMain
             intI = tdlThis.Tables("Item").Select("NPtype <> 'ZeroSbj' AND NPtype <> 'Trace' AND GrRole = 'Subject'").Length
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "Subject (not empty)", intI, intTotal, "Global") Then Return False
             'combination
+            If Not DoChainSbjSwitch(tdlThis, intI) Then Return False
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "SubjectChainSwitch", intI, intTotal, "Global") Then Return False
 
             'subject referent switch
@@ -4563,9 +4567,6 @@ Partial Module modMain
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "SubjectRefCount[ipmat3]", intI, intTotal, "Global") Then Return False
             If Not DoSbjRefSwitch(tdlThis, intI, "CountIpAll", intTotal) Then Return False
             If Not AddStatRow(tdlThis, strFile, 0, 0, 0, "SubjectRefCount[all]", intI, intTotal, "Global") Then Return False
-
-            'chain subject switch
-            If Not DoChainSbjSwitch(tdlThis, intI) Then Return False
 
             'protagonist subject ratio
             Status("Protagonist subject ratio...")
@@ -4818,8 +4819,6 @@ Partial Module modMain
 
         lChainId = dtrChains(iTaken)("ChainId")
         lRootEtreeId = dtrChains(iTaken).Item("RootEtreeId")
-        ' A value of -1 means no main-chain item above the subordinate root has been found yet.
-        lOverlapId = (-1)
         dtrItems = tdlRefChain.Tables("Item").Select("ChainId=" & lChainId, "eTreeId ASC")
         ' Chains whose first item has PRN in its Syntax are skipped as main chains.
         If dtrItems.Length > 0 AndAlso Not (dtrItems(0).Item("Syntax") Like "*PRN*") Then
@@ -4838,6 +4837,8 @@ Partial Module modMain
                 'now get the corresponding node in the main chain: to be higher than the last copied chain item (lOverlapId) but lower than the lowest of the subordinate chain's root node
                 'get the item BELOW the current item (there MUST be a higher item with a higher eTreeId)
                 Dim iSub As Integer
+                ' A value of -1 means no main-chain item above the subordinate root has been found yet.
+                lOverlapId = (-1)
                 For iSub = 0 To dtrItems.Length - 1
                   ' Takes the first main-chain item whose eTreeId exceeds the subordinate root,
                   ' which needs dtrItems in eTreeId ascending order. For main items 3, 8, 15 and
@@ -5016,7 +5017,7 @@ Partial Module modMain
       ' Table of the top-10 protagonists
       arThis = tdlThis.Tables("Chain").Select("PGN='3s' OR PGN='3fs' OR PGN='3ms' OR PGN='3ns' OR PGN='3'", "Len DESC")
       ' When no third-person chain exists, the upper bound is -1 and no protagonist row is added.
-      For intC = 0 To Math.Min(10, arThis.Length - 1)
+      For intC = 0 To Math.Min(9, arThis.Length - 1)
         ' Get this row
         rowThis = arThis(intC)
         ' Create info
@@ -6126,8 +6127,9 @@ Partial Module modMain
       If ipStart = 0 Then Return ""
       ipEnd = InStr(strFirst, ">")
       If ipEnd = 0 Then Return ""
-      ' For the line "<TEI>", ipStart = 1 and ipEnd = 5, so Mid(s, 2, 3) gives "TEI".
-      Return Mid(strFirst, ipStart + 1, ipEnd - ipStart - 1)
+      ' For the line "<TEI>", ipStart = 1 and ipEnd = 5, so Mid(s, 2, 3) gives "TEI". The name
+      ' ends at the first space, so "<TEI xmlns=...>" also gives "TEI".
+      Return Split(Mid(strFirst, ipStart + 1, ipEnd - ipStart - 1), " ")(0)
     Catch ex As System.Exception
       ' Error in XMLFileType
       HandleErr("modMain/XmlFileType error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
@@ -6225,16 +6227,225 @@ Partial Module modMain
     End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   eTreeSentence
+  ' Goal:   Re-derive the sentence of the forest from its trees: the texts of its eLeaf
+  '           elements in order, separated by spaces, leaving out the empty ones (Type Star
+  '           or Zero) and those below a CODE node.
+  '           [bDoOrg]: the sentence becomes the seg of the org layer
+  '           [bDoEng]: an empty seg of the eng layer gets the sentence (in letters)
+  '           [bAdapt]: each eTree gets the @from/@to positions (1-based, within the
+  '             sentence) of its first and last character; one without words loses them
+  '           [ndxTarget] is the node the caller works from; the sentence is made from
+  '           [ndxForest] alone.
+  '         Returns True when the forest has changed
+  ' ------------------------------------------------------------------------------------
   Public Function eTreeSentence(ByRef ndxForest As XmlNode, ByRef ndxTarget As XmlNode, ByVal bDoOrg As Boolean, ByVal bDoEng As Boolean, ByVal bAdapt As Boolean) As Boolean
-    Throw New NotImplementedException()
+    Dim colPos As New Dictionary(Of XmlNode, Integer) ' Start (1-based) of each word leaf
+    Dim strSent As String = ""  ' The sentence
+    Dim strText As String       ' Text of one leaf
+    Dim bChanged As Boolean = False
+    Dim intFrom As Integer
+    Dim intTo As Integer
+    Dim ndxSeg As XmlNode
+
+    Try
+      If (ndxForest Is Nothing) Then Return False
+      For Each ndxLeaf As XmlNode In ndxForest.SelectNodes("./descendant::eLeaf")
+        strText = GetAttrValue(ndxLeaf, "Text")
+        If (strText = "") OrElse DoLike(GetAttrValue(ndxLeaf, "Type"), "Star|Zero") OrElse
+           (ndxLeaf.SelectSingleNode("./ancestor::eTree[@Label='CODE']") IsNot Nothing) Then Continue For
+        If (strSent <> "") Then strSent &= " "
+        colPos(ndxLeaf) = strSent.Length + 1
+        strSent &= strText
+      Next
+      SetXmlDocument(ndxForest.OwnerDocument, "")
+      ' The layers
+      If (bDoOrg) Then
+        ndxSeg = ndxForest.SelectSingleNode("./div[@lang='org']/seg")
+        If (ndxSeg Is Nothing) Then
+          AddXmlChild(ndxForest, "div", "lang", "org", "attribute", "seg", strSent, "child")
+          bChanged = True
+        ElseIf (ndxSeg.InnerText <> strSent) Then
+          ndxSeg.InnerText = strSent
+          bChanged = True
+        End If
+      End If
+      If (bDoEng) Then
+        ndxSeg = ndxForest.SelectSingleNode("./div[@lang='eng']/seg")
+        If (ndxSeg Is Nothing) Then
+          AddXmlChild(ndxForest, "div", "lang", "eng", "attribute", "seg", VernToEnglish(strSent), "child")
+          bChanged = True
+        ElseIf (ndxSeg.InnerText = "") AndAlso (strSent <> "") Then
+          ndxSeg.InnerText = VernToEnglish(strSent)
+          bChanged = True
+        End If
+      End If
+      ' The positions of the constituents
+      If (bAdapt) Then
+        For Each ndxTree As XmlNode In ndxForest.SelectNodes("./descendant::eTree")
+          intFrom = 0 : intTo = 0
+          For Each ndxLeaf As XmlNode In ndxTree.SelectNodes("./descendant::eLeaf")
+            If (colPos.ContainsKey(ndxLeaf)) Then
+              If (intFrom = 0) Then intFrom = colPos(ndxLeaf)
+              intTo = colPos(ndxLeaf) + GetAttrValue(ndxLeaf, "Text").Length - 1
+            End If
+          Next
+          If (intFrom = 0) Then
+            If (ndxTree.Attributes("from") IsNot Nothing) Then ndxTree.Attributes.RemoveNamedItem("from") : bChanged = True
+            If (ndxTree.Attributes("to") IsNot Nothing) Then ndxTree.Attributes.RemoveNamedItem("to") : bChanged = True
+          ElseIf (GetAttrValue(ndxTree, "from") <> CStr(intFrom)) OrElse (GetAttrValue(ndxTree, "to") <> CStr(intTo)) Then
+            AddXmlAttribute(ndxForest.OwnerDocument, ndxTree, "from", intFrom)
+            AddXmlAttribute(ndxForest.OwnerDocument, ndxTree, "to", intTo)
+            bChanged = True
+          End If
+        Next
+      End If
+      Return bChanged
+    Catch ex As Exception
+      HandleErr("modMain/eTreeSentence error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   TravEtreeBack
+  ' Goal:   Add the chains that start in forest [nodThis] to the chain dataset [tdlThis].
+  '           Its eTrees with a coreference status (RefType), last to first, that are not in
+  '           an earlier chain yet ([colNodes]) each start chain number intChainNum + 1. The
+  '           chain follows the identity links (Identity, CrossSpeech) back to the antecedent
+  '           and stops after a node with another kind of link, or before a node that is in
+  '           an earlier chain already (RootEtreeId still gives the root of the whole chain).
+  '           Every item gets the chain number as ChainId in its coref features, and
+  '           bNeedSaving is set when that changes the text.
+  ' ------------------------------------------------------------------------------------
   Public Function TravEtreeBack(ByRef nodThis As XmlNode, ByRef colNodes As NodeColl, ByRef tdlThis As DataSet) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxList As XmlNodeList  ' The eTrees of this forest with a coreference status
+    Dim ndxItem As XmlNode      ' The item of the chain that is being added
+    Dim ndxIp As XmlNode        ' Its clause
+    Dim dtrChain As DataRow     ' The new chain
+    Dim dtrItem As DataRow = Nothing  ' One item of it
+    Dim tblChainList As DataTable
+    Dim intI As Integer
+    Dim intItemId As Integer
+    Dim intLen As Integer       ' Number of items in the chain
+    Dim intNoTrace As Integer   ' Number of items that are no trace
+    Dim strAnim As String       ' Animacy of the chain
+
+    Try
+      If (nodThis Is Nothing) OrElse (colNodes Is Nothing) OrElse (tdlThis Is Nothing) Then Return False
+      tblChainList = tdlThis.Tables("ChainList")
+      ndxList = nodThis.SelectNodes(".//eTree[fs[@type='coref']/f[@name='RefType']]")
+      For intI = ndxList.Count - 1 To 0 Step -1
+        ndxItem = ndxList(intI)
+        If (Not colNodes.Exists(ndxItem)) Then
+          ' A new chain, below the chain list that RefListXML made last
+          intChainNum += 1
+          dtrChain = tdlThis.Tables("Chain").NewRow
+          dtrChain.Item("ChainId") = intChainNum
+          dtrChain.SetParentRow(tblChainList.Rows(tblChainList.Rows.Count - 1))
+          tdlThis.Tables("Chain").Rows.Add(dtrChain)
+          dtrChain.Item("RootEtreeId") = CInt(GetRootNode(ndxItem).Attributes("Id").Value)
+          intLen = 0 : intNoTrace = 0 : strAnim = "-"
+          Do While (ndxItem IsNot Nothing) AndAlso (Not colNodes.Exists(ndxItem))
+            colNodes.AddUnique(ndxItem)
+            ndxIp = GetIpAncestor(ndxItem)
+            If (Not CreateNewRow(tdlThis, "Item", "ItemId", intItemId, dtrItem)) Then Return False
+            With dtrItem
+              .SetParentRow(dtrChain)
+              .Item("ChainId") = intChainNum
+              .Item("eTreeId") = CInt(ndxItem.Attributes("Id").Value)
+              ' The clauses are counted anew at the first item of a run
+              .Item("IPnum") = ChainIpNum(ndxItem, (intChainNum = 1) AndAlso (intLen = 0))
+              If (ndxIp IsNot Nothing) Then
+                .Item("IPclsId") = CInt(ndxIp.Attributes("Id").Value)
+                .Item("IPclsLb") = GetAttrValue(ndxIp, "Label")
+              End If
+              ndxIp = ndxItem.SelectSingleNode("./ancestor::eTree[starts-with(@Label,'IP-MAT')][1]")
+              If (ndxIp IsNot Nothing) Then .Item("IPmatId") = CInt(ndxIp.Attributes("Id").Value)
+              .Item("forestId") = CInt(GetAttrValue(ndxItem.SelectSingleNode("./ancestor::forest[1]"), "forestId"))
+              .Item("Syntax") = GetAttrValue(ndxItem, "Label")
+              .Item("PGN") = GetFeature(ndxItem, CAT_NP, "PGN")
+              .Item(CAT_NPTYPE) = GetFeature(ndxItem, CAT_NP, CAT_NPTYPE)
+              .Item(CAT_GR) = GetFeature(ndxItem, CAT_NP, CAT_GR)
+              .Item("RefType") = CorefAttr(ndxItem, "RefType")
+              .Item("Loc") = GetLocation(ndxItem)
+              .Item("Node") = VernToEnglish(NodeText(ndxItem, False))
+              intLen += 1
+              If (.Item(CAT_NPTYPE) <> "Trace") Then intNoTrace += 1
+            End With
+            ' The animacy of the first item that has one is the chain's
+            If (strAnim = "-") AndAlso (DoLike(GetFeature(ndxItem, CAT_NP, "anim"), "a|i")) Then strAnim = GetFeature(ndxItem, CAT_NP, "anim")
+            ' The text keeps the chain number of its items
+            If (CorefAttr(ndxItem, "ChainId") <> CStr(intChainNum)) Then
+              If (Not AddFeature(pdxCurrentFile, ndxItem, "coref", "ChainId", CStr(intChainNum))) Then Return False
+              bNeedSaving = True
+            End If
+            ' Only an identity link goes on to the same referent
+            If (Not DoLike(CorefAttr(ndxItem, "RefType"), strRefIdentity & "|" & strRefCross)) Then Exit Do
+            ndxItem = CorefDst(ndxItem)
+          Loop
+          dtrChain.Item("Len") = intLen
+          dtrChain.Item("NoTraceLen") = intNoTrace
+          dtrChain.Item(CAT_ANIM) = strAnim
+        End If
+      Next intI
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/TravEtreeBack error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  Private loc_pdxIpNum As XmlDocument = Nothing  ' The text whose clauses ChainIpNum counted
+  Private loc_dicIpNum As Dictionary(Of XmlNode, Integer) = Nothing ' The number of each of its clauses
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   ChainIpNum
+  ' Goal:   The number of the clause of [ndxThis] (its nearest IP ancestor) among all the
+  '           clauses (eTrees labelled IP*) of its text, counted from 1 in the order of the
+  '           text; 0 without a clause. With [bRenew] the clauses are counted anew.
+  ' ------------------------------------------------------------------------------------
+  Private Function ChainIpNum(ByRef ndxThis As XmlNode, ByVal bRenew As Boolean) As Integer
+    Dim ndxIp As XmlNode = GetIpAncestor(ndxThis)
+    Dim intNum As Integer
+
+    If (bRenew) OrElse (loc_pdxIpNum IsNot ndxThis.OwnerDocument) OrElse
+       ((ndxIp IsNot Nothing) AndAlso (Not loc_dicIpNum.ContainsKey(ndxIp))) Then
+      loc_pdxIpNum = ndxThis.OwnerDocument
+      loc_dicIpNum = New Dictionary(Of XmlNode, Integer)
+      For Each ndxClause As XmlNode In loc_pdxIpNum.SelectNodes("//eTree[starts-with(@Label,'IP')]")
+        intNum += 1
+        loc_dicIpNum(ndxClause) = intNum
+      Next
+    End If
+    If (ndxIp Is Nothing) OrElse (Not loc_dicIpNum.ContainsKey(ndxIp)) Then Return 0
+    Return loc_dicIpNum(ndxIp)
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetRootNode
+  ' Goal:   The root of the chain of [ndxThis]: the first mention of its referent, reached
+  '           by following the identity links (Identity, CrossSpeech) back
+  ' ------------------------------------------------------------------------------------
   Public Function GetRootNode(ByRef ndxThis As XmlNode) As XmlNode
-    Throw New NotImplementedException()
+    Dim ndxRoot As XmlNode = ndxThis
+    Dim ndxNext As XmlNode
+    Dim colSeen As New NodeColl   ' Guards against a circle of links
+
+    Try
+      If (ndxThis Is Nothing) Then Return Nothing
+      Do While DoLike(CorefAttr(ndxRoot, "RefType"), strRefIdentity & "|" & strRefCross)
+        colSeen.AddUnique(ndxRoot)
+        ndxNext = CorefDst(ndxRoot)
+        If (ndxNext Is Nothing) OrElse (colSeen.Exists(ndxNext)) Then Exit Do
+        ndxRoot = ndxNext
+      Loop
+      Return ndxRoot
+    Catch ex As Exception
+      HandleErr("modMain/GetRootNode error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return Nothing
+    End Try
   End Function
 
   ' ------------------------------------------------------------------------------------
@@ -6287,12 +6498,55 @@ Partial Module modMain
     Return AddFeature(ndxThis.OwnerDocument, ndxThis, strCat, "History", strHistory)
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   HasPeriod
+  ' Goal:   The period of text [strFile] from the period definitions: the PeriodFile row of
+  '           its file title. With [bAsk] the user is asked when there is none
+  '           (AskUserPeriod, which stores the answer).
+  ' ------------------------------------------------------------------------------------
   Public Function HasPeriod(ByVal strFile As String, ByRef strPeriod As String, ByVal bAsk As Boolean) As Boolean
-    Throw New NotImplementedException()
+    Dim dtrFound() As DataRow
+
+    Try
+      If (strFile = "") OrElse (tdlPeriods Is Nothing) Then Return False
+      dtrFound = tdlPeriods.Tables("PeriodFile").Select("Name='" & LCase(Path.GetFileNameWithoutExtension(strFile)).Replace("'", "''") & "'")
+      If (dtrFound.Length > 0) Then
+        dtrFound = tdlPeriods.Tables("Period").Select("PeriodId=" & dtrFound(0).Item("PeriodId"))
+        If (dtrFound.Length > 0) Then
+          strPeriod = dtrFound(0).Item("Name").ToString
+          Return True
+        End If
+      End If
+      If (bAsk) Then Return AskUserPeriod(strFile, strPeriod)
+      Return False
+    Catch ex As Exception
+      HandleErr("modMain/HasPeriod error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetFileSubType
+  ' Goal:   The period of a text from its contents: the period of the PeriodFile row whose
+  '           Search is the TextId of its forests, or ""
+  ' ------------------------------------------------------------------------------------
   Public Function GetFileSubType(ByRef pdxThis As XmlDocument) As String
-    Throw New NotImplementedException()
+    Dim dtrFound() As DataRow
+    Dim strTextId As String
+
+    Try
+      If (pdxThis Is Nothing) OrElse (tdlPeriods Is Nothing) Then Return ""
+      strTextId = GetAttrValue(pdxThis.SelectSingleNode("//forest[string-length(@TextId)>0]"), "TextId")
+      If (strTextId = "") Then Return ""
+      dtrFound = tdlPeriods.Tables("PeriodFile").Select("Search='" & strTextId.Replace("'", "''") & "'")
+      If (dtrFound.Length = 0) Then Return ""
+      dtrFound = tdlPeriods.Tables("Period").Select("PeriodId=" & dtrFound(0).Item("PeriodId"))
+      If (dtrFound.Length = 0) Then Return ""
+      Return dtrFound(0).Item("Name").ToString
+    Catch ex As Exception
+      HandleErr("modMain/GetFileSubType error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
   Public Function GetParentNode(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByVal strStop As String) As XmlNode
@@ -6711,5 +6965,63 @@ Partial Module modMain
       Logging("Could not write to the log file: " & ex.Message, False)
     End Try
   End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   RefChainMake
+  ' Goal:   Fill the chain dataset tdlRefChain (schema RefChain.xsd) anew with the chains
+  '           of the open text [strFile] (RefListXML) and their statistics (RefListStat)
+  ' ------------------------------------------------------------------------------------
+  Public Function RefChainMake(ByVal strFile As String) As Boolean
+    Try
+      If (pdxCurrentFile Is Nothing) OrElse (strFile = "") Then Return False
+      If (Not CreateDataSet("RefChain.xsd", tdlRefChain)) Then Return False
+      If (Not RefListXML(tdlRefChain, strFile)) Then Return False
+      If (tdlRefChain.Tables("Chain").Rows.Count = 0) Then
+        Status("There are no referential chains in " & Path.GetFileName(strFile))
+        Return False
+      End If
+      Return RefListStat(tdlRefChain, strFile)
+    Catch ex As Exception
+      HandleErr("modMain/RefChainMake error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
+  End Function
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   RefListSummary
+  ' Goal:   Open each of the texts [arFiles] in turn, fill its chains and add it to the
+  '           summary tables of RefListGlobal; return those tables as an HTML page. A text
+  '           that cannot be opened or has no chains is only logged.
+  ' ------------------------------------------------------------------------------------
+  Public Function RefListSummary(ByRef arFiles() As String) As String
+    Dim colThis As New StringColl   ' One table per global statistic
+    Dim colProt As New StringColl   ' The table of protagonists
+    Dim colHtml As New StringColl
+    Dim intI As Integer
+
+    Try
+      For intI = 0 To arFiles.Length - 1
+        If (bInterrupt) Then Return ""
+        If (LoadOneFile(arFiles(intI))) Then
+          If (RefChainMake(strCurrentFile)) Then
+            If (Not RefListGlobal(tdlRefChain, strCurrentFile, colThis, colProt)) Then Return ""
+            Continue For
+          End If
+        End If
+        Logging("No chains from " & arFiles(intI), False)
+      Next intI
+      colHtml.Add("<html><body><h3>Coreferential chains of " & arFiles.Length & " texts</h3>")
+      For intI = 0 To colThis.Count - 1
+        colHtml.Add(colThis(intI) & "</table>")
+      Next intI
+      If (colProt.Count > 0) Then colHtml.Add(colProt.Text & "</table>")
+      colHtml.Add("</body></html>")
+      Status("Summary ready")
+      Return colHtml.Text
+    Catch ex As Exception
+      HandleErr("modMain/RefListSummary error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
+  End Function
 
 End Module

@@ -116,9 +116,7 @@ Public Class AdaptTests
     StartAdapt()
     Dim strCheck As String = Path.Combine(strDir, "check.psdx")
     File.Copy(Path.Combine(strData, "check.psdx"), strCheck)
-    modMain.strCurrentFile = strCheck
-    Assert.True(modXML.ReadXmlDoc(strCheck, modMain.pdxCurrentFile, ""))
-    Assert.True(modMain.InitCurrentFile())
+    Assert.True(modMain.LoadOneFile(strCheck))
 
     Dim intDone As Integer = -1
     Dim intNeed As Integer = -1
@@ -130,11 +128,11 @@ Public Class AdaptTests
     Assert.Equal("beon", Feat(pdxSaved, 4, "l"))
     Assert.Equal("BT3713", Feat(pdxSaved, 4, "s"))
 
-    Dim bChanged As Boolean = False
-    Assert.True(modAdapt.OneEmptyLemmaCheck(modMain.pdxCurrentFile, bChanged))
-    Assert.True(bChanged)
+    ' The lemmas of the run of 25-4-2013 go; the text is marked changed
+    Cesax.My.MyProject.Forms.frmMain.mnuAdaptLemmaEmpty.PerformClick()
     Assert.Null(modMain.pdxCurrentFile.SelectSingleNode("//eTree[@Id=3]/fs"))
     Assert.Equal("beon", Feat(modMain.pdxCurrentFile, 4, "l"))
+    Assert.True(modMain.bEdtDirty)
   End Sub
 
   <Fact>
