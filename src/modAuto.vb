@@ -3370,7 +3370,7 @@ linkCreated:
   ' ----------- Label patterns (DoLike) of verbs ---------------------------------------------
   Public strFiniteVerb As String = "VB[PDI]*|BE[PDI]*|HV[PDI]*|DO[PDI]*|AX[PDI]*|MD|MD[PD]*|*+VB[PDI]*|*+BE[PDI]*|*+HV[PDI]*|*+DO[PDI]*|*+AX[PDI]*|*+MD|*+MD[PD]*"
   Public strAnyVerb As String = "VB*|VA*|BE*|BA*|HV*|HA*|DO*|DA*|AX*|MD*|*+VB*|*+VA*|*+BE*|*+BA*|*+HV*|*+HA*|*+DO*|*+DA*|*+AX*|*+MD*"
-  Public strVerbAffirm As String = ""
+  Public strVerbAffirm As String = "VB*|VA*|BE*|BA*|HV*|HA*|DO*|DA*|AX*|MD*|RP+VB*|RP+VA*|RP+BE*|RP+BA*|RP+HV*|RP+HA*|RP+DO*|RP+DA*|RP+AX*|RP+MD*"
   Public strVerbBe As String = "BE*|BA*|*+BE*|*+BA*"
   Public strVerbHv As String = "HV*|HA*|*+HV*|*+HA*"
   Public strVerbDo As String = "DO*|DA*|*+DO*|*+DA*"
