@@ -72,6 +72,7 @@ Partial Class frmMain
     Me.mnuCoref = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorefAuto = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorefAsk = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorefTraining = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTools = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuToolsFeatDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
@@ -463,7 +464,7 @@ Partial Class frmMain
     '
     'mnuCoref
     '
-    Me.mnuCoref.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorefAuto, Me.mnuCorefAsk})
+    Me.mnuCoref.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorefAuto, Me.mnuCorefAsk, Me.mnuCorefTraining})
     Me.mnuCoref.Name = "mnuCoref"
     Me.mnuCoref.Text = "C&oreference"
     '
@@ -476,6 +477,11 @@ Partial Class frmMain
     '
     Me.mnuCorefAsk.Name = "mnuCorefAsk"
     Me.mnuCorefAsk.Text = "Resolve with &questions"
+    '
+    'mnuCorefTraining
+    '
+    Me.mnuCorefTraining.Name = "mnuCorefTraining"
+    Me.mnuCorefTraining.Text = "Make &training data..."
     '
     'mnuTools
     '
@@ -769,6 +775,7 @@ Partial Class frmMain
   Friend WithEvents mnuCoref As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorefAuto As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorefAsk As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorefTraining As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuToolsFeatDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem

@@ -670,6 +670,30 @@ Public Class frmMain
   End Sub
 
   ' ------------------------------------------------------------------------------------
+  ' Name:   mnuCorefTraining_Click
+  ' Goal:   Make coreference training data of the texts the user chooses, with the small
+  '           or the full feature vector, in the file the user names; the log says how
+  '           many lines each text gave
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuCorefTraining_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorefTraining.Click
+    Dim arFile() As String = AdaptAskTexts("Texts for the training data")
+    Dim mbrSmall As MsgBoxResult
+
+    If (arFile Is Nothing) Then Exit Sub
+    mbrSmall = MsgBox("The small feature vector (6 features)?" & vbCrLf & "(No: the full vector of 26)", MsgBoxStyle.YesNoCancel, "Training data")
+    If (mbrSmall = MsgBoxResult.Cancel) Then Exit Sub
+    Using dlgSave As New SaveFileDialog
+      dlgSave.Title = "Training data file (the candidate lines go beside it, with -coref)"
+      dlgSave.InitialDirectory = Path.GetDirectoryName(arFile(0))
+      dlgSave.FileName = "training.csv"
+      dlgSave.Filter = "Training data (*.csv)|*.csv|All files (*.*)|*.*"
+      If (dlgSave.ShowDialog() <> DialogResult.OK) Then Exit Sub
+      TabControl1.SelectedTab = tpLog
+      If Not modAuto.MakeTrainingData(arFile, mbrSmall = MsgBoxResult.Yes, dlgSave.FileName) Then Status("Training data: stopped (see the log)")
+    End Using
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
   ' Name:   mnuToolsFeatDict_Click
   ' Goal:   Load one category of the feature dictionary (Verb and VbType from a file of
   '           vern;src;type lines, PrepNorm from vern;type lines, Adverb from the settings'

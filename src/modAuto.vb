@@ -1139,10 +1139,8 @@ linkCreated:
         Dim iPresAnt As Integer
 
         Try
-            ' An empty antecedent table returns False before any line is written, even for New
-            ' sources. No state line appears for that node.
-            If dtrSrc Is Nothing OrElse tblAnt Is Nothing OrElse tblAnt.Rows.Count _
-                                                                      = 0 Then AddTrainingData = False : Exit Function
+            ' An empty antecedent table gives the state line alone (no candidates)
+            If dtrSrc Is Nothing OrElse tblAnt Is Nothing Then AddTrainingData = False : Exit Function
 
             'Base State: NewNP, Reflexive, Cataphore, etc...
             If Not GetSrcFeatVector(ndxSrc, arSrcFeat) Then AddTrainingData = False : Exit Function
@@ -1268,12 +1266,11 @@ linkCreated:
                     OneRefLearnFile = False
                     Exit Function
                 End If
-                ' Integer percentage of forestId against the sibling count. Example: forestId 37
-                ' of 150 gives 3700 \ 150 = 24.
-                iProgress = (ndxThis.Attributes("forestId").Value * 100) \ iNodeCount
-                Status("Learning [" & System.IO.Path.GetFileNameWithoutExtension(strFile) & "] " & iProgress & "%", iProgress)
-
                 If ndxThis.Name = "forest" Then
+                    ' Integer percentage of forestId against the sibling count. Example: forestId 37
+                    ' of 150 gives 3700 \ 150 = 24.
+                    iProgress = (ndxThis.Attributes("forestId").Value * 100) \ iNodeCount
+                    Status("Learning [" & System.IO.Path.GetFileNameWithoutExtension(strFile) & "] " & iProgress & "%", iProgress)
                     ' A forest carrying a Section attribute starts a new section, so earlier heads
                     ' are forgotten.
                     If Not ndxThis.Attributes("Section") Is Nothing Then colHeadBefore.Clear()
@@ -4323,16 +4320,131 @@ linkCreated:
         End Try
     End Function
 
-    Public Function AddTrainingState(ByRef ndxThis As XmlNode, ByVal bSmall As Boolean) As Boolean
-        Throw New NotImplementedException()
+    ' The training file: AppendTrainingState writes its lines here, AppendTrainingCoref in the
+    '   file beside it (TrainingCorefFile). Set by MakeTrainingData.
+    Public strTrainingFile As String = ""
+    ' Number of state lines written since MakeTrainingData started
+    Private loc_intTrainingLines As Integer = 0
+
+    ' ------------------------------------------------------------------------------------
+    ' Name:   MakeTrainingData
+    ' Goal:   Make coreference training data of the texts [arFile] in [strFile] (made anew;
+    '           an old file of candidate lines beside it goes): every eTree with a RefType gives
+    '           one line of features, the small vector with [bSmall], and its state
+    '           (OneRefLearnFile). The log says how many lines each text gave. The open text
+    '           stays the open one. False when a text could not be done.
+    ' ------------------------------------------------------------------------------------
+    Public Function MakeTrainingData(ByRef arFile() As String, ByVal bSmall As Boolean, ByVal strFile As String) As Boolean
+        Dim pdxOpen As XmlDocument = pdxCurrentFile
+        Dim strOpen As String = strCurrentFile
+        Dim strOpenPeriod As String = strCurrentPeriod
+        Dim intBefore As Integer
+        Dim bDone As Boolean = True
+
+        Try
+            strTrainingFile = strFile
+            IO.File.WriteAllText(strTrainingFile, "")
+            IO.File.Delete(TrainingCorefFile())
+            loc_intTrainingLines = 0
+            bInterrupt = False
+            AutoInit()
+            For Each strText As String In arFile
+                intBefore = loc_intTrainingLines
+                ' GetPeriod looks for the period of the text under this name
+                strCurrentFile = strText
+                If OneRefLearnFile(strText, bSmall) Then
+                    Logging("Training data: " & loc_intTrainingLines - intBefore & " lines from " & strText, False)
+                Else
+                    Logging("Training data: stopped after " & loc_intTrainingLines - intBefore & " lines from " & strText & " (see the log)", False)
+                    bDone = False
+                    If bInterrupt Then Exit For
+                End If
+            Next
+            Status("Training data: " & loc_intTrainingLines & " lines in " & strTrainingFile, -1)
+            Return bDone
+        Catch ex As Exception
+            HandleErr("modAuto/MakeTrainingData error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        Finally
+            pdxCurrentFile = pdxOpen
+            strCurrentFile = strOpen
+            strCurrentPeriod = strOpenPeriod
+        End Try
     End Function
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   TrainingCorefFile
+    ' Goal:   The file of the candidate lines (AppendTrainingCoref): beside the training
+    '           file, "-coref" added to its name ("train.csv" gives "train-coref.csv")
+    ' ------------------------------------------------------------------------------------
+    Private Function TrainingCorefFile() As String
+        Return IO.Path.Combine(IO.Path.GetDirectoryName(IO.Path.GetFullPath(strTrainingFile)), _
+                               IO.Path.GetFileNameWithoutExtension(strTrainingFile) & "-coref" & IO.Path.GetExtension(strTrainingFile))
+    End Function
+
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AddTrainingState
+    ' Goal:   One line of training data for the node: its features (GetSrcFeatVectorSmall
+    '           with [bSmall], otherwise GetSrcFeatVector) and its state as AddTrainingData
+    '           gives it: "Linked" for Identity, Inferred and CrossSpeech; New, NewVar,
+    '           Assumed and Inert as they are. False for another state, or when the features
+    '           cannot be had.
+    ' ------------------------------------------------------------------------------------
+    Public Function AddTrainingState(ByRef ndxThis As XmlNode, ByVal bSmall As Boolean) As Boolean
+        Dim arFeat(0) As String
+        Dim strState As String
+
+        Try
+            If bSmall Then
+                If Not GetSrcFeatVectorSmall(ndxThis, arFeat) Then Return False
+            Else
+                If Not GetSrcFeatVector(ndxThis, arFeat) Then Return False
+            End If
+            strState = GetFeature(ndxThis, "coref", "RefType")
+            Select Case strState
+                Case "Identity", "Inferred", "CrossSpeech"
+                    AppendTrainingState(arFeat, "Linked")
+                Case "New", "NewVar", "Assumed", "Inert"
+                    AppendTrainingState(arFeat, strState)
+                Case Else
+                    HandleErr("modAuto/AddTrainingState: state [" & strState & "] is unknown (" & NodeInfo(ndxThis) & ")")
+                    Return False
+            End Select
+            Return True
+        Catch ex As Exception
+            HandleErr("modAuto/AddTrainingState error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+            Return False
+        End Try
+    End Function
+
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AppendTrainingState
+    ' Goal:   Append a line to the training file: the features [arFeat] and the state, all
+    '           separated by commas (as in the Timbl files)
+    ' ------------------------------------------------------------------------------------
     Public Sub AppendTrainingState(ByRef arFeat() As String, ByVal strState As String)
-        Throw New NotImplementedException()
+        Try
+            IO.File.AppendAllText(strTrainingFile, Join(arFeat, ",") & "," & strState & vbLf)
+            loc_intTrainingLines += 1
+        Catch ex As Exception
+            HandleErr("modAuto/AppendTrainingState error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+        End Try
     End Sub
 
+    ' ------------------------------------------------------------------------------------
+    ' Name:   AppendTrainingCoref
+    ' Goal:   Append a line for one source-candidate pair to the file beside the training
+    '           file: the stack features of the source [arSrcStack] and of the candidate
+    '           [arAnt], the constraint values [arConstr] and the label (the state when the
+    '           candidate is the antecedent, "none" otherwise), all separated by commas
+    ' ------------------------------------------------------------------------------------
     Public Sub AppendTrainingCoref(ByRef arSrcStack() As String, ByRef arAnt() As String, ByRef arConstr() As String, ByVal strLabel As String)
-        Throw New NotImplementedException()
+        Try
+            IO.File.AppendAllText(TrainingCorefFile(), Join(arSrcStack, ",") & "," & Join(arAnt, ",") & "," & _
+                                  Join(arConstr, ",") & "," & strLabel & vbLf)
+        Catch ex As Exception
+            HandleErr("modAuto/AppendTrainingCoref error: " & ex.Message & vbNewLine & ex.StackTrace & vbNewLine)
+        End Try
     End Sub
 
 End Module
