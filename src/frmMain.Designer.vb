@@ -51,6 +51,14 @@ Partial Class frmMain
     Me.mnuTransHtml = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemma = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuAdapt = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptPropaVerb = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptPropaText = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptPropaDict = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptLemmaCheck = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptLemmaEmpty = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptCatReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptTagReport = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuAdaptRemainReport = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictSfmToXml = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuDictMakeSfm = New System.Windows.Forms.ToolStripMenuItem()
@@ -61,6 +69,10 @@ Partial Class frmMain
     Me.mnuChart = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChartWordOrder = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuChartChart = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCoref = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorefAuto = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorefAsk = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorefTraining = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTools = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuToolsFeatDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
@@ -127,7 +139,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuTools, Me.mnuChains})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuCoref, Me.mnuTools, Me.mnuChains})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
@@ -352,9 +364,9 @@ Partial Class frmMain
     '
     'mnuAdapt
     '
+    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptPropaVerb, Me.mnuAdaptPropaText, Me.mnuAdaptPropaDict, Me.mnuAdaptLemmaCheck, Me.mnuAdaptLemmaEmpty, Me.mnuAdaptCatReport, Me.mnuAdaptTagReport, Me.mnuAdaptRemainReport, Me.mnuAdaptTagged, Me.mnuAdaptAnimacy, Me.mnuAdaptCatTrack, Me.mnuAdaptPeriod})
     Me.mnuAdapt.Name = "mnuAdapt"
     Me.mnuAdapt.Text = "&Adapt"
-    Me.mnuAdapt.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuAdaptTagged, Me.mnuAdaptAnimacy, Me.mnuAdaptCatTrack, Me.mnuAdaptPeriod})
     '
     'mnuAdaptTagged
     '
@@ -375,6 +387,46 @@ Partial Class frmMain
     '
     Me.mnuAdaptPeriod.Name = "mnuAdaptPeriod"
     Me.mnuAdaptPeriod.Text = "&Period of the open text..."
+    '
+    'mnuAdaptPropaVerb
+    '
+    Me.mnuAdaptPropaVerb.Name = "mnuAdaptPropaVerb"
+    Me.mnuAdaptPropaVerb.Text = "Propagate lemmas into texts: &verbs..."
+    '
+    'mnuAdaptPropaText
+    '
+    Me.mnuAdaptPropaText.Name = "mnuAdaptPropaText"
+    Me.mnuAdaptPropaText.Text = "Propagate lemmas into texts: &all words..."
+    '
+    'mnuAdaptPropaDict
+    '
+    Me.mnuAdaptPropaDict.Name = "mnuAdaptPropaDict"
+    Me.mnuAdaptPropaDict.Text = "Propagate lemmas into texts from the Morph&Dict..."
+    '
+    'mnuAdaptLemmaCheck
+    '
+    Me.mnuAdaptLemmaCheck.Name = "mnuAdaptLemmaCheck"
+    Me.mnuAdaptLemmaCheck.Text = "&Check and fill the lemmas of the open text..."
+    '
+    'mnuAdaptLemmaEmpty
+    '
+    Me.mnuAdaptLemmaEmpty.Name = "mnuAdaptLemmaEmpty"
+    Me.mnuAdaptLemmaEmpty.Text = "&Remove the lemmas of the run of 25-4-2013 from the open text"
+    '
+    'mnuAdaptCatReport
+    '
+    Me.mnuAdaptCatReport.Name = "mnuAdaptCatReport"
+    Me.mnuAdaptCatReport.Text = "Cate&gories report of a folder..."
+    '
+    'mnuAdaptTagReport
+    '
+    Me.mnuAdaptTagReport.Name = "mnuAdaptTagReport"
+    Me.mnuAdaptTagReport.Text = "&Tagging report of a folder..."
+    '
+    'mnuAdaptRemainReport
+    '
+    Me.mnuAdaptRemainReport.Name = "mnuAdaptRemainReport"
+    Me.mnuAdaptRemainReport.Text = "R&emain report of a folder..."
     '
     'mnuDict
     '
@@ -427,6 +479,27 @@ Partial Class frmMain
     '
     Me.mnuChartChart.Name = "mnuChartChart"
     Me.mnuChartChart.Text = "&Chart..."
+    '
+    'mnuCoref
+    '
+    Me.mnuCoref.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorefAuto, Me.mnuCorefAsk, Me.mnuCorefTraining})
+    Me.mnuCoref.Name = "mnuCoref"
+    Me.mnuCoref.Text = "C&oreference"
+    '
+    'mnuCorefAuto
+    '
+    Me.mnuCorefAuto.Name = "mnuCorefAuto"
+    Me.mnuCorefAuto.Text = "Resolve &automatically"
+    '
+    'mnuCorefAsk
+    '
+    Me.mnuCorefAsk.Name = "mnuCorefAsk"
+    Me.mnuCorefAsk.Text = "Resolve with &questions"
+    '
+    'mnuCorefTraining
+    '
+    Me.mnuCorefTraining.Name = "mnuCorefTraining"
+    Me.mnuCorefTraining.Text = "Make &training data..."
     '
     'mnuTools
     '
@@ -699,6 +772,14 @@ Partial Class frmMain
   Friend WithEvents mnuTransHtml As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemma As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuAdapt As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptPropaVerb As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptPropaText As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptPropaDict As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptLemmaCheck As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptLemmaEmpty As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptCatReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptTagReport As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuAdaptRemainReport As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictSfmToXml As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuDictMakeSfm As System.Windows.Forms.ToolStripMenuItem
@@ -709,6 +790,10 @@ Partial Class frmMain
   Friend WithEvents mnuChart As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChartWordOrder As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuChartChart As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCoref As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorefAuto As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorefAsk As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorefTraining As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuToolsFeatDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem

@@ -6549,52 +6549,258 @@ Partial Module modMain
     End Try
   End Function
 
+  ' ----------- Labels of the head word of an NP (DoLike), for GetNPhead ---------------------
+  Private Const HEAD_NOUN As String = "N|NS|NPR|NPRS|NR|NRS|N$|NS$|NPR$|NPRS$|NR$|NRS$|N^*|NS^*|NR^*|NRS^*|NPR^*|NPRS^*"
+  Private Const HEAD_OTHER As String = "PRO|PRO$|PRO+N|PRO^*|PRO$^*|MAN|MAN^*|ONE|ONE^*|ONES|OTHER|OTHER^*|OTHERS|" &
+    "Q|Q^*|QS|QR|NUM|NUM^*|ADJ|ADJ^*|ADJS|ADJR|D|D^*|WPRO|WPRO^*|WD|WD^*|EX"
+
+  ' ----------- Clause numbers of the eTrees of a text, for GetIpNumber ---------------------
+  Private loc_pdxClauseNum As XmlDocument = Nothing
+  Private loc_strClauseTypes As String = ""
+  Private loc_dicClauseNum As Dictionary(Of XmlNode, Integer) = Nothing
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetParentNode
+  ' Goal:   The nearest eTree above the node whose label matches [strPattern] (DoLike), or
+  '           Nothing when the forest, or a label matching [strStop] (when not ""), comes first
+  ' ------------------------------------------------------------------------------------
   Public Function GetParentNode(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByVal strStop As String) As XmlNode
-    Throw New NotImplementedException()
+    Dim ndxParent As XmlNode
+    Dim strLabel As String
+
+    Try
+      If (ndxThis Is Nothing) Then Return Nothing
+      ndxParent = ndxThis.ParentNode
+      Do While (ndxParent IsNot Nothing) AndAlso (ndxParent.Name = "eTree")
+        strLabel = GetAttrValue(ndxParent, "Label")
+        If (DoLike(strLabel, strPattern)) Then Return ndxParent
+        If (strStop <> "") AndAlso (DoLike(strLabel, strStop)) Then Return Nothing
+        ndxParent = ndxParent.ParentNode
+      Loop
+      Return Nothing
+    Catch ex As Exception
+      HandleErr("modMain/GetParentNode error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return Nothing
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetHeadNoun
+  ' Goal:   The word that heads the NP (see GetNPhead) in [strHead]; False when the NP has
+  '           no head or its head has no vernacular word (an empty element)
+  ' ------------------------------------------------------------------------------------
   Public Function GetHeadNoun(ByRef ndxThis As XmlNode, ByRef strHead As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxLeaf As XmlNode
+
+    Try
+      ndxLeaf = GetHeadNounNode(ndxThis)
+      If (ndxLeaf Is Nothing) Then Return False
+      ndxLeaf = ndxLeaf.SelectSingleNode("./descendant-or-self::eLeaf[@Type='Vern'][1]")
+      If (ndxLeaf Is Nothing) Then Return False
+      strHead = GetAttrValue(ndxLeaf, "Text")
+      Return (strHead <> "")
+    Catch ex As Exception
+      HandleErr("modMain/GetHeadNoun error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetHeadNounNode
+  ' Goal:   The node that heads the NP, looking into its first NP child where needed (see
+  '           GetNPhead), or Nothing
+  ' ------------------------------------------------------------------------------------
   Public Function GetHeadNounNode(ByRef ndxThis As XmlNode) As XmlNode
-    Throw New NotImplementedException()
+    Dim ndxHead As XmlNode = Nothing
+
+    If (GetNPhead(ndxThis, ndxHead, True)) Then Return ndxHead
+    Return Nothing
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetNPhead
+  ' Goal:   The head of the NP in [ndxHead]: its last noun child, else its first pronoun or
+  '           other nominal word child, else (with [bDeep]) the head of its first NP child.
+  '           A node without eTree children (a word, or an NP of an empty element) is its own
+  '           head. False when there is no head.
+  ' ------------------------------------------------------------------------------------
   Public Function GetNPhead(ByRef ndxThis As XmlNode, ByRef ndxHead As XmlNode, ByVal bDeep As Boolean) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxOther As XmlNode = Nothing
+    Dim ndxNP As XmlNode = Nothing
+    Dim strLabel As String
+
+    Try
+      ndxHead = Nothing
+      If (ndxThis Is Nothing) Then Return False
+      If (ndxThis.SelectSingleNode("./eTree") Is Nothing) Then ndxHead = ndxThis : Return True
+      For Each ndxChild As XmlNode In ndxThis.SelectNodes("./eTree")
+        strLabel = GetAttrValue(ndxChild, "Label")
+        If (DoLike(strLabel, HEAD_NOUN)) Then
+          ' The last noun heads the NP ("the king's son", "the White House")
+          ndxHead = ndxChild
+        ElseIf (ndxOther Is Nothing) AndAlso (DoLike(strLabel, HEAD_OTHER)) Then
+          ndxOther = ndxChild
+        ElseIf (ndxNP Is Nothing) AndAlso (DoLike(strLabel, "NP|NP-*")) Then
+          ndxNP = ndxChild
+        End If
+      Next
+      If (ndxHead Is Nothing) Then ndxHead = ndxOther
+      If (ndxHead Is Nothing) AndAlso (bDeep) AndAlso (ndxNP IsNot Nothing) Then Return GetNPhead(ndxNP, ndxHead, True)
+      Return (ndxHead IsNot Nothing)
+    Catch ex As Exception
+      HandleErr("modMain/GetNPhead error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   SomeChild
+  ' Goal:   The first eTree child of the node whose label matches [strPattern] (DoLike), in
+  '           [ndxChild] (Nothing when there is none)
+  ' ------------------------------------------------------------------------------------
   Public Function SomeChild(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByRef ndxChild As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    Try
+      ndxChild = Nothing
+      If (ndxThis Is Nothing) Then Return False
+      For Each ndxItem As XmlNode In ndxThis.SelectNodes("./eTree")
+        If (DoLike(GetAttrValue(ndxItem, "Label"), strPattern)) Then ndxChild = ndxItem : Return True
+      Next
+      Return False
+    Catch ex As Exception
+      HandleErr("modMain/SomeChild error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   HasSister
+  ' Goal:   Whether an eTree beside the node (before or after it) has a label matching
+  '           [strPattern]
+  ' ------------------------------------------------------------------------------------
   Public Function HasSister(ByRef ndxThis As XmlNode, ByVal strPattern As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxSister As XmlNode = Nothing
+
+    Return GetSister(ndxThis, strPattern, ndxSister)
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetSister
+  ' Goal:   The first eTree beside the node (in text order) whose label matches [strPattern],
+  '           in [ndxSister]
+  ' ------------------------------------------------------------------------------------
   Public Function GetSister(ByRef ndxThis As XmlNode, ByVal strPattern As String, ByRef ndxSister As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    Try
+      ndxSister = Nothing
+      If (ndxThis Is Nothing) OrElse (ndxThis.ParentNode Is Nothing) Then Return False
+      For Each ndxItem As XmlNode In ndxThis.ParentNode.SelectNodes("./eTree")
+        If (ndxItem IsNot ndxThis) AndAlso (DoLike(GetAttrValue(ndxItem, "Label"), strPattern)) Then
+          ndxSister = ndxItem
+          Return True
+        End If
+      Next
+      Return False
+    Catch ex As Exception
+      HandleErr("modMain/GetSister error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetClauseMood
+  ' Goal:   How the clause is marked: the function in its label (IP-MAT gives MAT, IP-IMP
+  '           IMP, IP-INF INF), and for a subordinate clause the function of the CP above it
+  '           (REL, ADV, THT, QUE, FRL...); "" when the label has none
+  ' ------------------------------------------------------------------------------------
   Public Function GetClauseMood(ByRef ndxIP As XmlNode) As String
-    Throw New NotImplementedException()
+    Dim strMood As String
+
+    Try
+      If (ndxIP Is Nothing) Then Return ""
+      strMood = LabelCategory(ndxIP, "function")
+      If (strMood = "SUB") AndAlso (ndxIP.ParentNode IsNot Nothing) AndAlso
+         (GetAttrValue(ndxIP.ParentNode, "Label") Like "CP-*") Then
+        strMood = LabelCategory(ndxIP.ParentNode, "function")
+      End If
+      Return If(strMood = "-", "", strMood)
+    Catch ex As Exception
+      HandleErr("modMain/GetClauseMood error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return ""
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetIpNumber
+  ' Goal:   The number of the clause the node is in, counted through the text: [intNum] is
+  '           how many clauses (eTrees of modAuto.strIPtypes) begin at or before the node.
+  '           The numbers of all eTrees are counted at once, and again for another text,
+  '           another clause pattern or a node that was not there yet.
+  ' ------------------------------------------------------------------------------------
   Public Function GetIpNumber(ByRef ndxThis As XmlNode, ByRef intNum As Integer) As Boolean
-    Throw New NotImplementedException()
+    Dim intCount As Integer = 0
+
+    Try
+      intNum = -1
+      If (ndxThis Is Nothing) OrElse (ndxThis.OwnerDocument Is Nothing) Then Return False
+      If (loc_dicClauseNum Is Nothing) OrElse (loc_pdxClauseNum IsNot ndxThis.OwnerDocument) OrElse
+         (loc_strClauseTypes <> modAuto.strIPtypes) OrElse (Not loc_dicClauseNum.ContainsKey(ndxThis)) Then
+        loc_dicClauseNum = New Dictionary(Of XmlNode, Integer)
+        For Each ndxNode As XmlNode In ndxThis.OwnerDocument.SelectNodes("//eTree")
+          If (DoLike(GetAttrValue(ndxNode, "Label"), modAuto.strIPtypes)) Then intCount += 1
+          loc_dicClauseNum(ndxNode) = intCount
+        Next
+        loc_pdxClauseNum = ndxThis.OwnerDocument
+        loc_strClauseTypes = modAuto.strIPtypes
+      End If
+      If (Not loc_dicClauseNum.ContainsKey(ndxThis)) Then Return False
+      intNum = loc_dicClauseNum(ndxThis)
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/GetIpNumber error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetIpPosition
+  ' Goal:   Where the node stands in its clause (modAuto.strIPtypes): the place (1, 2, ...)
+  '           among the clause's eTree children of the child that holds the node; "0" when
+  '           the node is in no clause
+  ' ------------------------------------------------------------------------------------
   Public Function GetIpPosition(ByRef ndxThis As XmlNode) As String
-    Throw New NotImplementedException()
+    Dim ndxIP As XmlNode
+    Dim ndxChild As XmlNode
+
+    Try
+      ndxIP = GetParentNode(ndxThis, modAuto.strIPtypes, "")
+      If (ndxIP Is Nothing) Then Return "0"
+      ndxChild = ndxThis
+      Do While (ndxChild.ParentNode IsNot ndxIP)
+        ndxChild = ndxChild.ParentNode
+      Loop
+      Return CStr(ndxChild.SelectNodes("./preceding-sibling::eTree").Count + 1)
+    Catch ex As Exception
+      HandleErr("modMain/GetIpPosition error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return "0"
+    End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   GetFirstWord
+  ' Goal:   The first vernacular word below the node, or ""
+  ' ------------------------------------------------------------------------------------
   Public Function GetFirstWord(ByRef ndxThis As XmlNode) As String
-    Throw New NotImplementedException()
+    If (ndxThis Is Nothing) Then Return ""
+    Return GetAttrValue(ndxThis.SelectSingleNode("./descendant-or-self::eLeaf[@Type='Vern'][1]"), "Text")
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   IsSpeechIp
+  ' Goal:   Whether the node is, or is inside, a clause of direct speech (a label with -SPE,
+  '           such as IP-MAT-SPE)
+  ' ------------------------------------------------------------------------------------
   Public Function IsSpeechIp(ByRef ndxThis As XmlNode) As Boolean
-    Throw New NotImplementedException()
+    If (ndxThis Is Nothing) Then Return False
+    Return (ndxThis.SelectSingleNode("./ancestor-or-self::eTree[contains(@Label, '-SPE')]") IsNot Nothing)
   End Function
 
   ' ------------------------------------------------------------------------------------
@@ -6606,8 +6812,27 @@ Partial Module modMain
     Return GetAttrValue(ndxThis.SelectSingleNode("./ancestor-or-self::forest[1]"), "Location")
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   LabelCategory
+  ' Goal:   A part of the node's label: with [strKind] "phrase" its main part (NP of
+  '           NP-SBJ-1), with "function" its function (SBJ of NP-SBJ-1, "-" when it has none)
+  ' ------------------------------------------------------------------------------------
   Public Function LabelCategory(ByRef ndxThis As XmlNode, ByVal strKind As String) As String
-    Throw New NotImplementedException()
+    Dim arPart() As String
+    Dim strPart As String
+
+    Try
+      arPart = Split(GetAttrValue(ndxThis, "Label"), "-")
+      If (strKind = "phrase") Then Return Labelmain(arPart(0))
+      For intI As Integer = 1 To arPart.Length - 1
+        strPart = Split(arPart(intI), "=")(0)
+        If (strPart <> "") AndAlso (Not IsNumeric(strPart)) Then Return strPart
+      Next intI
+      Return "-"
+    Catch ex As Exception
+      HandleErr("modMain/LabelCategory error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return "-"
+    End Try
   End Function
 
   ' ------------------------------------------------------------------------------------
@@ -6768,18 +6993,68 @@ Partial Module modMain
     End Try
   End Function
 
+  ' ------------------------------------------------------------------------------------
+  ' Name:   AddRevDesc
+  ' Goal:   Note a revision of the text in its header: a <change who= when=>what</change>
+  '           in teiHeader/revisionDesc, each made when the text has none yet
+  ' ------------------------------------------------------------------------------------
   Public Function AddRevDesc(ByRef pdxThis As XmlDocument, ByVal strUser As String, ByVal strDate As String, ByVal strWhat As String) As Boolean
-    Throw New NotImplementedException()
+    Dim ndxRoot As XmlNode    ' The document element (TEI)
+    Dim ndxHeader As XmlNode  ' Its teiHeader
+    Dim ndxRevDesc As XmlNode ' The revisionDesc of the header
+    Dim ndxChange As XmlNode  ' The new change
+
+    Try
+      If (pdxThis Is Nothing) OrElse (pdxThis.DocumentElement Is Nothing) Then Return False
+      ndxRoot = pdxThis.DocumentElement
+      ndxHeader = ndxRoot.SelectSingleNode("./*[local-name()='teiHeader']")
+      If (ndxHeader Is Nothing) Then
+        ndxHeader = ndxRoot.PrependChild(pdxThis.CreateElement("teiHeader", ndxRoot.NamespaceURI))
+      End If
+      ndxRevDesc = ndxHeader.SelectSingleNode("./*[local-name()='revisionDesc']")
+      If (ndxRevDesc Is Nothing) Then
+        ndxRevDesc = ndxHeader.AppendChild(pdxThis.CreateElement("revisionDesc", ndxRoot.NamespaceURI))
+      End If
+      ndxChange = ndxRevDesc.AppendChild(pdxThis.CreateElement("change", ndxRoot.NamespaceURI))
+      If (Not AddXmlAttribute(pdxThis, ndxChange, "who", strUser)) OrElse
+         (Not AddXmlAttribute(pdxThis, ndxChange, "when", strDate)) Then Return False
+      ndxChange.InnerText = strWhat
+      Return True
+    Catch ex As Exception
+      HandleErr("modMain/AddRevDesc error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
+      Return False
+    End Try
   End Function
+
+  ' ----------- The eTrees of the open text by Id, for IdToNode ------------------------------
+  Private loc_pdxIdIndex As XmlDocument = Nothing
+  Private loc_dicIdIndex As Dictionary(Of Integer, XmlNode) = Nothing
 
   ' ------------------------------------------------------------------------------------
   ' Name:   IdToNode
-  ' Goal:   The eTree of the open text with this Id, or Nothing
+  ' Goal:   The eTree of the open text with this Id (the first one), or Nothing. The eTrees
+  '           are indexed by Id once (the coreference resolution looks up thousands of them);
+  '           the index is made again for another text, or when a node is not found or no
+  '           longer in the text with that Id.
   ' ------------------------------------------------------------------------------------
   Public Function IdToNode(ByVal objId As Object) As XmlNode
+    Dim ndxThis As XmlNode = Nothing
+    Dim intId As Integer
+
     Try
       If (pdxCurrentFile Is Nothing) OrElse (Not IsNumeric(objId)) Then Return Nothing
-      Return pdxCurrentFile.SelectSingleNode("//eTree[@Id=" & CInt(objId) & "]")
+      intId = CInt(objId)
+      If (loc_pdxIdIndex Is pdxCurrentFile) AndAlso (loc_dicIdIndex.TryGetValue(intId, ndxThis)) AndAlso
+         (ndxThis.ParentNode IsNot Nothing) AndAlso (Val(GetAttrValue(ndxThis, "Id")) = intId) Then Return ndxThis
+      loc_dicIdIndex = New Dictionary(Of Integer, XmlNode)
+      For Each ndxNode As XmlNode In pdxCurrentFile.SelectNodes("//eTree[@Id]")
+        If (IsNumeric(ndxNode.Attributes("Id").Value)) AndAlso (Not loc_dicIdIndex.ContainsKey(CInt(ndxNode.Attributes("Id").Value))) Then
+          loc_dicIdIndex(CInt(ndxNode.Attributes("Id").Value)) = ndxNode
+        End If
+      Next
+      loc_pdxIdIndex = pdxCurrentFile
+      If (loc_dicIdIndex.TryGetValue(intId, ndxThis)) Then Return ndxThis
+      Return Nothing
     Catch ex As Exception
       HandleErr("modMain/IdToNode error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       Return Nothing
