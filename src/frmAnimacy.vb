@@ -22,6 +22,8 @@ Public Class frmAnimacy
   Private intPercentage As Integer = 0
 
   Public Sub New()
+    ' The size comes first, since the anchors keep the distances to the edges it gives
+    Me.ClientSize = New Size(584, 349)
     lblChain.SetBounds(12, 9, 300, 16)
     lblChain.Text = "Chain:"
     With tbChain
@@ -68,7 +70,6 @@ Public Class frmAnimacy
     Me.Controls.AddRange(New Control() {lblChain, tbChain, lblPercentage, rbAnimate, rbInanimate, cmdOk, cmdSkip, cmdCancel})
     Me.AcceptButton = cmdOk
     Me.CancelButton = cmdCancel
-    Me.ClientSize = New Size(584, 349)
     Me.MinimumSize = New Size(400, 260)
     Me.MaximizeBox = False
     Me.MinimizeBox = False
