@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Text.RegularExpressions
-
 ' ----------------------------------------------------------------------------------------
 ' Name:   frmAnimacy
 ' Goal:   Asks the user for the animacy of a chain: Chain is the chain as HTML (shown as
@@ -84,13 +81,8 @@ Public Class frmAnimacy
       Return strChainHtml
     End Get
     Set(ByVal value As String)
-      Dim strText As String
-
       strChainHtml = value
-      strText = Regex.Replace(value, "\r?\n", "")
-      strText = Regex.Replace(strText, "<br\s*/?>|</p>", vbCrLf, RegexOptions.IgnoreCase)
-      strText = Regex.Replace(strText, "<[^>]*>", "")
-      tbChain.Text = WebUtility.HtmlDecode(strText).Trim()
+      tbChain.Text = HtmlToText(value)
       Animacy = ""
     End Set
   End Property

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Text.RegularExpressions
-
 ' ----------------------------------------------------------------------------------------
 ' Name:   frmLemmaAsk
 ' Goal:   Asks the user for the lemma of a word in its context
@@ -37,14 +34,8 @@ Public Class frmLemmaAsk
       Return strContextHtml
     End Get
     Set(ByVal value As String)
-      Dim strText As String
-
       strContextHtml = value
-      strText = Regex.Replace(value, "<b>", "[", RegexOptions.IgnoreCase)
-      strText = Regex.Replace(strText, "</b>", "]", RegexOptions.IgnoreCase)
-      strText = Regex.Replace(strText, "</p>|<br\s*/?>", vbCrLf, RegexOptions.IgnoreCase)
-      strText = Regex.Replace(strText, "<[^>]*>", "")
-      tbContext.Text = WebUtility.HtmlDecode(strText).Trim()
+      tbContext.Text = HtmlToText(value)
     End Set
   End Property
 

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Text.RegularExpressions
-
 ' ----------------------------------------------------------------------------------------
 ' Name:   frmMorph
 ' Goal:   Lets the user choose among the candidate dictionary rows of a word
@@ -17,14 +14,8 @@ Public Class frmMorph
       Return strSentenceHtml
     End Get
     Set(ByVal value As String)
-      Dim strText As String
-
       strSentenceHtml = value
-      strText = Regex.Replace(value, "<b>", "[", RegexOptions.IgnoreCase)
-      strText = Regex.Replace(strText, "</b>", "]", RegexOptions.IgnoreCase)
-      strText = Regex.Replace(strText, "</p>|<br\s*/?>", vbCrLf, RegexOptions.IgnoreCase)
-      strText = Regex.Replace(strText, "<[^>]*>", "")
-      tbSentence.Text = WebUtility.HtmlDecode(strText).Trim()
+      tbSentence.Text = HtmlToText(value)
     End Set
   End Property
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 
 Module modUtil
   ' ==========================================================================================
@@ -196,6 +197,21 @@ Module modUtil
     Logging("Profile " & strName & ": " & colProfile(strName).ElapsedMilliseconds & " ms", False)
     colProfile.Remove(strName)
   End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   HtmlToText
+  ' Goal:   The HTML as plain text for a dialog (Mono's WebBrowser shows no HTML): bold
+  '           words in brackets, a line per paragraph or line break, no tags
+  ' ------------------------------------------------------------------------------------
+  Public Function HtmlToText(ByVal strHtml As String) As String
+    Dim strText As String = Regex.Replace(strHtml, "\r?\n", "")
+
+    strText = Regex.Replace(strText, "<b>", "[", RegexOptions.IgnoreCase)
+    strText = Regex.Replace(strText, "</b>", "]", RegexOptions.IgnoreCase)
+    strText = Regex.Replace(strText, "</p>|<br\s*/?>", vbCrLf, RegexOptions.IgnoreCase)
+    strText = Regex.Replace(strText, "<[^>]*>", "")
+    Return Net.WebUtility.HtmlDecode(strText).Trim()
+  End Function
 
   ' ------------------------------------------------------------------------------------
   ' Name:   GetDelim
