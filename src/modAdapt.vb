@@ -2475,7 +2475,7 @@ NextForest:
       strText = "Add period: reading xml file " & strFileTitle & " to derive information..."
       Status(strText, -1)
       ' Make sure that the table with period information is loaded
-      If tblPeriod Is Nothing OrElse tblPeriodFile Is Nothing Then
+      If tblPeriod Is Nothing OrElse tblPeriodFile Is Nothing OrElse tblPeriod.DataSet IsNot tdlPeriods Then
         tblPeriod = tdlPeriods.Tables("Period")
         tblPeriodFile = tdlPeriods.Tables("PeriodFile")
       End If

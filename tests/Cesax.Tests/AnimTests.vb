@@ -80,9 +80,6 @@ Public Class AnimTests
                                  End Sub
 
     OpenText("other")
-    ' AddPeriod keeps the period tables it loaded first (the program reads the definitions
-    '   once), so those of an earlier test are let go
-    GetType(modAdapt).GetField("tblPeriod", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
     AddHandler frmAsk.Shown, hShown
     Try
       Assert.Equal("ME", modAdapt.GetPeriod(modMain.pdxCurrentFile, True))
