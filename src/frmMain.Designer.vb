@@ -139,7 +139,7 @@ Partial Class frmMain
     '
     'MenuStrip1
     '
-    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuCorpus, Me.mnuTrans, Me.mnuLemma, Me.mnuAdapt, Me.mnuDict, Me.mnuChart, Me.mnuCoref, Me.mnuTools, Me.mnuChains})
+    Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuTrans, Me.mnuChart, Me.mnuChains, Me.mnuCoref, Me.mnuAdapt, Me.mnuLemma, Me.mnuDict, Me.mnuCorpus, Me.mnuTools})
     Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
     Me.MenuStrip1.Name = "MenuStrip1"
     Me.MenuStrip1.Size = New System.Drawing.Size(900, 24)
