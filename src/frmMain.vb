@@ -408,7 +408,7 @@ Public Class frmMain
   '           reports of a folder of texts
   ' ------------------------------------------------------------------------------------
   Private Sub mnuAdaptPropaVerb_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptPropaVerb.Click
-    Dim arFiles() As String = AdaptAskTexts("Texts whose verbs get their lemma")
+    Dim arFiles() As String = AskTexts("Texts whose verbs get their lemma")
 
     If (arFiles Is Nothing) OrElse (Not LemmaJobStart()) Then Exit Sub
     For Each strFile As String In arFiles
@@ -419,7 +419,7 @@ Public Class frmMain
   End Sub
 
   Private Sub mnuAdaptPropaText_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptPropaText.Click
-    Dim arFiles() As String = AdaptAskTexts("Texts whose words get their lemma")
+    Dim arFiles() As String = AskTexts("Texts whose words get their lemma")
     Dim bDataset As Boolean = False
     Dim bChanged As Boolean = False
 
@@ -434,7 +434,7 @@ Public Class frmMain
   End Sub
 
   Private Sub mnuAdaptPropaDict_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptPropaDict.Click
-    Dim arFiles() As String = AdaptAskTexts("Texts whose words get their lemma from the MorphDict")
+    Dim arFiles() As String = AskTexts("Texts whose words get their lemma from the MorphDict")
     Dim strDirOut As String
     Dim strOut As String
     Dim bAsk As Boolean
@@ -526,7 +526,7 @@ Public Class frmMain
   End Sub
 
   ' The texts (.psdx) the user chooses, or Nothing
-  Private Function AdaptAskTexts(ByVal strTitle As String) As String()
+  Private Function AskTexts(ByVal strTitle As String) As String()
     With OpenFileDialog1
       .Title = strTitle
       .InitialDirectory = strWorkDir
@@ -645,15 +645,8 @@ Public Class frmMain
     mbrOpen = If(pdxCurrentFile Is Nothing, MsgBoxResult.No, MsgBox("Only the open text? (No: choose texts)", MsgBoxStyle.YesNoCancel, "Categories"))
     If (mbrOpen = MsgBoxResult.Cancel) Then Exit Sub
     If (mbrOpen = MsgBoxResult.No) Then
-      With OpenFileDialog1
-        .Title = "Texts for the category report"
-        .Filter = "Texts (*.psdx)|*.psdx"
-        .FileName = ""
-        .Multiselect = True
-        If (.ShowDialog() <> DialogResult.OK) Then .Multiselect = False : Exit Sub
-        .Multiselect = False
-        arFiles = .FileNames
-      End With
+      arFiles = AskTexts("Texts for the category report")
+      If (arFiles Is Nothing) Then Exit Sub
     End If
     bInterrupt = False
     strHtml = modAdapt.CategoryReport(arFiles, If(mbrCat = MsgBoxResult.Yes, CAT_NP, CAT_ADV))
@@ -744,7 +737,7 @@ Public Class frmMain
   '           many lines each text gave
   ' ------------------------------------------------------------------------------------
   Private Sub mnuCorefTraining_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorefTraining.Click
-    Dim arFile() As String = AdaptAskTexts("Texts for the training data")
+    Dim arFile() As String = AskTexts("Texts for the training data")
     Dim mbrSmall As MsgBoxResult
 
     If (arFile Is Nothing) Then Exit Sub
@@ -1034,17 +1027,11 @@ Public Class frmMain
   End Sub
 
   Private Sub mnuChainsSummary_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuChainsSummary.Click
+    Dim arFile() As String = AskTexts("Texts for the summary of chains")
     Dim strHtml As String
 
-    With OpenFileDialog1
-      .Title = "Texts for the summary of chains"
-      .Filter = "Texts (*.psdx)|*.psdx"
-      .FileName = ""
-      .Multiselect = True
-      If (.ShowDialog() <> DialogResult.OK) Then .Multiselect = False : Return
-      .Multiselect = False
-      strHtml = RefListSummary(.FileNames)
-    End With
+    If (arFile Is Nothing) Then Exit Sub
+    strHtml = RefListSummary(arFile)
     If (strHtml <> "") Then
       wbReport.DocumentText = strHtml
       TabControl1.SelectedTab = tpReport
