@@ -2734,6 +2734,7 @@ linkCreated:
                                             "(Locally determined anchored NP)", Nothing, "",
                                             "Locally determined anchored NP", False) = True Then
 
+                            AddToStack(ndxThis, tblAntStack)
                             RemoveFromStack(tblSrcStack, ndxThis)
                         Else
                             Logging("modAuto/ResolveLocally: unable to connect anchoredNP from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
@@ -2745,6 +2746,7 @@ linkCreated:
                         If AddCorefLink(ndxThis, ndxAnt, "AutoLocal", "Inferred",
                                      "(Locally determined defPostMod NP)", Nothing, "",
                                      "Locally determined definite post-modified NP", False) = True Then
+                            AddToStack(ndxThis, tblAntStack)
                             RemoveFromStack(tblSrcStack, ndxThis)
                         Else
                             Logging("modAuto/ResolveLocally: unable to connect a definite post-modified NP from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)

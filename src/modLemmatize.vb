@@ -312,6 +312,8 @@ Partial Module modLemmatize
               intActual += 1
               ' Read this XML string into the document
               loc_xDoc.LoadXml(strDoc)
+              ' A definition of the previous line's document is no starting point in this one
+              loc_xLemma = Nothing
               ' Get all the lemmas
               loc_xRd = loc_xDoc.SelectNodes("./descendant::ent")
               If loc_xRd.Count > 0 Then
@@ -418,7 +420,7 @@ Partial Module modLemmatize
                       Select Case loc_xRd(idxRd).ParentNode.Name
                         Case "vmorph", "amorph", "nmorph", "plu"
                           ' Check the following sibling
-                          loc_xRdSub = loc_xRd(idxRd).SelectNodes("./following-sibling::conjf | ./following-sibling::pos")
+                          loc_xRdSub = loc_xRd(idxRd).SelectNodes("./following-sibling::conjf | ./following-sibling::adjf | ./following-sibling::decf | ./following-sibling::plw | ./following-sibling::pos")
                           ' The scan over following siblings stops at the next <pos>. This ties
                           ' each inflected form only to the POS just before it.
                           For idxSub = 0 To loc_xRdSub.Count - 1

@@ -2023,6 +2023,7 @@ Partial Module modMain
           For intChild = 0 To dtrChildren.Length - 1
             dtr = dtrChildren(intChild)
             dtr("SlotNo") = dtr("SlotNo") + 1
+            If (dtr("SlotNo") > intSlotNumber) Then intSlotNumber = dtr("SlotNo")
           Next
         End If
       Next

@@ -1684,8 +1684,8 @@ Partial Module modMorph
                         ' intLem is the running frequency of the rows so far, this one included.
                         intLem += .Item("Freq")
                         If strLemma <> .Item("l") Then
-                            ' a different lemma occurs before the lemma reaches x%
-                            If (100 * intLem) \ intTot < intPtc Then
+                            ' a different lemma occurs before the lemma reaches x% (this row not counted)
+                            If (100 * (intLem - .Item("Freq"))) \ intTot < intPtc Then
                                 strLemma = ""
                                 Exit For
                             End If
@@ -2404,6 +2404,17 @@ Partial Module modMorph
                 rowEntry.Item("f") &= ";" & strOEdictLine
               End If
             Case "\txt"
+              ' A derived verb form or a "see" cross-reference goes to the sense of this entry and
+              ' number, which is created if needed.
+              If StringContains(strOEdictLine, arVbData, True) OrElse InStr(strOEdictLine, "see ") = 1 Then
+                objRows = tdlOEdict.Tables("Sense").Select("EntryId=" & intEntryId & " AND N=" & intNumSense)
+                If objRows.Length = 0 Then
+                  rowSense = AddOneDataRowWithParent(tdlOEdict, "Sense", "SenseId", rowEntry)
+                  rowSense("N") = intNumSense : rowSense("EntryId") = intEntryId : rowSense("l") = strEntry
+                Else
+                  rowSense = objRows(0)
+                End If
+              End If
               ' Branches are tried in this order: a derived verb form, a "see" cross-reference,
               ' verb tense forms, then POS prefixes.
               If StringContains(strOEdictLine, arVbData, True) Then
@@ -3909,7 +3920,7 @@ Partial Module modMorph
           swXML = New StreamWriter(strAll, False, System.Text.Encoding.UTF8)
 
           ' Open the output file [strOEformC] for the forms
-          swForm = New StreamWriter(strOEformC, False, System.Text.Encoding.UTF8)
+          If Not blCorp Then swForm = New StreamWriter(strOEformC, False, System.Text.Encoding.UTF8)
 
           ' Write the beginning of the XML file
           strP = "<BT>"
@@ -4018,7 +4029,7 @@ Partial Module modMorph
           ' And go home...
           swXML.Close()
           ' Close the output file
-          swForm.Close()
+          If Not blCorp Then swForm.Close()
 
           ' Save the forms dataset in the doubled format
           If blDouble Then

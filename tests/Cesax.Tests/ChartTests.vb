@@ -42,6 +42,18 @@ Public Class ChartTests
   End Sub
 
   <Fact>
+  Public Sub ClauseWithoutV2WidensTheChart()
+    Dim strFile As String = NewCopy("chart.psdx")
+
+    ' Without its infinitive, line 2 ends in V2 (slot 5); the O1 of line 1 goes past the V2 slot
+    Assert.True(modMain.LoadOneFile(strFile))
+    modMain.pdxCurrentFile.SelectSingleNode("//eTree[@Id='11']").RemoveChild(modMain.pdxCurrentFile.SelectSingleNode("//eTree[@Id='19']"))
+    Assert.True(modMain.MakeChart(False, True, "Chart", 50, 50, 50))
+    Assert.Equal("S:2 V1:3 O2:4 O1:6", ClauseConsts(2))
+    Assert.Contains("Number of slots = 6", File.ReadAllText(Path.Combine(Path.GetDirectoryName(strFile), "chart_Chart.htm")))
+  End Sub
+
+  <Fact>
   Public Sub FeatureDictionaryOfVerbs()
     Dim strFile As String = NewCopy("verbs.txt")
 

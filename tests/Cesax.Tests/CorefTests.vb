@@ -84,6 +84,16 @@ Public Class CorefTests
   End Sub
 
   <Fact>
+  Public Sub AnchoredNPCanBeAnAntecedent()
+    ' "John came in. His dog barked. It fell.": "His dog" (NP 7) is anchored by "His" (8), and
+    '   "It" (NP 13) refers back to it
+    OpenText("anchored")
+    Assert.True(modAuto.AutoPopulate(True))
+    Assert.Equal("8", Coref(7, "Ref"))
+    Assert.Equal("7", Coref(13, "Ref"))
+  End Sub
+
+  <Fact>
   Public Sub ResolvingAgainKeepsTheLinks()
     ' "John came in. John loved his mother.": NP 8 refers to NP 2, "his" (12) to NP 8
     OpenText("rerun")

@@ -100,6 +100,19 @@ Public Class DictconvTests
   End Sub
 
   <Fact>
+  Public Sub SfmPastOfGoesToTheSenseOfItsOwnEntry()
+    StartIn()
+    PutFile(DICT & "OEdict_input.sfm", "OEdict_past.sfm", True)
+
+    ' "\lex sang" with "\txt past of singan;" and no "\sn" after the entry "singan" with a sense
+    Assert.True(modMorph.MorphDictSfmToXml())
+    Dim tdlOut As DataSet = Nothing
+    Assert.True(modXML.ReadDataset("OEdict.xsd", DICT & "OEdict_out.xml", tdlOut))
+    Assert.Equal({"singan:Vb:", "sang:Vb/past:singan"},
+                 tdlOut.Tables("Sense").Select("", "SenseId ASC").Select(Function(r) r("l") & ":" & r("Pos") & ":" & r("Cf")).ToArray)
+  End Sub
+
+  <Fact>
   Public Sub MakeDictSplitsTheTextIntoMarkers()
     StartIn()
     PutFile(DICT & "2013_OEdict_db.txt", "2013_OEdict_db.txt", True)
@@ -127,6 +140,39 @@ Public Class DictconvTests
     Assert.Equal({"""hus"",""n"",20001,""http://www.bosworthtoller.com/020001""",
                   """lufian"",""v"",12345,""http://www.bosworthtoller.com/012345"""},
                  ReadOut("d:\xampp\htdocs\OElemma.csv").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+  End Sub
+
+  <Fact>
+  Public Sub AnalyzerCorpusRunKeepsTheFormsCsv()
+    StartIn()
+    PutFile("d:\xampp\htdocs\analyzer.sql", "analyzer.sql")
+
+    ' The forms run, then the corpus run
+    AnswerMessageBoxes("Yes", "Yes", "No")
+    Assert.True(modMorph.ReadMorphOEanalyzer())
+    AnswerMessageBoxes("Yes", "No", "No")
+    Assert.True(modMorph.ReadMorphOEanalyzer())
+    Assert.Equal(2, LoadOut("d:\xampp\htdocs\OEcorpus.xml").SelectNodes("/BT/C").Count)
+    Assert.Contains("""lufodon"",""lufian""", ReadOut("d:\xampp\htdocs\OEforms.csv"))
+  End Sub
+
+  <Fact>
+  Public Sub WebsterTakesAdjectiveFormsAndDefinitionsOfLaterLines()
+    StartIn()
+    Dim strGcide As String = "D:\Data files\Corpora\Dictionaries\GCIDE\"
+
+    PutFile(DICT & "WebsterPos.csv", "WebsterPos.csv")
+    PutFile(strGcide & "CIDE.A.txt", "CIDE.big.txt")
+    LinkAs(strGcide, Path.GetFullPath(strGcide.Replace("\", "/")))
+
+    Assert.True(modLemmatize.MorphDictWebsterToTdl())
+    Dim pdxOut As XmlDocument = LoadOut(DICT & "ModEdict_out.xml")
+    Assert.Equal({"JJR=bigger", "JJS=biggest"},
+                 pdxOut.SelectNodes("//Entry[@l='big']/LexFun").Cast(Of XmlNode).Select(
+                   Function(n) n.Attributes("lf").Value & "=" & n.Attributes("lv").Value).ToArray)
+    ' The second sense stands on a line of its own
+    Assert.Equal({"Of great size.", "Full of pride."},
+                 pdxOut.SelectNodes("//Entry[@l='big']/Sense/@Def").Cast(Of XmlNode).Select(Function(n) n.Value).ToArray)
   End Sub
 
   <Fact>

@@ -75,6 +75,25 @@ Public Class LemmatizeTests
   End Sub
 
   <Fact>
+  Public Sub SweepLeavesAFormWhoseLemmasShareIt()
+    StartLemma()
+    modMain.MorphDictIni()
+    ' "bec" is boc once and bece once: neither lemma reaches the 95 % a lemma needs
+    For Each strLemma As String In {"boc", "bece"}
+      Dim dtrMorph As DataRow = modMain.tdlMorphDict.Tables("Morph").NewRow
+      dtrMorph("Vern") = "bec" : dtrMorph("Pos") = "N" : dtrMorph("l") = strLemma : dtrMorph("f") = "" : dtrMorph("Freq") = 1
+      modMain.tdlMorphDict.Tables("Morph").Rows.Add(dtrMorph)
+    Next
+    Dim dtrRemain As DataRow = modMain.tdlRemain.Tables("Remain").NewRow
+    dtrRemain("Vern") = "bec" : dtrRemain("Pos") = "N" : dtrRemain("Freq") = 2
+    modMain.tdlRemain.Tables("Remain").Rows.Add(dtrRemain)
+
+    Cesax.My.MyProject.Forms.frmMain.mnuLemmaSweep.PerformClick()
+    Assert.Empty(modMain.tdlMorphDict.Tables("VernPos").Select("Vern='bec'"))
+    Assert.Single(VernPos("cyning", "cyning"))
+  End Sub
+
+  <Fact>
   Public Sub ResolveFromBosworthTollerSavesDictionary()
     StartLemma()
     DataCopy("OEbtDict.xml", "d:\data files\dbase\OEbtDict.xml")
