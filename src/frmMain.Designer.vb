@@ -73,6 +73,7 @@ Partial Class frmMain
     Me.mnuCorefAuto = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorefAsk = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuCorefTraining = New System.Windows.Forms.ToolStripMenuItem()
+    Me.mnuCorefCollect = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuTools = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuToolsFeatDict = New System.Windows.Forms.ToolStripMenuItem()
     Me.mnuLemmaByDict = New System.Windows.Forms.ToolStripMenuItem()
@@ -482,7 +483,7 @@ Partial Class frmMain
     '
     'mnuCoref
     '
-    Me.mnuCoref.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorefAuto, Me.mnuCorefAsk, Me.mnuCorefTraining})
+    Me.mnuCoref.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuCorefAuto, Me.mnuCorefAsk, Me.mnuCorefTraining, Me.mnuCorefCollect})
     Me.mnuCoref.Name = "mnuCoref"
     Me.mnuCoref.Text = "C&oreference"
     '
@@ -500,6 +501,12 @@ Partial Class frmMain
     '
     Me.mnuCorefTraining.Name = "mnuCorefTraining"
     Me.mnuCorefTraining.Text = "Make &training data..."
+    '
+    'mnuCorefCollect
+    '
+    Me.mnuCorefCollect.CheckOnClick = True
+    Me.mnuCorefCollect.Name = "mnuCorefCollect"
+    Me.mnuCorefCollect.Text = "&Collect training data"
     '
     'mnuTools
     '
@@ -794,6 +801,7 @@ Partial Class frmMain
   Friend WithEvents mnuCorefAuto As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorefAsk As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuCorefTraining As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents mnuCorefCollect As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuToolsFeatDict As System.Windows.Forms.ToolStripMenuItem
   Friend WithEvents mnuLemmaByDict As System.Windows.Forms.ToolStripMenuItem

@@ -512,6 +512,7 @@ Public Class frmMain
       Case MsgBoxResult.Cancel : Exit Sub
     End Select
     AdaptReport("Tagging report", modAdapt.MakeTaggingReport(strDir, strFile, strLabels, strLang), strFile)
+    LemmaDictSave()
   End Sub
 
   Private Sub mnuAdaptRemainReport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdaptRemainReport.Click
@@ -752,6 +753,24 @@ Public Class frmMain
       TabControl1.SelectedTab = tpLog
       If Not modAuto.MakeTrainingData(arFile, mbrSmall = MsgBoxResult.Yes, dlgSave.FileName) Then Status("Training data: stopped (see the log)")
     End Using
+  End Sub
+
+  ' ------------------------------------------------------------------------------------
+  ' Name:   mnuCorefCollect_Click
+  ' Goal:   Switch the collecting of training data on or off (modAuto.bTraining): while it
+  '           is on, a resolution appends the lines of the nodes that carry a link to the
+  '           training file, which is asked for when none is set yet
+  ' ------------------------------------------------------------------------------------
+  Private Sub mnuCorefCollect_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorefCollect.Click
+    If mnuCorefCollect.Checked AndAlso (modAuto.strTrainingFile = "") Then
+      Using dlgSave As New SaveFileDialog
+        dlgSave.Title = "Training data file (the candidate lines go beside it, with -coref)"
+        dlgSave.FileName = "training.csv"
+        dlgSave.Filter = "Training data (*.csv)|*.csv|All files (*.*)|*.*"
+        If (dlgSave.ShowDialog() = DialogResult.OK) Then modAuto.strTrainingFile = dlgSave.FileName Else mnuCorefCollect.Checked = False
+      End Using
+    End If
+    modAuto.bTraining = mnuCorefCollect.Checked
   End Sub
 
   ' ------------------------------------------------------------------------------------

@@ -570,9 +570,11 @@ Partial Module modMain
           End If
         End If
       End If
-      ' The remains file sits beside the dictionary: MorphDictOE.xml has MorphDictOE_Remain.xml.
-      ' Without that file the remains start empty.
-      If (strMorphRemainFile = "") AndAlso (strMorphDictFile <> "") Then strMorphRemainFile = Path.ChangeExtension(strMorphDictFile, Nothing) & "_Remain.xml"
+      ' The remains file sits beside the dictionary: MorphDictOE.xml has MorphDictOE_Remain.xml,
+      ' and another dictionary brings its own. Without that file the remains start empty.
+      If (strMorphDictFile <> "") AndAlso (strMorphRemainFile <> Path.ChangeExtension(strMorphDictFile, Nothing) & "_Remain.xml") Then
+        strMorphRemainFile = Path.ChangeExtension(strMorphDictFile, Nothing) & "_Remain.xml" : tdlRemain = Nothing
+      End If
       If (tdlRemain Is Nothing) AndAlso (strMorphRemainFile <> "") AndAlso (Not File.Exists(strMorphRemainFile)) Then modXML.CreateDataSet(strMorphDictScheme, tdlRemain)
       ' Read the remains dictionary
       If (tdlRemain Is Nothing) AndAlso (strMorphRemainFile <> "") AndAlso
@@ -6894,6 +6896,8 @@ Partial Module modMain
       tdlThis.EnforceConstraints = False
       pdxThis = New XmlDataDocument(tdlThis)
       pdxThis.Load(strFile)
+      ' The loaded rows count as unchanged, as after CorpusAddFile
+      tdlThis.AcceptChanges()
       If (pdxThis.DocumentElement Is Nothing) OrElse (pdxThis.DocumentElement.Name <> "CrpOview") Then
         Status("Not a corpus results database: " & strFile)
         Return False

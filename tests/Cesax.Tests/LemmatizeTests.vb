@@ -50,6 +50,17 @@ Public Class LemmatizeTests
   End Sub
 
   <Fact>
+  Public Sub RemainsFollowTheDictionaryLoaded()
+    StartLemma()
+    ' A job on the ME dictionary first (it has no remains)
+    modMain.MorphDictIni(False, "MorphDictME.xml")
+    Assert.Equal(0, modMain.tdlRemain.Tables("Remain").Rows.Count)
+
+    Cesax.My.MyProject.Forms.frmMain.mnuLemmaByDict.PerformClick()
+    Assert.Single(VernPos("sang", "singan"))
+  End Sub
+
+  <Fact>
   Public Sub BestMatchReportSortsByScore()
     StartLemma()
     Cesax.My.MyProject.Forms.frmMain.mnuLemmaBestMatch.PerformClick()

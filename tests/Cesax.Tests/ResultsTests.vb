@@ -18,6 +18,19 @@ Public Class ResultsTests
     Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "results", strName)
   End Function
 
+  ' The Results of a saved database, in their order, as "ResId:PeriodNo TextId forestId/Features"
+  Private Function SavedKeys(ByVal strSaved As String) As String
+    Dim pdxSaved As New XmlDocument
+    Dim lstKey As New List(Of String)
+
+    pdxSaved.Load(strSaved)
+    For Each ndxRes As XmlNode In pdxSaved.SelectNodes("/CrpOview/Result")
+      lstKey.Add(GetAttrValue(ndxRes, "ResId") & ":" & GetAttrValue(ndxRes, "PeriodNo") & GetAttrValue(ndxRes, "TextId") &
+                 GetAttrValue(ndxRes, "forestId") & "/" & ndxRes.SelectNodes("./Feature").Count)
+    Next
+    Return String.Join(" ", lstKey)
+  End Function
+
   <Fact>
   Public Sub LoadReadsTheDatabaseAndOffersItAtTheNextStart()
     Dim strFile As String = StartWith("dbase.xml")
@@ -41,8 +54,6 @@ Public Class ResultsTests
   Public Sub AddOrderAndSaveGiveOneOrderedDatabase()
     Dim strFile As String = StartWith("dbase.xml")
     Dim strSaved As String = Path.Combine(Path.GetDirectoryName(strFile), "saved.xml")
-    Dim pdxSaved As New XmlDocument
-    Dim lstKey As New List(Of String)
 
     Assert.True(modMain.CorpusLoad(strFile))
     ' The Result with Status "Remove" stays out
@@ -50,13 +61,21 @@ Public Class ResultsTests
     Assert.Equal(5, modMain.tdlResults.Tables("Result").Rows.Count)
     Assert.True(modMain.CorpusOrderBy())
     Assert.True(modMain.TrySaveResDb(strSaved))
+    Assert.Equal("1:1a1/2 2:1a2/2 3:2b4/2 4:2d3/2 5:3c7/2", SavedKeys(strSaved))
+    Dim pdxSaved As New XmlDocument
     pdxSaved.Load(strSaved)
-    For Each ndxRes As XmlNode In pdxSaved.SelectNodes("/CrpOview/Result")
-      lstKey.Add(GetAttrValue(ndxRes, "ResId") & ":" & GetAttrValue(ndxRes, "PeriodNo") & GetAttrValue(ndxRes, "TextId") &
-                 GetAttrValue(ndxRes, "forestId") & "/" & ndxRes.SelectNodes("./Feature").Count)
-    Next
-    Assert.Equal("1:1a1/2 2:1a2/2 3:2b4/2 4:2d3/2 5:3c7/2", String.Join(" ", lstKey))
     Assert.Equal("DoneImp", GetAttrValue(pdxSaved.SelectSingleNode("//Result[@TextId='d']"), "Status"))
+  End Sub
+
+  <Fact>
+  Public Sub LoadOrderAndSaveKeepEveryResult()
+    Dim strFile As String = StartWith("dbase.xml")
+    Dim strSaved As String = Path.Combine(Path.GetDirectoryName(strFile), "saved.xml")
+
+    Assert.True(modMain.CorpusLoad(strFile))
+    Assert.True(modMain.CorpusOrderBy())
+    Assert.True(modMain.TrySaveResDb(strSaved))
+    Assert.Equal("1:1a1/2 2:1a2/2 3:2b4/2 4:3c7/2", SavedKeys(strSaved))
   End Sub
 
   <Fact>

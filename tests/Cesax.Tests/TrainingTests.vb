@@ -47,20 +47,26 @@ Public Class TrainingTests
   End Sub
 
   <Fact>
-  Public Sub ResolvingWithTrainingWritesTheCandidatesBesideTheTrainingFile()
+  Public Sub CollectingTrainingDataWritesTheCandidatesBesideTheTrainingFile()
     Dim arLine() As String
+    Dim frmThis As frmMain = Cesax.My.MyProject.Forms.frmMain
 
     Start()
     modAuto.strTrainingFile = Path.Combine(modUtil.GetDocDir(), "training.csv")
     Assert.True(modMain.LoadOneFile(strText))
-    ' Resolving again: a state line for each source that has its link, and for the linked ones
-    ' a line per candidate antecedent (the first source comes when there is none yet)
-    modAuto.bTraining = True
+    ' Resolving again with Collect training data on: a state line for each source that has its
+    ' link, and for the linked ones a line per candidate antecedent (the first source comes when
+    ' there is none yet)
+    frmThis.mnuCorefCollect.PerformClick()
     Try
-      Assert.True(modAuto.AutoPopulate(True))
+      Assert.True(modAuto.bTraining)
+      frmThis.mnuCorefAuto.PerformClick()
     Finally
-      modAuto.bTraining = False
+      frmThis.mnuCorefCollect.PerformClick()
     End Try
+    Assert.False(modAuto.bTraining)
+    ' Switched off, a resolution adds nothing
+    frmThis.mnuCorefAuto.PerformClick()
     Assert.Equal(4, File.ReadAllLines(modAuto.strTrainingFile).Length)
     arLine = File.ReadAllLines(Path.Combine(modUtil.GetDocDir(), "training-coref.csv"))
     ' Stack features of the source and the candidate (11 each), 5 constraints and the label
