@@ -156,17 +156,23 @@ Public Class DictconvTests
     Assert.Contains("""lufodon"",""lufian""", ReadOut("d:\xampp\htdocs\OEforms.csv"))
   End Sub
 
-  <Fact>
-  Public Sub WebsterTakesAdjectiveFormsAndDefinitionsOfLaterLines()
-    StartIn()
+  ' Run the Webster job on the test files [arData] as the letters A, B, ... and give its output
+  Private Function WebsterOut(ByVal ParamArray arData() As String) As XmlDocument
     Dim strGcide As String = "D:\Data files\Corpora\Dictionaries\GCIDE\"
 
     PutFile(DICT & "WebsterPos.csv", "WebsterPos.csv")
-    PutFile(strGcide & "CIDE.A.txt", "CIDE.big.txt")
+    For intI As Integer = 0 To arData.Length - 1
+      PutFile(strGcide & "CIDE." & Chr(65 + intI) & ".txt", arData(intI))
+    Next
     LinkAs(strGcide, Path.GetFullPath(strGcide.Replace("\", "/")))
-
     Assert.True(modLemmatize.MorphDictWebsterToTdl())
-    Dim pdxOut As XmlDocument = LoadOut(DICT & "ModEdict_out.xml")
+    Return LoadOut(DICT & "ModEdict_out.xml")
+  End Function
+
+  <Fact>
+  Public Sub WebsterTakesAdjectiveFormsAndDefinitionsOfLaterLines()
+    StartIn()
+    Dim pdxOut As XmlDocument = WebsterOut("CIDE.big.txt")
     Assert.Equal({"JJR=bigger", "JJS=biggest"},
                  pdxOut.SelectNodes("//Entry[@l='big']/LexFun").Cast(Of XmlNode).Select(
                    Function(n) n.Attributes("lf").Value & "=" & n.Attributes("lv").Value).ToArray)
@@ -178,15 +184,7 @@ Public Class DictconvTests
   <Fact>
   Public Sub WebsterGivesEveryEntryOfEachLetter()
     StartIn()
-    Dim strGcide As String = "D:\Data files\Corpora\Dictionaries\GCIDE\"
-
-    PutFile(DICT & "WebsterPos.csv", "WebsterPos.csv")
-    PutFile(strGcide & "CIDE.A.txt", "CIDE.A.txt")
-    PutFile(strGcide & "CIDE.B.txt", "CIDE.B.txt")
-    LinkAs(strGcide, Path.GetFullPath(strGcide.Replace("\", "/")))
-
-    Assert.True(modLemmatize.MorphDictWebsterToTdl())
-    Dim pdxOut As XmlDocument = LoadOut(DICT & "ModEdict_out.xml")
+    Dim pdxOut As XmlDocument = WebsterOut("CIDE.A.txt", "CIDE.B.txt")
     Dim ndxList As XmlNodeList = pdxOut.SelectNodes("/OEdict/EntryList/Entry")
     Assert.Equal({"abandon=VB", "abacus=NN", "back=NN", "bake=VB"},
                  ndxList.Cast(Of XmlNode).Select(Function(n) n.Attributes("l").Value & "=" & n.Attributes("Pos").Value).ToArray)
