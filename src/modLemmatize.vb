@@ -531,6 +531,7 @@ Partial Module modLemmatize
               End If
             End If
           Loop
+          loc_srd.Close()
           ' The last entry of the letter has no next <ent> to write it
           If strMaster <> "" AndAlso strPos <> "" Then
             If Not DoWebsterPos(strPos, arTdlPos) Then Return False
@@ -587,6 +588,9 @@ Partial Module modLemmatize
       HandleErr("modLemmatize/MorphDictWebsterToTdl error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
       ' Return failure
       Return False
+    Finally
+      ' An early return or an error leaves the letter's reader open
+      If loc_srd IsNot Nothing Then loc_srd.Close()
     End Try
 
   End Function

@@ -324,15 +324,14 @@ Partial Module modMain
       ' Check the constraints
       If (bCheckCns) Then
         dtrFound = modXML.tdlShadow.Tables("Constraint").Select("", "ConstraintId ASC")
-        ' bCopy is set once, before the loop, and is never reset. A single Yes among several
-        ' prompts is enough to replace the whole ranking, and No or Cancel does not end the loop.
+        ' The first constraint missing from the user's ranking asks the question once: Yes
+        ' replaces the whole ranking, No or Cancel keeps it.
         bCopy = False
         For intI = 0 To dtrFound.Length - 1
           If (modXML.tdlSettings.Tables("Constraint").Select("Name='" & dtrFound(intI).Item("Name") & "'").Length = 0) Then
-            If (MsgBox("Your constraint ranking differs from the one suggested in the shadow settings." & vbCrLf &
-                       "Would you like change to the new ranking?", MsgBoxStyle.YesNoCancel) = MsgBoxResult.Yes) Then
-              bCopy = True
-            End If
+            bCopy = (MsgBox("Your constraint ranking differs from the one suggested in the shadow settings." & vbCrLf &
+                       "Would you like change to the new ranking?", MsgBoxStyle.YesNoCancel) = MsgBoxResult.Yes)
+            Exit For
           End If
         Next intI
         ' The replacement is all or nothing. Every current constraint is removed, then all shadow

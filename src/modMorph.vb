@@ -396,9 +396,6 @@ Partial Module modMorph
                         ElseIf DoLike(strPos, "*VAG*|*VBN*|*BAG|*BEN|*HAG|*HVN|*AXG|*AXN") Then
                             strPosDict = "ptp|ptpIs"
                         ElseIf DoLike(strPos, "V*|B*|H*|MD*|AX*") Then
-                            If Not DoLike(strPos, "VB^*|VBI") Then
-                                Stop
-                            End If
                             ' Verb tags that get no lexical function get no lemma from this
                             ' function.
                             strPosDict = ""

@@ -94,6 +94,18 @@ Public Class CorefTests
   End Sub
 
   <Fact>
+  Public Sub LinkToAFarReflexiveIsKeptWhenTheUserSaysOK()
+    ' "He washed himself. Wait, wait, wait. He slept. He woke.": "He" (NP 17) was linked to
+    '   "himself" (NP 5), which is New and too far away to be relocated; OK keeps the link, and
+    '   "He" (NP 22) then refers to NP 17
+    OpenText("reflexive")
+    TestEnv.AnswerMessageBoxes("OK")
+    Assert.True(modAuto.AutoPopulate(True))
+    Assert.Equal("5", Coref(17, "Ref"))
+    Assert.Equal("17", Coref(22, "Ref"))
+  End Sub
+
+  <Fact>
   Public Sub ResolvingAgainKeepsTheLinks()
     ' "John came in. John loved his mother.": NP 8 refers to NP 2, "his" (12) to NP 8
     OpenText("rerun")

@@ -56,27 +56,6 @@ Public Class DictconvTests
     Return pdxThis
   End Function
 
-  ' Answer the message boxes the job shows, in turn, by clicking the button with that text
-  Private Sub AnswerMessageBoxes(ByVal ParamArray arAnswer() As String)
-    Dim intNext As Integer = 0
-    Dim tmrAnswer As New Timer With {.Interval = 200}
-
-    AddHandler tmrAnswer.Tick,
-      Sub()
-        If (intNext >= arAnswer.Length) Then tmrAnswer.Stop() : Exit Sub
-        For Each frmOpen As Form In Application.OpenForms
-          For Each ctlThis As Control In frmOpen.Controls
-            If (TypeOf ctlThis Is Button) AndAlso (ctlThis.Text.Replace("&", "") = arAnswer(intNext)) Then
-              intNext += 1
-              CType(ctlThis, Button).PerformClick()
-              Exit Sub
-            End If
-          Next
-        Next
-      End Sub
-    tmrAnswer.Start()
-  End Sub
-
   <Fact>
   Public Sub SfmToXmlGivesEntriesSensesAndVerbForms()
     StartIn()
@@ -128,7 +107,7 @@ Public Class DictconvTests
     StartIn()
     PutFile("d:\xampp\htdocs\analyzer.sql", "analyzer.sql")
 
-    AnswerMessageBoxes("Yes", "Yes", "Yes")
+    TestEnv.AnswerMessageBoxes("Yes", "Yes", "Yes")
     Assert.True(modMorph.ReadMorphOEanalyzer())
     Dim pdxForms As XmlDocument = LoadOut("d:\xampp\htdocs\OEforms.xml")
     Assert.Equal(3, pdxForms.SelectNodes("/BT/E").Count)
@@ -148,9 +127,9 @@ Public Class DictconvTests
     PutFile("d:\xampp\htdocs\analyzer.sql", "analyzer.sql")
 
     ' The forms run, then the corpus run
-    AnswerMessageBoxes("Yes", "Yes", "No")
+    TestEnv.AnswerMessageBoxes("Yes", "Yes", "No")
     Assert.True(modMorph.ReadMorphOEanalyzer())
-    AnswerMessageBoxes("Yes", "No", "No")
+    TestEnv.AnswerMessageBoxes("Yes", "No", "No")
     Assert.True(modMorph.ReadMorphOEanalyzer())
     Assert.Equal(2, LoadOut("d:\xampp\htdocs\OEcorpus.xml").SelectNodes("/BT/C").Count)
     Assert.Contains("""lufodon"",""lufian""", ReadOut("d:\xampp\htdocs\OEforms.csv"))
@@ -194,6 +173,8 @@ Public Class DictconvTests
                  pdxOut.SelectNodes("//Entry[@l='bake']/LexFun").Cast(Of XmlNode).Select(
                    Function(n) n.Attributes("lf").Value & "=" & n.Attributes("lv").Value).ToArray)
     Assert.NotNull(pdxOut.SelectSingleNode("//Entry[@l='abacus']/LexFun[@lf='NN;number=pl' and @lv='abaci']"))
+    ' A word form takes the tag of the part of speech before it
+    Assert.NotNull(pdxOut.SelectSingleNode("//Entry[@l='back']/LexFun[@lf='NN' and @lv='backs']"))
   End Sub
 
   <Fact>
