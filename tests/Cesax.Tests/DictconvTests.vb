@@ -1,4 +1,3 @@
-Imports System.Windows.Forms
 Imports Cesax
 
 ' The dictionary conversions of the Dictionary menu, each on a small input made for it. The jobs read
