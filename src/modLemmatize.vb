@@ -13,7 +13,6 @@ Imports System.Linq
 Imports System.Data
 Imports Lithium
 Imports VB = Microsoft.VisualBasic
-Imports Lith
 
 Partial Module modLemmatize
 
@@ -204,9 +203,9 @@ Partial Module modLemmatize
     Dim loc_colLem As New StringColl
     Dim loc_bStartComment As Boolean = False
     Dim loc_bEndComment As Boolean = False
-    Dim fLem, fFun, nPos As Integer
+    Dim intEntryId, intFunId, intSenseId As Integer
     Dim intTotal As Integer = 0
-    Dim intCount, intPercentage, intEntryPos As Integer
+    Dim intCount, intPercentage, intDotPos As Integer
     Dim intActual As Integer = 0
     Dim idxSub As Integer
     Dim idxRd As Integer = 0
@@ -228,9 +227,9 @@ Partial Module modLemmatize
       ' Initialisations
       strPos = ""
       strMaster = ""
-      fLem = 0
-      nPos = 0
-      fFun = 0
+      intEntryId = 0
+      intSenseId = 0
+      intFunId = 0
       strMasterPrev = ""
 
       ' Make a list of all the files that are there
@@ -248,8 +247,8 @@ Partial Module modLemmatize
         If Path.GetExtension(loc_strIn) = ".txt" Then
           ' The letter is taken from the second extension, e.g. "...\CIDE.A.txt" becomes
           ' "...\CIDE.A", GetExtension gives ".A", and Mid(…, 2) gives "A".
-          intEntryPos = InStrRev(loc_strIn, ".")
-          loc_strLetter = Left(loc_strIn, intEntryPos - 1)
+          intDotPos = InStrRev(loc_strIn, ".")
+          loc_strLetter = Left(loc_strIn, intDotPos - 1)
           loc_strLetter = Mid(Path.GetExtension(loc_strLetter), 2)
         Else
           Stop
@@ -323,11 +322,11 @@ Partial Module modLemmatize
                   If Not DoWebsterPos(strPos, arTdlPos) Then Return False
                   If arTdlPos.Length = 0 Then Stop
                   ' Add the proper sort tag
-                  loc_colOutput.Add("  <Entry EntryId=""" & fLem & """ l=""" & strMaster & """ Pos=""" & arTdlPos(0) & """" & IIf(strFlect = "", "", " f=""" & strFlect & """") & ">", "")
+                  loc_colOutput.Add("  <Entry EntryId=""" & intEntryId & """ l=""" & strMaster & """ Pos=""" & arTdlPos(0) & """" & IIf(strFlect = "", "", " f=""" & strFlect & """") & ">", "")
                   ' Visit and add the related POS
                   For idxPos = 1 To arTdlPos.Length - 1
                     ' Add this POS to the stack of pos'es for this lemma
-                    WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), strMaster)
+                    WebsterAddLexFun(loc_colPosLemmaFun, intEntryId, intFunId, arTdlPos(idxPos), strMaster)
                   Next idxPos
                   ' Check if there is any additional spelling
                   If strMasterPrev <> "" Then
@@ -337,7 +336,7 @@ Partial Module modLemmatize
                     For idxRd = 0 To arPos.Length - 1
                       ' Visit and add them
                       For idxPos = 0 To arTdlPos.Length - 1
-                        WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), arPos(idxRd))
+                        WebsterAddLexFun(loc_colPosLemmaFun, intEntryId, intFunId, arTdlPos(idxPos), arPos(idxRd))
                       Next idxPos
                       If arPos(idxRd) = "" Then Stop
                     Next idxRd
@@ -365,7 +364,7 @@ Partial Module modLemmatize
                 strFlect = ""
                 strMaster = XmlString(strMaster)
                 ' Increment the entry count
-                fLem += 1
+                intEntryId += 1
                 ' Other forms of the lemma
                 For idxRd = 1 To loc_xRd.Count - 1
                   AddSemiStack(strMasterPrev, loc_xRd(idxRd).InnerText, False, ";")
@@ -391,7 +390,7 @@ Partial Module modLemmatize
                         If strPosPrev <> strPos OrElse strAnnotPrev <> "-" Then
                           ' Add the new one if it is different from the previous one
                           For idxPos = 0 To arTdlPos.Length - 1
-                            WebsterAddSense(loc_colPosLemmaFun, fLem, nPos, arTdlPos(idxPos), strMaster, intCount, "-")
+                            WebsterAddSense(loc_colPosLemmaFun, intEntryId, intSenseId, arTdlPos(idxPos), strMaster, intCount, "-")
                           Next idxPos
                           ' Set the new previous ones
                           strPosPrev = strPos
@@ -400,7 +399,7 @@ Partial Module modLemmatize
                       ElseIf strPosPrev <> strPos OrElse strAnnotPrev <> loc_xLemma.InnerText Then
                         ' Add the new one if it is different from the previous one
                         For idxPos = 0 To arTdlPos.Length - 1
-                          WebsterAddSense(loc_colPosLemmaFun, fLem, nPos, arTdlPos(idxPos), strMaster, intCount, loc_xLemma.InnerText)
+                          WebsterAddSense(loc_colPosLemmaFun, intEntryId, intSenseId, arTdlPos(idxPos), strMaster, intCount, loc_xLemma.InnerText)
                         Next idxPos
                         ' Set the new previous ones
                         strPosPrev = strPos
@@ -441,7 +440,7 @@ Partial Module modLemmatize
                                     If arTdlPos.Length = 0 Then Stop
                                     ' Add the new morpho to all the POS
                                     For idxPos = 0 To arTdlPos.Length - 1
-                                      WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), loc_xRdSub(idxSub).InnerText)
+                                      WebsterAddLexFun(loc_colPosLemmaFun, intEntryId, intFunId, arTdlPos(idxPos), loc_xRdSub(idxSub).InnerText)
                                     Next idxPos
                                     If loc_xRdSub(idxSub).InnerText = "" Then Stop
                                   End If
@@ -462,7 +461,7 @@ Partial Module modLemmatize
                               For idxPos = 0 To arTdlPos.Length - 1
                                 ' Only the first <plw> of the following <plu> is used. It is added
                                 ' as a plural for every POS currently in arTdlPos.
-                                WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos) & ";number=pl", loc_xSub2.InnerText)
+                                WebsterAddLexFun(loc_colPosLemmaFun, intEntryId, intFunId, arTdlPos(idxPos) & ";number=pl", loc_xSub2.InnerText)
                               Next idxPos
                             End If
                           End If
@@ -494,7 +493,7 @@ Partial Module modLemmatize
                     If arTdlPos.Length = 0 Then Stop
                     ' Add the new one
                     For idxPos = 0 To arTdlPos.Length - 1
-                      WebsterAddSense(loc_colPosLemmaFun, fLem, nPos, arTdlPos(idxPos), strMaster, intCount, loc_xLemma.InnerText)
+                      WebsterAddSense(loc_colPosLemmaFun, intEntryId, intSenseId, arTdlPos(idxPos), strMaster, intCount, loc_xLemma.InnerText)
                     Next idxPos
                     ' Set the new previous ones
                     strPosPrev = strPos
@@ -513,7 +512,7 @@ Partial Module modLemmatize
                   If loc_xPos IsNot Nothing Then
                     If Not DoWebsterPos(loc_xPos.InnerText, arTdlPos) Then Return False
                     For idxPos = 0 To arTdlPos.Length - 1
-                      WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), loc_xRd(idxSub).InnerText)
+                      WebsterAddLexFun(loc_colPosLemmaFun, intEntryId, intFunId, arTdlPos(idxPos), loc_xRd(idxSub).InnerText)
                     Next idxPos
                     If loc_xRd(idxSub).InnerText = "" Then Stop
                   End If
@@ -535,15 +534,15 @@ Partial Module modLemmatize
           ' The last entry of the letter has no next <ent> to write it
           If strMaster <> "" AndAlso strPos <> "" Then
             If Not DoWebsterPos(strPos, arTdlPos) Then Return False
-            loc_colOutput.Add("  <Entry EntryId=""" & fLem & """ l=""" & strMaster & """ Pos=""" & arTdlPos(0) & """" & IIf(strFlect = "", "", " f=""" & strFlect & """") & ">", "")
+            loc_colOutput.Add("  <Entry EntryId=""" & intEntryId & """ l=""" & strMaster & """ Pos=""" & arTdlPos(0) & """" & IIf(strFlect = "", "", " f=""" & strFlect & """") & ">", "")
             For idxPos = 1 To arTdlPos.Length - 1
-              WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), strMaster)
+              WebsterAddLexFun(loc_colPosLemmaFun, intEntryId, intFunId, arTdlPos(idxPos), strMaster)
             Next idxPos
             If strMasterPrev <> "" Then
               arPos = Split(strMasterPrev, ";")
               For idxRd = 0 To arPos.Length - 1
                 For idxPos = 0 To arTdlPos.Length - 1
-                  WebsterAddLexFun(loc_colPosLemmaFun, fLem, fFun, arTdlPos(idxPos), arPos(idxRd))
+                  WebsterAddLexFun(loc_colPosLemmaFun, intEntryId, intFunId, arTdlPos(idxPos), arPos(idxRd))
                 Next idxPos
               Next idxRd
             End If
@@ -596,8 +595,6 @@ Partial Module modLemmatize
   End Function
 
 
-
-  Private w() As DataRow
 
   ''' <summary>
   ''' Walks every Entry of the lexicon, matches it by its "s" attribute to a div of the MED list,
@@ -1157,7 +1154,7 @@ Partial Module modLemmatize
         ' ------------------------------------------------------------------------------
         Dim intMorphId As Integer
         Dim intL As Integer
-        Dim intMO, intMD, intMax, intML, intJ, intMP As Integer
+        Dim intMO, intMD, intMax, intML, intJ As Integer
         Dim dtrCurrent As DataRow
         Dim strPrevious As String = "", strCurrent As String, strCurrentPos As String = ""
         Dim strCurrentVern As String = ""
@@ -2246,11 +2243,10 @@ Partial Module modLemmatize
                                             strConstr = "Label = '" & strCurrentPos & "' AND Vern='" & strCurrentVern & "'"
                                         End If
                                         lxrRows = tdlMorphDict.Tables("Morph").Select(strConstr, "Vern ASC, Pos ASC, l ASC")
-                                        intMP = lxrRows.Length
                                         ' When no row with this label and form exists yet, one is
                                         ' added. Its t is "l" when the form equals the entry lemma
                                         ' and "d" otherwise.
-                                        If intMP = 0 Then
+                                        If lxrRows.Length = 0 Then
                                             dtrCurrent = AddOneDataRow(tdlMorphDict, "Morph", "MorphId", "MorphList", True)
                                             dtrCurrent("EntryId") = lngEntryID
                                             dtrCurrent("Vern") = strCurrentVern
@@ -2786,8 +2782,6 @@ Partial Module modLemmatize
 
 
 
-    Private u As String
-    Private v As DataRow()
 
     ' 20170702-
     Public Function CheckMedNumber(strVern As String, strLabel As String, strLemma As String, strF As String) As Boolean
@@ -3130,10 +3124,10 @@ Partial Module modLemmatize
     End Function
 
     Public Function MorphDictCreateVernPos() As Boolean
-        Dim s1 As String = "", s2 As String = "", s3 As String = "", i1 As Integer = 0
-        Dim ch As String = "", colSub As DataRow(), i As Integer
+        Dim strLastVern As String = "", strLastLabel As String = "", strLastLemma As String = "", intLastEntryId As Integer = 0
+        Dim strLastFeat As String = "", colSub As DataRow(), i As Integer
         Dim intPc As Integer
-        Dim pc As Integer = 0
+        Dim intSkipped As Integer = 0
 
         Try
             If tdlMorphDict Is Nothing Then Return False
@@ -3145,45 +3139,45 @@ Partial Module modLemmatize
                 With colSub(i)
                     ' Repeats are recognised only against the previous row, so the sort order
                     ' decides which rows count as repeats.
-                    If s1 = .Item("Vern").ToString.Replace("-", "") AndAlso
-                        s2 = .Item("Label").ToString AndAlso
-                        s3 = .Item("l").ToString Then
+                    If strLastVern = .Item("Vern").ToString.Replace("-", "") AndAlso
+                        strLastLabel = .Item("Label").ToString AndAlso
+                        strLastLemma = .Item("l").ToString Then
                         ' If same vern, pos and lemma, and no entry or the same entry, then skip
-                        If i1 < 0 OrElse .Item("EntryId").ToString = "" OrElse
-                            i1 = CInt(.Item("EntryId").ToString) Then pc += 1 : GoTo NextI
+                        If intLastEntryId < 0 OrElse .Item("EntryId").ToString = "" OrElse
+                            intLastEntryId = CInt(.Item("EntryId").ToString) Then intSkipped += 1 : GoTo NextI
                     End If
-                    ' Any repeat of the previous key is counted in pc and adds no row, whatever
+                    ' Any repeat of the previous key is counted in intSkipped and adds no row, whatever
                     ' its EntryId.
-                    If s1 = .Item("Vern").ToString.Replace("-", "") AndAlso
-                        s2 = .Item("Label").ToString AndAlso
-                    s3 = .Item("l").ToString Then
-                        pc += 1
+                    If strLastVern = .Item("Vern").ToString.Replace("-", "") AndAlso
+                        strLastLabel = .Item("Label").ToString AndAlso
+                    strLastLemma = .Item("l").ToString Then
+                        intSkipped += 1
                     Else
-                        s1 = .Item("Vern").ToString : s2 = .Item("Label").ToString
-                        s3 = .Item("l").ToString : ch = .Item("f").ToString
+                        strLastVern = .Item("Vern").ToString : strLastLabel = .Item("Label").ToString
+                        strLastLemma = .Item("l").ToString : strLastFeat = .Item("f").ToString
                         ' Only cases with no space and no comma
-                        If InStr(s1, " ") = 0 AndAlso InStr(s1, ",") = 0 Then
+                        If InStr(strLastVern, " ") = 0 AndAlso InStr(strLastVern, ",") = 0 Then
                             If .Item("EntryId").ToString = "" Then
-                                i1 = -1
+                                intLastEntryId = -1
                             Else
-                                i1 = CInt(.Item("EntryId").ToString)
+                                intLastEntryId = CInt(.Item("EntryId").ToString)
                             End If
                             ' The existence check uses v, the form as stored in Morph, with quotes
                             ' doubled. The new row keeps the hyphen-free form in Vern and the
                             ' original in v.
                             If tdlMorphDict.Tables("VernPos").Select(
-                            "v='" & s1.Replace("'", "''") & "' AND Pos='" & s2 & "' AND l='" & s3.Replace("'", "''") & "'").Length = 0 Then
+                            "v='" & strLastVern.Replace("'", "''") & "' AND Pos='" & strLastLabel & "' AND l='" & strLastLemma.Replace("'", "''") & "'").Length = 0 Then
                                 With AddOneDataRow(tdlMorphDict, "VernPos", "VernPosId", "VernPosList", True)
-                                    .Item("Vern") = s1.Replace("-", "")
-                                    .Item("Pos") = s2
-                                    .Item("Type") = IIf(ch = "", "LemmaOnly", "LemmaFeat")
-                                    .Item("l") = s3
-                                    .Item("f") = ch
+                                    .Item("Vern") = strLastVern.Replace("-", "")
+                                    .Item("Pos") = strLastLabel
+                                    .Item("Type") = IIf(strLastFeat = "", "LemmaOnly", "LemmaFeat")
+                                    .Item("l") = strLastLemma
+                                    .Item("f") = strLastFeat
                                     .Item("Lev") = 1
                                     ' EntryId -1 marks a Morph row without an entry; only rows
                                     ' with an entry get a link.
-                                    If i1 >= 0 Then .Item("Src") = "LinkToMorphId=" & colSub(i).Item("MorphId").ToString
-                                    .Item("v") = s1
+                                    If intLastEntryId >= 0 Then .Item("Src") = "LinkToMorphId=" & colSub(i).Item("MorphId").ToString
+                                    .Item("v") = strLastVern
                                 End With
                             End If
                         End If
@@ -3194,8 +3188,8 @@ NextI:
             Status("Saving: " & strMorphDictFile, -1)
             ' This writes the whole dataset, overwriting the file.
             tdlMorphDict.WriteXml(strMorphDictFile)
-            If pc > 0 Then
-                Logging("MorphDictCreateVernPos: there were " & pc & " double entries skipped", True)
+            If intSkipped > 0 Then
+                Logging("MorphDictCreateVernPos: there were " & intSkipped & " double entries skipped", True)
             End If
             Status("Ready", -1)
             Return True
@@ -3239,9 +3233,8 @@ NextI:
 
 
   ''' <summary>
-  ''' Rewrite variants carry a weight of at most this value. GetMorphDictMatch subtracts (10 -
-  ''' weight) from a match, so a variant at this weight loses nothing. That code uses the literal
-  ''' 10, which must stay equal to this value.
+  ''' Rewrite variants carry a weight of at most this value. GetMorphDictMatch subtracts
+  ''' (REW_BEST - weight) from a match, so a variant at this weight loses nothing.
   ''' </summary>
   Private Const REW_BEST As Integer = 10             ' highest score for a rewrite rule
 
@@ -3447,7 +3440,7 @@ NextI:
               intWork = objSim.LevenDist(maRows2(j)("Vern").ToString, colRew(i), intMax)
               ' Example: similarity 9 for a variant of weight 6 gives 9 - (10 - 6) = 5. Weight 2
               ' would give 1.
-              intWork = CInt(intWork - (10 - colRew.Exmp(i)))
+              intWork = CInt(intWork - (REW_BEST - colRew.Exmp(i)))
               If InStr(maRows2(j)("f").ToString, "=obs", CompareMethod.Binary) > 0 Then intWork = intWork - 3
               If Left(maRows2(j)("l").ToString, 1) <> Left(strVern, 1) Then
                 intWork = intWork - 3
@@ -3547,21 +3540,21 @@ NextI:
           colRew.AddUnique(strRew, REW_BEST)
           ' Only the first spelling pattern found applies, and it replaces every occurrence.
           If InStr(strRew, "dh") > 0 Then
-            colRew.AddUnique(strRew.Replace("dh", "th"), 6)
+            colRew.AddUnique(strRew.Replace("dh", "th"), REW_SPCHG)
           ElseIf InStr(strRew, "th") > 0 Then
-            colRew.AddUnique(strRew.Replace("th", "dh"), 6)
+            colRew.AddUnique(strRew.Replace("th", "dh"), REW_SPCHG)
           ElseIf InStr(strRew, "ui") > 0 Then
-            colRew.AddUnique(strRew.Replace("ui", "wi"), 6)
-            colRew.AddUnique(strRew.Replace("ui", "fi"), 6)
-            colRew.AddUnique(strRew.Replace("ui", "vi"), 6)
+            colRew.AddUnique(strRew.Replace("ui", "wi"), REW_SPCHG)
+            colRew.AddUnique(strRew.Replace("ui", "fi"), REW_SPCHG)
+            colRew.AddUnique(strRew.Replace("ui", "vi"), REW_SPCHG)
           ElseIf InStr(strRew, "yng") > 0 Then
-            colRew.AddUnique(strRew.Replace("yng", "ing"), 6)
+            colRew.AddUnique(strRew.Replace("yng", "ing"), REW_SPCHG)
           ElseIf InStr(strRew, "uing") > 0 Then
-            colRew.AddUnique(strRew.Replace("uing", "ving"), 6)
+            colRew.AddUnique(strRew.Replace("uing", "ving"), REW_SPCHG)
           ElseIf InStr(strRew, "gg") > 0 Then
-            colRew.AddUnique(strRew.Replace("gg", "cg"), 6)
+            colRew.AddUnique(strRew.Replace("gg", "cg"), REW_SPCHG)
           ElseIf InStr(strRew, "k") > 0 Then
-            colRew.AddUnique(strRew.Replace("k", "c"), 6)
+            colRew.AddUnique(strRew.Replace("k", "c"), REW_SPCHG)
           End If
           '  prefix rewrite
           For j = 0 To arPrefix.Length - 1
@@ -3569,23 +3562,23 @@ NextI:
             intLenPre = strPre.Length
             If VB.Left(strRew, intLenPre) = strPre Then
               strPreRew = arPrefix(j)("Rew") & VB.Mid(strRew, intLenPre + 1)
-              colRew.AddUnique(strPreRew, 6)
+              colRew.AddUnique(strPreRew, REW_SPCHG)
               If InStr(strPreRew, "dh") > 0 Then
-                colRew.AddUnique(strPreRew.Replace("dh", "th"), 6)
+                colRew.AddUnique(strPreRew.Replace("dh", "th"), REW_SPCHG)
               ElseIf InStr(strPreRew, "th") > 0 Then
-                colRew.AddUnique(strPreRew.Replace("th", "dh"), 6)
+                colRew.AddUnique(strPreRew.Replace("th", "dh"), REW_SPCHG)
               ElseIf InStr(strPreRew, "ui") > 0 Then
-                colRew.AddUnique(strPreRew.Replace("ui", "wi"), 6)
-                colRew.AddUnique(strPreRew.Replace("ui", "fi"), 6)
-                colRew.AddUnique(strPreRew.Replace("ui", "vi"), 6)
+                colRew.AddUnique(strPreRew.Replace("ui", "wi"), REW_SPCHG)
+                colRew.AddUnique(strPreRew.Replace("ui", "fi"), REW_SPCHG)
+                colRew.AddUnique(strPreRew.Replace("ui", "vi"), REW_SPCHG)
               ElseIf InStr(strPreRew, "yng") > 0 Then
-                colRew.AddUnique(strPreRew.Replace("yng", "ing"), 6)
+                colRew.AddUnique(strPreRew.Replace("yng", "ing"), REW_SPCHG)
               ElseIf InStr(strPreRew, "uing") > 0 Then
-                colRew.AddUnique(strPreRew.Replace("uing", "ving"), 6)
+                colRew.AddUnique(strPreRew.Replace("uing", "ving"), REW_SPCHG)
               ElseIf InStr(strPreRew, "gg") > 0 Then
-                colRew.AddUnique(strPreRew.Replace("gg", "cg"), 6)
+                colRew.AddUnique(strPreRew.Replace("gg", "cg"), REW_SPCHG)
               ElseIf InStr(strPreRew, "k") > 0 Then
-                colRew.AddUnique(strPreRew.Replace("k", "c"), 6)
+                colRew.AddUnique(strPreRew.Replace("k", "c"), REW_SPCHG)
               End If
             End If
           Next j
@@ -3594,21 +3587,21 @@ NextI:
       ' The bare form gets the same spelling and prefix rewrites as above, at lower weights.
       strRew = strVern
       If InStr(strRew, "dh") > 0 Then
-        colRew.AddUnique(strRew.Replace("dh", "th"), 4)
+        colRew.AddUnique(strRew.Replace("dh", "th"), REW_NOCHG)
       ElseIf InStr(strRew, "th") > 0 Then
-        colRew.AddUnique(strRew.Replace("th", "dh"), 4)
+        colRew.AddUnique(strRew.Replace("th", "dh"), REW_NOCHG)
       ElseIf InStr(strRew, "ui") > 0 Then
-        colRew.AddUnique(strRew.Replace("ui", "wi"), 4)
-        colRew.AddUnique(strRew.Replace("ui", "fi"), 4)
-        colRew.AddUnique(strRew.Replace("ui", "vi"), 4)
+        colRew.AddUnique(strRew.Replace("ui", "wi"), REW_NOCHG)
+        colRew.AddUnique(strRew.Replace("ui", "fi"), REW_NOCHG)
+        colRew.AddUnique(strRew.Replace("ui", "vi"), REW_NOCHG)
       ElseIf InStr(strRew, "yng") > 0 Then
-        colRew.AddUnique(strRew.Replace("yng", "ing"), 4)
+        colRew.AddUnique(strRew.Replace("yng", "ing"), REW_NOCHG)
       ElseIf InStr(strRew, "uing") > 0 Then
-        colRew.AddUnique(strRew.Replace("uing", "ving"), 4)
+        colRew.AddUnique(strRew.Replace("uing", "ving"), REW_NOCHG)
       ElseIf InStr(strRew, "gg") > 0 Then
-        colRew.AddUnique(strRew.Replace("gg", "cg"), 4)
+        colRew.AddUnique(strRew.Replace("gg", "cg"), REW_NOCHG)
       ElseIf InStr(strRew, "k") > 0 Then
-        colRew.AddUnique(strRew.Replace("k", "c"), 4)
+        colRew.AddUnique(strRew.Replace("k", "c"), REW_NOCHG)
       End If
       '  prefix rewrite
       For j = 0 To arPrefix.Length - 1
@@ -3616,23 +3609,23 @@ NextI:
         intLenPre = strPre.Length
         If VB.Left(strRew, intLenPre) = strPre Then
           strPreRew = arPrefix(j)("Rew") & VB.Mid(strRew, intLenPre + 1)
-          colRew.AddUnique(strPreRew, 2)
+          colRew.AddUnique(strPreRew, REW_WORSE)
           If InStr(strPreRew, "dh") > 0 Then
-            colRew.AddUnique(strPreRew.Replace("dh", "th"), 2)
+            colRew.AddUnique(strPreRew.Replace("dh", "th"), REW_WORSE)
           ElseIf InStr(strPreRew, "th") > 0 Then
-            colRew.AddUnique(strPreRew.Replace("th", "dh"), 2)
+            colRew.AddUnique(strPreRew.Replace("th", "dh"), REW_WORSE)
           ElseIf InStr(strPreRew, "ui") > 0 Then
-            colRew.AddUnique(strPreRew.Replace("ui", "wi"), 2)
-            colRew.AddUnique(strPreRew.Replace("ui", "fi"), 2)
-            colRew.AddUnique(strPreRew.Replace("ui", "vi"), 2)
+            colRew.AddUnique(strPreRew.Replace("ui", "wi"), REW_WORSE)
+            colRew.AddUnique(strPreRew.Replace("ui", "fi"), REW_WORSE)
+            colRew.AddUnique(strPreRew.Replace("ui", "vi"), REW_WORSE)
           ElseIf InStr(strPreRew, "yng") > 0 Then
-            colRew.AddUnique(strPreRew.Replace("yng", "ing"), 2)
+            colRew.AddUnique(strPreRew.Replace("yng", "ing"), REW_WORSE)
           ElseIf InStr(strPreRew, "uing") > 0 Then
-            colRew.AddUnique(strPreRew.Replace("uing", "ving"), 2)
+            colRew.AddUnique(strPreRew.Replace("uing", "ving"), REW_WORSE)
           ElseIf InStr(strPreRew, "gg") > 0 Then
-            colRew.AddUnique(strPreRew.Replace("gg", "cg"), 2)
+            colRew.AddUnique(strPreRew.Replace("gg", "cg"), REW_WORSE)
           ElseIf InStr(strPreRew, "k") > 0 Then
-            colRew.AddUnique(strPreRew.Replace("k", "c"), 2)
+            colRew.AddUnique(strPreRew.Replace("k", "c"), REW_WORSE)
           End If
         End If
       Next j
