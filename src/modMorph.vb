@@ -104,35 +104,35 @@ Partial Module modMorph
             intNum = 0
 
             Dim strPos As String
-            Dim strFn, i As Integer
+            Dim intRow, i As Integer
             Dim drV() As DataRow
             Dim strVern As String
             Dim strFile As String
             Dim intEtr As Integer
             Dim intETreeId As Integer
             Dim strClause As String
-            Dim intStrow As Integer = 0
+            Dim intFreq As Integer = 0
             Dim strLoc As String
             Dim strSfxType As String = ""
             Dim strWordMax As String
             Dim strFeat As String = ""
             Dim intValMax As Integer
-            Dim intValE As Integer = 0
-            Dim intVal As Integer = 0
-            Dim strVal As String
-            Dim strWord As String
-            Dim strWval As String = ""
-            Dim strWvalE As String = ""
-            Dim strLemVal As String = ""
-            Dim strLemValE As String = ""
+            Dim intScoreRew As Integer = 0
+            Dim intScoreForm As Integer = 0
+            Dim strLemForm As String
+            Dim strLemRew As String
+            Dim strDerivForm As String = ""
+            Dim strDerivRew As String = ""
+            Dim strFeatForm As String = ""
+            Dim strFeatRew As String = ""
             ' first get the bestdict option
             drV = tdlRemain.Tables("Remain").Select("", "Pos ASC, Vern ASC, Freq DESC")
-            For strFn = 0 To drV.Length - 1
+            For intRow = 0 To drV.Length - 1
                 ' check for user interrupt
                 If bInterrupt = True Then
                     Return False
                 End If
-                With drV(strFn)
+                With drV(intRow)
                     strVern = .Item("Vern")
                     strPos = .Item("Pos")
                     strWordMax = ""
@@ -141,22 +141,22 @@ Partial Module modMorph
                     intETreeId = .Item("eTreeId")
                     strClause = .Item("Clause").ToString
                     strLoc = strFile & ":" & intEtr
-                    intStrow = .Item("Freq")
-                    strVal = ""
-                    strWord = ""
+                    intFreq = .Item("Freq")
+                    strLemForm = ""
+                    strLemRew = ""
                     ' Integer division gives a whole percent, e.g. row 3 of 8 gives 300 \ 8 = 37.
                     ' An empty table never enters the loop, so there is no division by zero.
-                    i = 100 * (strFn + 1) \ drV.Length
+                    i = 100 * (intRow + 1) \ drV.Length
                     Status("Morph lemmatize by dictionary " & i & "% found=[" & intNum & "] POS=" & strPos & " w=" & strVern, i)
 
                     ' check Form gender, number, definiteness
-                    If GetMorphDictMatch(strVern, strPos, "Form", strVal, intVal, strWval, strLemVal) = False Then
+                    If GetMorphDictMatch(strVern, strPos, "Form", strLemForm, intScoreForm, strDerivForm, strFeatForm) = False Then
                         ' A failed Form check stops the whole run, and no files are written.
                         Return False
                     End If
 
                     ' check Rewrite gender, number, article
-                    If GetMorphDictMatch(strVern, strPos, "Rewrite", strWord, intValE, strWvalE, strLemValE) = False Then
+                    If GetMorphDictMatch(strVern, strPos, "Rewrite", strLemRew, intScoreRew, strDerivRew, strFeatRew) = False Then
                         ' A failed Rewrite check need not be fatal. Yes goes on with this row,
                         ' while No or Cancel stop the run without writing any file.
                         Dim response As MsgBoxResult
@@ -167,29 +167,29 @@ Partial Module modMorph
                     End If
                     ' The higher score of the Form and Rewrite checks wins. Its word, suffix type
                     ' and feature go together into the output line.
-                    If intVal > intValE Then
-                        intValMax = intVal
-                        strWordMax = strVal
-                        strSfxType = strWval
-                        strFeat = strLemVal
-                    ElseIf intVal < intValE Then
-                        intValMax = intValE
-                        strWordMax = strWord
-                        strSfxType = strWvalE
-                        strFeat = strLemValE
-                    ElseIf intVal = 0 Then
-                        intValMax = intVal
-                        strWordMax = strVal
-                        strSfxType = strWval
-                        strFeat = strLemVal
+                    If intScoreForm > intScoreRew Then
+                        intValMax = intScoreForm
+                        strWordMax = strLemForm
+                        strSfxType = strDerivForm
+                        strFeat = strFeatForm
+                    ElseIf intScoreForm < intScoreRew Then
+                        intValMax = intScoreRew
+                        strWordMax = strLemRew
+                        strSfxType = strDerivRew
+                        strFeat = strFeatRew
+                    ElseIf intScoreForm = 0 Then
+                        intValMax = intScoreForm
+                        strWordMax = strLemForm
+                        strSfxType = strDerivForm
+                        strFeat = strFeatForm
                     Else
-                        intValMax = intVal
-                        strWordMax = strVal
-                        strSfxType = strWval
+                        intValMax = intScoreForm
+                        strWordMax = strLemForm
+                        strSfxType = strDerivForm
                         ' On a positive tie the Form word and suffix type are kept, but the
                         ' feature is taken from the Rewrite match. A tie at zero takes everything
                         ' from the Form match.
-                        strFeat = strLemValE
+                        strFeat = strFeatRew
                     End If
                     ' A score of 97 and up is a full match and raises intNum. A score of 75 to 96
                     ' goes to the suggestions. Anything lower, including zero, goes to the hand
@@ -198,20 +198,20 @@ Partial Module modMorph
                         Case Is >= 97
                             ' first update the main form window
                             frmMain.tbGenSource.AppendText(strVern & " (" & strPos & ") l=" & strWordMax & vbCrLf)
-                            If AddSimiLine(strVern, strPos, "Vb", intValMax, strSfxType, strWordMax, strFeat, intStrow, strLoc, strClause, mrp_colFull) = False Then
+                            If AddSimiLine(strVern, strPos, "Vb", intValMax, strSfxType, strWordMax, strFeat, intFreq, strLoc, strClause, mrp_colFull) = False Then
                                 Return False
                             End If
                             intNum += 1
                         Case Is >= 75
                             ' next put suggestions in the listbox/table and go on to the next
                             ' better suggestion..
-                            If AddSimiLine(strVern, strPos, "Vb", intValMax, strSfxType, strWordMax, strFeat, intStrow, strLoc, strClause, mrp_colSimi) = False Then
+                            If AddSimiLine(strVern, strPos, "Vb", intValMax, strSfxType, strWordMax, strFeat, intFreq, strLoc, strClause, mrp_colSimi) = False Then
                                 Return False
                             End If
                         Case Else
 
                             ' save the rest to a hand file
-                            If AddSimiLine(strVern, strPos, "Vb", intValMax, strSfxType, strWordMax, strFeat, intStrow, strLoc, strClause, mrp_colHand) = False Then
+                            If AddSimiLine(strVern, strPos, "Vb", intValMax, strSfxType, strWordMax, strFeat, intFreq, strLoc, strClause, mrp_colHand) = False Then
                                 Return False
                             End If
                     End Select
@@ -251,11 +251,10 @@ Partial Module modMorph
         ' =================================================================================================
         ' add a line of Similar Forms format
         Try
-            Dim strTemp As String = ""
             Dim strLine As String = ""
 
             ' add the possible future lemma
-            strLine = strTemp & """" & strIn & """;""" & strPos & """;""" & strPosDict & """;" &
+            strLine = """" & strIn & """;""" & strPos & """;""" & strPosDict & """;" &
                 intValMax & ";""" & strSfxType & """;""" & strWordMax & """;""" & strFeat & """;" &
                 intFreq & ";""[" & strLoc & "]"";""" & strClause.Replace("""", "'").Replace(";", " ") & """"
             ' add it unique so it will only occur once
@@ -296,7 +295,7 @@ Partial Module modMorph
 
             Dim strPos As String
             Dim strLem As String
-            Dim strFn, i As Integer
+            Dim intRow, i As Integer
             Dim drV As DataRow()
             Dim strVern As String
             Dim strFile As String
@@ -309,18 +308,18 @@ Partial Module modMorph
             Dim strPosNear As String = ""
             Dim intP As Integer
             Dim colRew As New StringColl
-            Dim strOEdictFeat As String
+            Dim strCode As String
             Dim strNewFname As String
 
             ' first get the bestdict option
             drV = tdlRemain.Tables("Remain").Select("", "Pos ASC, Vern ASC, Freq DESC")
-            For strFn = 0 To drV.Length - 1
+            For intRow = 0 To drV.Length - 1
                 ' check for user interrupt
                 If bInterrupt = True Then
                     Return False
                 End If
 
-                With drV(strFn)
+                With drV(intRow)
                     strVern = .Item("Vern")
                     strPos = .Item("Pos")
                     strLem = ""
@@ -329,7 +328,7 @@ Partial Module modMorph
                     intETreeId = .Item("eTreeId")
                     strClause = .Item("Clause").ToString
                     strLoc = strFile & ":" & intEtr
-                    i = 100 * (strFn + 1) \ drV.Length
+                    i = 100 * (intRow + 1) \ drV.Length
                     Status("Morph lemmatize by dictionary " & i & "% found=[" & intFound & "] POS=" & strPos & " w=" & strVern, i)
                     ' MorphGetPosDict sets strPosNear only when it finds a Cat row, so it is
                     ' cleared here to keep the previous row's value out.
@@ -340,11 +339,11 @@ Partial Module modMorph
 
                     If strPosDict <> "" Then
                         ' available in Morph dict, look for a match in OE dictionary
-                        strOEdictFeat = "1"
-                        If GetOEdictEntry(strVern, strPosDict, strPos, strPosNear, strLem, strOEdictFeat, strLoc, strClause) = True Then
+                        strCode = "1"
+                        If GetOEdictEntry(strVern, strPosDict, strPos, strPosNear, strLem, strCode, strLoc, strClause) = True Then
                             ' Any VernPosAdd failure stops the whole run before the output files
                             ' are written.
-                            If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strOEdictFeat, "", "") = False Then
+                            If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strCode, "", "") = False Then
                                 Logging("VernPosAdd problem for [" & strVern & "]", True)
                                 Return False
                             Else
@@ -354,8 +353,8 @@ Partial Module modMorph
                             End If
                         ElseIf strPos = "ADV" Then
                             ' try adjective
-                            If GetOEdictEntry(strVern, "Adj", "ADJ", "", strLem, strOEdictFeat, strLoc, strClause) = True Then
-                                If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strOEdictFeat, "", "") = False Then
+                            If GetOEdictEntry(strVern, "Adj", "ADJ", "", strLem, strCode, strLoc, strClause) = True Then
+                                If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strCode, "", "") = False Then
                                     Logging("VernPosAdd problem for [" & strVern & "]", True)
                                     Return False
                                 Else
@@ -366,18 +365,18 @@ Partial Module modMorph
                             End If
                         ElseIf strPosDict = "Vb" AndAlso Left(strVern, 2) = "ge" AndAlso strVern.Length > 6 Then
                             ' first try deleting the ge-
-                            If GetOEdictEntry(Mid(strVern, 3), strPosDict, strPos, strPosNear, strLem, strOEdictFeat, strLoc, strClause) Then
+                            If GetOEdictEntry(Mid(strVern, 3), strPosDict, strPos, strPosNear, strLem, strCode, strLoc, strClause) Then
                                 ' check whether the dictionary has a ge- version
                                 If tdlOEdict.Tables("Entry").Select("l='ge" & strLem & "'").Length = 0 Then
                                     ' no ge-version so use the Lemma without ge
-                                    If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strOEdictFeat, "", "") = False Then
+                                    If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strCode, "", "") = False Then
                                         Logging("VernPosAdd problem for [" & strVern & "]", True)
                                         Return False
                                     End If
                                     frmMain.tbGenSource.AppendText(strVern & " (" & strPos & ") l=" & strLem & vbCrLf)
                                 Else
                                     ' add the ge again
-                                    If VernPosAdd(strPos, strVern, "LemmaOnly", "ge" & strLem, strOEdictFeat, "", "") = False Then
+                                    If VernPosAdd(strPos, strVern, "LemmaOnly", "ge" & strLem, strCode, "", "") = False Then
                                         Logging("VernPosAdd problem for [" & strVern & "]", True)
                                         Return False
                                     End If
@@ -402,10 +401,10 @@ Partial Module modMorph
                         Else
                             strPosDict = ""
                         End If
-                        strOEdictFeat = "1"
+                        strCode = "1"
                         If strPosDict <> "" Then
                             If GetOEdictLexfun(strVern, strPosDict, strPos, strLem) = True Then
-                                If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strOEdictFeat, "", "") = False Then
+                                If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strCode, "", "") = False Then
                                     Logging("VernPosAdd problem for [" & strVern & "]", True)
                                     Return False
                                 Else
@@ -422,7 +421,7 @@ Partial Module modMorph
                                         ' raises intFound, so one form can be stored and counted
                                         ' more than once.
                                         If GetOEdictLexfun(colRew.Item(intP), strPosDict, strPos, strLem) = True Then
-                                            If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strOEdictFeat, "", "") = False Then
+                                            If VernPosAdd(strPos, strVern, "LemmaOnly", strLem, strCode, "", "") = False Then
                                                 Logging("VernPosAdd problem for [" & strVern & "]", True)
                                                 Return False
                                             Else
@@ -460,7 +459,7 @@ Partial Module modMorph
 
     ''' <summary>
     ''' Strips known suffixes and adds their rewrite to rebuild a lemma, keeping only results that
-    ''' LemmaMatch accepts for the same POS. strFeat stays "1" for every row.
+    ''' LemmaMatch accepts for the same POS. strCode stays "1" for every row.
     ''' </summary>
     Public Function MorphLemmatizeRewrite() As Boolean
         ' ====================================================================
@@ -473,11 +472,11 @@ Partial Module modMorph
             Dim drV As DataRow()
             Dim strVern As String
             Dim strPos As String
-            Dim strFeat As String = "1"
+            Dim strCode As String = "1"
             Dim strTp As String = ""
             Dim strPosNow As String = ""
             Dim strSfx As String
-            Dim strSfxL As Integer
+            Dim intSfxLen As Integer
             Dim strLem As String
             Dim drW As DataRow() = Nothing
             Dim colW As New StringColl
@@ -523,11 +522,11 @@ Partial Module modMorph
                     For intD = 0 To drW.Length - 1
                         ' check each potential Suffix
                         strSfx = drW(intD).Item("Sfx")
-                        strSfxL = strSfx.Length
+                        intSfxLen = strSfx.Length
                         ' see if the suffix matches
-                        If Right(strVern, strSfxL) = strSfx Then
+                        If Right(strVern, intSfxLen) = strSfx Then
                             ' add a definite reconstructed head + other sfx
-                            strLem = Left(strVern, strVern.Length - strSfxL) & drW(intD).Item("Rew")
+                            strLem = Left(strVern, strVern.Length - intSfxLen) & drW(intD).Item("Rew")
 
                             ' check if this is a real vern in the dictionary of the same pos
                             If LemmaMatch(strLem, strPos) Then
@@ -546,11 +545,11 @@ Partial Module modMorph
                         For intD = 0 To drW.Length - 1
                             ' check each potential Suffix
                             strSfx = drW(intD).Item("Sfx")
-                            strSfxL = strSfx.Length
+                            intSfxLen = strSfx.Length
                             ' see if the suffix matches
-                            If Right(strExtra, strSfxL) = strSfx Then
+                            If Right(strExtra, intSfxLen) = strSfx Then
                                 ' add a definite reconstructed head + other sfx
-                                strLem = Left(strExtra, strExtra.Length - strSfxL) & drW(intD).Item("Rew")
+                                strLem = Left(strExtra, strExtra.Length - intSfxLen) & drW(intD).Item("Rew")
 
                                 ' check if this is a real vern in the dictionary of the same pos
                                 If LemmaMatch(strLem, strPos) Then
@@ -566,11 +565,11 @@ Partial Module modMorph
                             For intD = 0 To drW.Length - 1
                                 ' check each potential Suffix
                                 strSfx = drW(intD).Item("Sfx")
-                                strSfxL = strSfx.Length
+                                intSfxLen = strSfx.Length
                                 ' see if the suffix matches
-                                If Right(strExtra, strSfxL) = strSfx Then
+                                If Right(strExtra, intSfxLen) = strSfx Then
                                     ' add a definite reconstructed head + other sfx
-                                    strLem = Left(strExtra, strExtra.Length - strSfxL) & drW(intD).Item("Rew")
+                                    strLem = Left(strExtra, strExtra.Length - intSfxLen) & drW(intD).Item("Rew")
 
                                     ' check if this is a real vern in the dictionary of the same pos
                                     If LemmaMatch(strLem, strPos) Then
@@ -587,7 +586,7 @@ Partial Module modMorph
                         If colW.Count = 1 Then
                             ' only one and a word, add it without asking
                             strTp = "LemmaOnly"
-                            If VernPosAdd(strPos, strVern, strTp, colW.Item(0), strFeat, "", "") = False Then
+                            If VernPosAdd(strPos, strVern, strTp, colW.Item(0), strCode, "", "") = False Then
                                 Logging("MorphLemmatizeRewrite: problem in VernPosAdd", True)
                                 Return False
                             End If
@@ -601,7 +600,7 @@ Partial Module modMorph
                             Next
                             ' multiple hits
                             strTp = "LemmaAmbi"
-                            If VernPosAdd(strPos, strVern, strTp, strExtra, strFeat, "", "") = False Then
+                            If VernPosAdd(strPos, strVern, strTp, strExtra, strCode, "", "") = False Then
                                 Logging("MorphLemmatizeRewrite: problem in VernPosAdd", True)
                                 Return False
                             End If
@@ -1313,10 +1312,10 @@ Partial Module modMorph
           strLemma = "habban"
         ElseIf strPos Like "RP+*" Then
           ' Particle verb
-          Dim strPST, strFEA, strLEM As String, X, Y As Integer
+          Dim strPosVerb, strStem, strStemLemma As String, X, Y As Integer
           ' Drops the 3-character "RP+" prefix, so "RP+VB" is looked up as "VB".
-          strPST = Mid(strPos, 4)
-          If MorphLemmaFeat(strVern, strPST, strLemma, strFeat, 95) = False Then
+          strPosVerb = Mid(strPos, 4)
+          If MorphLemmaFeat(strVern, strPosVerb, strLemma, strFeat, 95) = False Then
             Return False
           End If
           If strLemma = "" Then
@@ -1324,38 +1323,38 @@ Partial Module modMorph
             ' with every other pre-verb Y in front. X is put back on the lemma that is found.
             For X = 0 To arPreVerb.Length - 1
               If Left(strVern, arPreVerb(X).Length) = arPreVerb(X) Then
-                strFEA = Mid(strVern, arPreVerb(X).Length + 1)
-                strLEM = ""
-                If MorphLemmaFeat(strFEA, strPST, strLEM, strFeat, 95) = False Then
+                strStem = Mid(strVern, arPreVerb(X).Length + 1)
+                strStemLemma = ""
+                If MorphLemmaFeat(strStem, strPosVerb, strStemLemma, strFeat, 95) = False Then
                   Return False
                 End If
-                If strLEM = "" Then
+                If strStemLemma = "" Then
                   For Y = 0 To arPreVerb.Length - 1
                     If Y <> X Then
                       ' Don't try the same pre-verb
-                      Dim strVRN As String = arPreVerb(Y) & strFEA
-                      strLEM = ""
-                      If MorphLemmaFeat(strVRN, strPST, strLEM, strFeat, 95) = False Then
+                      Dim strVernAlt As String = arPreVerb(Y) & strStem
+                      strStemLemma = ""
+                      If MorphLemmaFeat(strVernAlt, strPosVerb, strStemLemma, strFeat, 95) = False Then
                         Return False
                       End If
-                      If strLEM = "" Then
+                      If strStemLemma = "" Then
                         ' Retries with the full particle tag when the bare verb tag gives nothing.
-                        If MorphLemmaFeat(strVRN, strPos, strLEM, strFeat, 95) = False Then
+                        If MorphLemmaFeat(strVernAlt, strPos, strStemLemma, strFeat, 95) = False Then
                           Return False
                         End If
                       End If
-                      If strLEM <> "" Then
+                      If strStemLemma <> "" Then
                         ' Assumes the lemma found starts with pre-verb Y, and cuts off exactly Y's
                         ' length.
-                        strLEM = Mid(strLEM, arPreVerb(Y).Length + 1)
+                        strStemLemma = Mid(strStemLemma, arPreVerb(Y).Length + 1)
                         ' Found one
                         Exit For
                       End If
                     End If
                   Next
                 End If
-                If strLEM <> "" Then
-                  strLemma = arPreVerb(X) & strLEM
+                If strStemLemma <> "" Then
+                  strLemma = arPreVerb(X) & strStemLemma
                   ' Found one
                   Exit For
                 End If
@@ -1549,8 +1548,8 @@ Partial Module modMorph
       For Y = 0 To arRow.Length - 1
         ' For example, row 3 of 8 gives (3*100)\8 = 37, and the last row always gives 100. An
         ' empty selection skips the loop, so there is no division by zero.
-        Dim bytPct As Integer = ((Y + 1) * 100) \ arRow.Length
-        Status("MorphBuild AX " & bytPct & "%", bytPct)
+        Dim intPct As Integer = ((Y + 1) * 100) \ arRow.Length
+        Status("MorphBuild AX " & intPct & "%", intPct)
         ' AddUnique keeps one entry per lemma, however many forms share it.
         colVerbsAX.AddUnique(CStr(arRow(Y).Item("l")), "")
       Next
@@ -1558,16 +1557,16 @@ Partial Module modMorph
       ' BE verbs
       arRow = tdlMorphDict.Tables("Morph").Select("Pos LIKE 'BE*'")
       For Y = 0 To arRow.Length - 1
-        Dim bytPct As Integer = ((Y + 1) * 100) \ arRow.Length
-        Status("MorphBuild BE " & bytPct & "%", bytPct)
+        Dim intPct As Integer = ((Y + 1) * 100) \ arRow.Length
+        Status("MorphBuild BE " & intPct & "%", intPct)
         colVerbsBE.AddUnique(CStr(arRow(Y).Item("l")), "")
       Next
 
       ' Verbs
       arRow = tdlMorphDict.Tables("Morph").Select("Pos LIKE 'V*'")
       For Y = 0 To arRow.Length - 1
-        Dim bytPct As Integer = ((Y + 1) * 100) \ arRow.Length
-        Status("MorphBuild VB " & bytPct & "%", bytPct)
+        Dim intPct As Integer = ((Y + 1) * 100) \ arRow.Length
+        Status("MorphBuild VB " & intPct & "%", intPct)
         colVerbsVB.AddUnique(CStr(arRow(Y).Item("l")), "")
       Next
 
@@ -1597,11 +1596,11 @@ Partial Module modMorph
         Dim dlrMorph() As DataRow
         Dim strFeats() As String
         Dim scFeat As StringColl
-        ' Paired by index with aPosChange: "dh" becomes "th", "th" becomes "dh", "ie" becomes "y",
+        ' Paired by index with aVernChangeTo: "dh" becomes "th", "th" becomes "dh", "ie" becomes "y",
         ' and "y" becomes "ie". Each try applies one pair only, so two different swaps are never
         ' combined.
         Dim aVernChange() As String = {"dh", "th", "y", "ie"}
-        Dim aPosChange() As String = {"th", "dh", "ie", "y"}
+        Dim aVernChangeTo() As String = {"th", "dh", "ie", "y"}
         Dim strVernX As String
 
         Try
@@ -1640,7 +1639,7 @@ Partial Module modMorph
                     For x = 0 To aVernChange.Length - 1
                         ' Replace is case-sensitive and swaps every occurrence of the pair, so
                         ' "dhedh" becomes "theth".
-                        strVernX = strVern.Replace(aVernChange(x), aPosChange(x))
+                        strVernX = strVern.Replace(aVernChange(x), aVernChangeTo(x))
                         dlrMorph = tdlMorphDict.Tables("Morph").Select("Vern='" & strVernX & "' AND Pos LIKE '" & strPos & "'", "Freq DESC")
                         ' stop if something is found
                         If dlrMorph.Length > 0 Then
@@ -1651,7 +1650,7 @@ Partial Module modMorph
                     ' if still not found, try vernX with posX
                     If dlrMorph.Length = 0 Then
                         For x = 0 To aVernChange.Length - 1
-                            strVernX = strVern.Replace(aVernChange(x), aPosChange(x))
+                            strVernX = strVern.Replace(aVernChange(x), aVernChangeTo(x))
                             dlrMorph = tdlMorphDict.Tables("Morph").Select("Vern='" & strVernX & "' AND Pos LIKE '" & strPosX & "'", "Freq DESC")
                             ' stop if something is found
                             If dlrMorph.Length > 0 Then
@@ -2677,23 +2676,23 @@ Partial Module modMorph
     ' Purpose:    Uses the corrected entries from the OE dictionary
     ' Returns:    True or false depending on success, and the alternative in [strAlt]
     ' Note:       This works for Adjectives, Nouns and Verbs (both inflected forms and infinitives)
-    Dim rowSel() As DataRow, strPos2 As String, strIn2 As String = "", strOne As String, strRest As String = ""
+    Dim rowSel() As DataRow, strPosDict As String, strPosNear As String = "", strOne As String, strRest As String = ""
     Dim intN As Integer, intDiff As Integer = 0, intCst As Integer, intDist As Integer
 
     Try
-      strPos2 = MorphGetPosDict(strPos, strIn2)
+      strPosDict = MorphGetPosDict(strPos, strPosNear)
       ' Make sure the Component dictionary is loaded
       If tdlOEdict Is Nothing Then
         If Not MorphReadOEdict("OEdict_out.xml") Then Status("Could not read the OE dictionary database") : Return False
       End If
       ' Check if the word is in the OE dictionary with this part of speech
-      rowSel = tdlOEdict.Tables("Sense").Select("l='" & Replace(strIn, "'", "''") & "' AND Pos='" & Replace(strPos2, "'", "''") & "'")
+      rowSel = tdlOEdict.Tables("Sense").Select("l='" & Replace(strIn, "'", "''") & "' AND Pos='" & Replace(strPosDict, "'", "''") & "'")
       If rowSel.Length > 0 Then
         ' The word is itself a headword with this POS: there is no alternative to offer.
         Return False
       End If
       ' Look for the part of speech only
-      rowSel = tdlOEdict.Tables("Sense").Select("Pos='" & Replace(strPos2, "'", "''") & "'")
+      rowSel = tdlOEdict.Tables("Sense").Select("Pos='" & Replace(strPosDict, "'", "''") & "'")
       ' SimpleDistance stops once the cost reaches intCst, so a whole comparison stays within intCost
       intCst = intCost + 1
       ' The first sense within intCost that differs from strLemma wins, so the row order decides
@@ -3846,7 +3845,7 @@ Partial Module modMorph
     Dim strCsv As String         ' One line for the forms CSV file
     Dim strAll As String         ' Name of the destination file
     Dim sFullSql As String = ""  ' The INSERT statement we are looking for
-    Dim iTouple As Integer       ' Counter for touples
+    Dim iSqlLine As Integer       ' Counter for the INSERT lines read
     Dim strMsg As String
     Dim intI As Integer, intK As Integer
     Dim intPerc As Integer
@@ -3880,7 +3879,7 @@ Partial Module modMorph
         Case vbYes
           ' Read from the source file
           srXML = New StreamReader(strOEanFile)
-          iTouple = 0 ' Number of tuples in the SQL sourcefile per line
+          iSqlLine = 0
           intK = 0
           ' Parameter: is the source file containing the "corpus" or the restricted "forms_u1" data?
           Select Case MsgBox("Would you like to extract info from [forms_u1](Y) or [corpus](N)?", vbYesNoCancel)
@@ -3935,7 +3934,7 @@ Partial Module modMorph
               ' Splitting on "(" gives one piece per tuple of a multi-row INSERT, and the piece
               ' before the first "(" holds the statement text. Field positions assume that no
               ' value contains a comma or "(".
-              iTouple += 1
+              iSqlLine += 1
 
               For intI = 0 To ar.Length - 1
                 ' Split into sublines if any
@@ -3944,7 +3943,7 @@ Partial Module modMorph
                 ' See where we are
                 Application.DoEvents()
                 intPerc = ((intI + 1) * 100) \ ar.Length
-                strMsg = "Reading sql line #" & iTouple & " with " & ar.Length & " entries " & intPerc & "%"
+                strMsg = "Reading sql line #" & iSqlLine & " with " & ar.Length & " entries " & intPerc & "%"
                 ' The percentage counts the tuples of the current SQL line, not of the whole file.
                 Status(strMsg, intPerc)
 
@@ -4148,9 +4147,9 @@ Partial Module modMorph
   '           One lemma gives True. Several lemmas go to the Mult file; a form without a
   '           lemma goes to the Simi file when a headword of its class and first letter is
   '           75% similar or more, and to the Hand file otherwise (strLoc and strClause
-  '           say where it occurs). strFeat (the VernPos level) is left as it came.
+  '           say where it occurs). strCode (the VernPos level) is left as it came.
   ' ------------------------------------------------------------------------------------
-  Public Function GetOEdictEntry(ByVal strVern As String, ByVal strPosDict As String, ByVal strPos As String, ByVal strPosNear As String, ByRef strLemma As String, ByRef strFeat As String, ByVal strLoc As String, ByVal strClause As String) As Boolean
+  Public Function GetOEdictEntry(ByVal strVern As String, ByVal strPosDict As String, ByVal strPos As String, ByVal strPosNear As String, ByRef strLemma As String, ByRef strCode As String, ByVal strLoc As String, ByVal strClause As String) As Boolean
     Dim colLemma As New StringColl
     Dim strVernQ As String = strVern.Replace("'", "''")
     Dim strNear As String = ""
