@@ -18,7 +18,7 @@ Partial Module modAdapt
         Dim GrCase As String
         Dim GrGender As String
         Dim GrNumber As String
-        Dim Grperson As String
+        Dim GrPerson As String
         Dim Tense As String
         Dim Mood As String
     End Structure
@@ -445,8 +445,7 @@ Partial Module modAdapt
                                         ' label decides what is copied. "full" takes lemma and
                                         ' features, "restr" takes the lemma only, and anything
                                         ' else asks.
-                                        strWait = modMorph.MorphDictGenType(strPos, strLg)
-                                        Select Case strWait
+                                        Select Case modMorph.MorphDictGenType(strPos, strLg)
                                             Case "full"
                                                 AddSemiStack(strMbr, arrR(0).Item("l"), False, ";")
                                                 AddSemiStack(strMbr, arrR(0).Item("f"), False, ";")
@@ -735,7 +734,7 @@ Partial Module modAdapt
     End Try
   End Function
 
-  Public Function MakeRemainReport(strDirIn As String, ByRef strTagRepFile As String, strLngAbbr As String, Optional strLabels As String = "") As Boolean
+  Public Function MakeRemainReport(strDirIn As String, ByRef strRemainRepFile As String, strLngAbbr As String, Optional strLabels As String = "") As Boolean
     Dim strOut As String = ""
     Dim strPeriod As String = ""
     Dim slTmp As New StringColl
@@ -771,8 +770,8 @@ Partial Module modAdapt
       slTmp.Add(RemainReport(), "")
       slTmp.Add("</body></html>", "")
       strOut = slTmp.Text
-      strTagRepFile = GetDocDir() & "\RemainReport_" & strPeriod & ".htm"
-      File.WriteAllText(strTagRepFile, strOut)
+      strRemainRepFile = GetDocDir() & "\RemainReport_" & strPeriod & ".htm"
+      File.WriteAllText(strRemainRepFile, strOut)
 
       Status("Made Remain report", -1)
       Return True
@@ -830,34 +829,34 @@ Partial Module modAdapt
   ''' here, and a failed delete returns False with earlier deletions still in the document.
   ''' </summary>
   Public Function OneEmptyLemmaCheck(ByRef pdxFile As XmlDocument, ByRef bChanged As Boolean) As Boolean
-    Dim nBuild As XmlNode = Nothing     ' the eTree[@Label='BuildTree']
+    Dim nForest As XmlNode = Nothing  ' the current forest
     Dim nM As XmlNode = Nothing
     Try
       ' Treat the currently opened XML document
       If pdxFile Is Nothing Then Return False
       pdxCurrentFile = pdxFile
-      If Not GetFirstForest(pdxFile, nBuild) Then Return False
+      If Not GetFirstForest(pdxFile, nForest) Then Return False
       Dim intCnt As Integer
-      If nBuild Is Nothing Then
+      If nForest Is Nothing Then
         intCnt = 0
-      ElseIf nBuild.ParentNode Is Nothing Then
+      ElseIf nForest.ParentNode Is Nothing Then
         intCnt = 0
       Else
-        intCnt = nBuild.ParentNode.ChildNodes.Count
+        intCnt = nForest.ParentNode.ChildNodes.Count
       End If
       Dim intProc As Integer
       ' Walk through every "forest"
-      Do While Not nBuild Is Nothing
+      Do While Not nForest Is Nothing
         ' intCnt counts every child of the forest's parent, not just forests, so the percentage is
         ' approximate. For example, forestId 5 with 20 children gives 25.
-        intProc = CInt((CDbl(nBuild.Attributes("forestId").Value) * 100) \ intCnt)
+        intProc = CInt((CDbl(nForest.Attributes("forestId").Value) * 100) \ intCnt)
         Status("OE-empty checking of [" & Path.GetFileNameWithoutExtension(strCurrentFile) & "] " & intProc & "%", intProc)
 
         ' (1) Check what the first word is - if [propVP_25-4-2013], then we are dealing with a subphrase
         ' Walk all embedded trees that have an [fs/f[@name='h'][value = propVP_25-4-2013]
         Dim intF As Integer
         ' All embedded trees
-        With nBuild.SelectNodes("./descendant::eTree[child::fs/child::f[@name='h']/@value = 'propVP_25-4-2013']")
+        With nForest.SelectNodes("./descendant::eTree[child::fs/child::f[@name='h']/@value = 'propVP_25-4-2013']")
           ' Walk backwards so that removing a section never shifts the index of a match not yet
           ' visited.
           For intF = .Count - 1 To 0 Step -1
@@ -872,7 +871,7 @@ Partial Module modAdapt
         End With
 
         ' Go to the next forest
-        nBuild = nBuild.NextSibling
+        nForest = nForest.NextSibling
       Loop
       ' Return positively
       Return True
@@ -1225,12 +1224,12 @@ Partial Module modAdapt
   ''' </summary>
   Public strLeafCondition As String = "@Type='Vern' and not(parent::eTree[@Label='CODE'])"
 
-  Public Function OneTaggedFeaturesPdx(ByRef pdxFile As xmlDocument, ByRef bChanged As Boolean, Optional bRecalculate As Boolean = False) As Boolean
+  Public Function OneTaggedFeaturesPdx(ByRef pdxFile As XmlDocument, ByRef bChanged As Boolean, Optional bRecalculate As Boolean = False) As Boolean
 
-    Dim pdxForest As xmlNode = Nothing
-    Dim ndxSearch As xmlNode = Nothing
-    Dim ndxSelect As xmlNode = Nothing
-    Dim ndxList As xmlNodeList
+    Dim pdxForest As XmlNode = Nothing
+    Dim ndxSearch As XmlNode = Nothing
+    Dim ndxSelect As XmlNode = Nothing
+    Dim ndxList As XmlNodeList
     Dim strCamno As String = ""
     Dim strCamnoNew As String = ""
     Dim strOEfile As String = ""
@@ -1248,7 +1247,7 @@ Partial Module modAdapt
     Dim intLeaf As Integer
     Dim intTagMatch As Integer
     Dim intLeafMatch As Integer
-    Dim intPrintedParents As Integer
+    Dim intTagCurrent As Integer
     Dim intPercent As Integer
     Dim intParents As Integer
 
@@ -1318,13 +1317,13 @@ Partial Module modAdapt
                 intLeafMatch = intLeaf
                 ' Saved before this leaf consumes any tags; the dialog window and the OK offset
                 ' both count from here.
-                intPrintedParents = intTagged
+                intTagCurrent = intTagged
                 strSequence = StringOEtoTagged(LCase(ndxList.Item(intLeaf).Attributes("Text").Value)).Replace("$", "")
                 ndxSearch = ndxList.Item(intLeaf).ParentNode
 
                 ' test if they match, of not check for divisions
                 If Not GetNextTagged(arTagged, intTagged, objInfl, strSequence, pdxForest.Attributes("Location").Value) Then TagComment("OneTaggedFeaturesPdx (1): could not get next tag line forest = " & pdxForest.Attributes("forestId").Value) : Return False
-                bFound = OEtaggedWordsLike(strSequence, objInfl.Word.ToString)
+                bFound = OEtaggedWordsLike(strSequence, objInfl.Word)
                 If Not bFound Then
                   ' fist check divisions eLeaf->tagged
                   If InStr(strSequence, objInfl.Word) = 1 AndAlso intTagged < arTagged.Length - 1 Then
@@ -1360,7 +1359,7 @@ Partial Module modAdapt
                     ndxSearch = ndxList.Item(intLeaf + 1).ParentNode
 
                     strTarget &= strSequence
-                    bFound = OEtaggedWordsLike(strTarget, objInfl.Word.ToString)
+                    bFound = OEtaggedWordsLike(strTarget, objInfl.Word)
 
                     If bFound Then
                       ' next Leaf made the word
@@ -1375,14 +1374,14 @@ Partial Module modAdapt
                     ElseIf ndxList.Count > (intLeaf + 2) Then
                       ' check next Leaf
                       strSequence = StringOEtoTagged(LCase(ndxList.Item(intLeaf + 1).Attributes("Text").Value)).Replace("$", "")
-                      If OEtaggedWordsLike(strSequence, objInfl.Word.ToString) Then
+                      If OEtaggedWordsLike(strSequence, objInfl.Word) Then
                         intLeaf += 1
                         ndxSearch = ndxList.Item(intLeaf).ParentNode
                         bFound = True
                       ElseIf ndxList.Count > (intLeaf + 3) Then
                         ' could be a third attempt to also get the word
                         strSequence = StringOEtoTagged(LCase(ndxList.Item(intLeaf + 2).Attributes("Text").Value)).Replace("$", "")
-                        If OEtaggedWordsLike(strSequence, objInfl.Word.ToString) Then
+                        If OEtaggedWordsLike(strSequence, objInfl.Word) Then
                           intLeaf += 2
                           ndxSearch = ndxList.Item(intLeaf).ParentNode
                           bFound = True
@@ -1393,9 +1392,9 @@ Partial Module modAdapt
                   End If
                   If Not bFound Then
                     With frmTagSync
-                      ' The tag window starts intLeafMatch positions before intPrintedParents so
+                      ' The tag window starts intLeafMatch positions before intTagCurrent so
                       ' that, at one tag per leaf, it lines up with the forest's first leaf.
-                      .OEtagged(arTagged, intPrintedParents - intLeafMatch, ndxList.Count, intPrintedParents)
+                      .OEtagged(arTagged, intTagCurrent - intLeafMatch, ndxList.Count, intTagCurrent)
                       .YCOE(ndxList, intLeafMatch)
                       .LocShow = Path.GetFileNameWithoutExtension(strCurrentFile) & ":" & pdxForest.Attributes("forestId").Value
                       .OEfile = strOEfile
@@ -1407,10 +1406,10 @@ Partial Module modAdapt
                         Case DialogResult.OK, DialogResult.Yes
                           ' OK pressed: form has done the SkipNext or SkipDiv for the next tagged (objInfl)
                           If .OEtagOffset Then
-                            ' OEtagOffset counts from intPrintedParents, the tag position before
+                            ' OEtagOffset counts from intTagCurrent, the tag position before
                             ' this leaf was tried, and the tag found there is re-read for the
                             ' current leaf.
-                            intTagged = intPrintedParents + .OEtagOffset
+                            intTagged = intTagCurrent + .OEtagOffset
                             strSequence = StringOEtoTagged(LCase(ndxList.Item(intLeaf).Attributes("Text").Value)).Replace("$", "")
                             If Not GetNextTagged(arTagged, intTagged, objInfl, strSequence, pdxForest.Attributes("Location").Value) Then TagComment("OneTaggedFeaturesPdx (4): could not get next tag line forest = " & pdxForest.Attributes("forestId").Value) : Return False
                           Else
@@ -1466,8 +1465,8 @@ Partial Module modAdapt
                   If objInfl.GrNumber <> "" Then
                     If Not AddFeature(pdxFile, ndxSearch, "M", "number", objInfl.GrNumber) Then Return False
                   End If
-                  If objInfl.Grperson <> "" Then
-                    If Not AddFeature(pdxFile, ndxSearch, "M", "person", objInfl.Grperson) Then Return False
+                  If objInfl.GrPerson <> "" Then
+                    If Not AddFeature(pdxFile, ndxSearch, "M", "person", objInfl.GrPerson) Then Return False
                   End If
                   If objInfl.Lemma <> "" Then
                     If Not AddFeature(pdxFile, ndxSearch, "M", "lemma", objInfl.Lemma) Then Return False
@@ -1509,7 +1508,6 @@ Partial Module modAdapt
             End If
           End If
         End If
-NextForest:
         pdxForest = pdxForest.NextSibling
       Loop
 
@@ -1522,11 +1520,11 @@ NextForest:
     End Try
 
   End Function
-  Private Function DeleteTaggedFeatures(ByRef ndxFor As xmlNode) As Boolean
+  Private Function DeleteTaggedFeatures(ByRef ndxFor As XmlNode) As Boolean
 
-    Dim ndxSelect As xmlNode
-    Dim ndxSelList As xmlNodeList
-    Dim ndxParent As xmlNode
+    Dim ndxSelect As XmlNode
+    Dim ndxSelList As XmlNodeList
+    Dim ndxParent As XmlNode
     Dim intDelete As Integer
 
     Try
@@ -1700,7 +1698,7 @@ NextForest:
       objInfl.GrCase = ""
       objInfl.GrGender = ""
       objInfl.GrNumber = ""
-      objInfl.Grperson = ""
+      objInfl.GrPerson = ""
       objInfl.Tense = ""
       objInfl.Mood = ""
 
@@ -1762,15 +1760,15 @@ NextForest:
             Case "n"
               objInfl.GrNumber = arMorph(1)
             Case "p"
-              objInfl.Grperson = arMorph(1)
+              objInfl.GrPerson = arMorph(1)
             Case "g"
               objInfl.GrGender = arMorph(1)
             Case "p1"
-              objInfl.Grperson = "1"
+              objInfl.GrPerson = "1"
             Case "p2"
-              objInfl.Grperson = "2"
+              objInfl.GrPerson = "2"
             Case "p3"
-              objInfl.Grperson = "3"
+              objInfl.GrPerson = "3"
             Case "t"
               objInfl.Tense = arMorph(1)
             Case "m"
@@ -1883,7 +1881,7 @@ NextForest:
     Dim strPOS As String
     Dim strAnimacy As String
     Dim colChain As New StringColl
-    Dim bCrossSpeech As Boolean = False
+    Dim bStopWalk As Boolean = False
 
     Try
 
@@ -1928,7 +1926,7 @@ NextForest:
             End If
             ' First pass, which only infers animacy. It stops at a node already done, at the end
             ' of the chain, or one step after a value is found. No feature is written here.
-            Do While ndxThat IsNot Nothing AndAlso Not colDone.Exists(ndxThat) AndAlso Not bCrossSpeech
+            Do While ndxThat IsNot Nothing AndAlso Not colDone.Exists(ndxThat) AndAlso Not bStopWalk
               If strAnim = "-" Then
                 strLabel = ndxThat.Attributes("Label").Value
                 strPGN = GetFeature(ndxThat, "NP", "PGN")
@@ -1974,7 +1972,7 @@ NextForest:
                 End If
               Else
                 ' The animacy is known: stop after this node
-                bCrossSpeech = True
+                bStopWalk = True
               End If
               ' Adding to the chain
               If strAnim = "-" Then
@@ -1985,7 +1983,7 @@ NextForest:
               strReftype = CorefAttr(ndxThat, "RefType")
               ' Only Identity and CrossSpeech links keep the walk going; any other link type ends
               ' it once the destination has been fetched, and that destination is not examined.
-              bCrossSpeech = bCrossSpeech OrElse Not DoLike(strReftype, "Identity|CrossSpeech")
+              bStopWalk = bStopWalk OrElse Not DoLike(strReftype, "Identity|CrossSpeech")
               ndxThat = CorefDst(ndxThat)  ' this takes care of a possible crossing of file boundaries
             Loop
             ' After the loop ndxThat is the destination of the last link read. An Identity link to
@@ -1998,7 +1996,7 @@ NextForest:
             If strAnim = "-" Then
               ' The walk ended on a link of one of these types without deciding. Show the node
               ' after the current destination as well, since its context can help the user.
-              If bCrossSpeech AndAlso DoLike(strReftype, "Identity|CrossSpeech|Inferred") Then
+              If bStopWalk AndAlso DoLike(strReftype, "Identity|CrossSpeech|Inferred") Then
                 ' Take the parent reft+dst information into account
                 ndxThat = CorefDst(ndxThat)
                 strTree = NodeInfoPlusChildren(ndxThat, "")
@@ -2035,7 +2033,7 @@ NextForest:
           End If
           ' Change any remaining nodes
           ndxThat = ndxThis
-          bCrossSpeech = False
+          bStopWalk = False
           Do While ndxThat IsNot Nothing
             strAnimacy = GetFeature(ndxThat, "NP", "anim")
             If strAnimacy = "" OrElse strAnimacy = "-" Then
@@ -2070,13 +2068,13 @@ NextForest:
             ' asking the user again.
             colDone.AddUnique(ndxThat)
             strReftype = CorefAttr(ndxThat, "RefType")
-            bCrossSpeech = Not DoLike(strReftype, "Identity|CrossSpeech")
+            bStopWalk = Not DoLike(strReftype, "Identity|CrossSpeech")
             ndxThat = CorefDst(ndxThat)  ' this takes care of a possible crossing of file boundaries
             ' A revisited node would otherwise make a coreference cycle loop forever.
             If ndxThat Is Nothing OrElse colDone.Exists(ndxThat) Then Exit Do
             ' Same stopping rule as the first pass: values are only spread along Identity and
             ' CrossSpeech links.
-            If bCrossSpeech Then Exit Do
+            If bStopWalk Then Exit Do
           Loop
         Case Else
           ' An unknown RefType is only logged. The function still returns True, so processing
@@ -2180,7 +2178,7 @@ NextForest:
     Dim strCurrentType As String = ""
     Dim strCurrentPeriod As String = ""
     Dim ixType As Integer
-    Dim ixPeriod As Integer = 0
+    Dim ixSection As Integer = 0
     Dim bRunningPeriodTable As Boolean = False
 
     Try
@@ -2213,9 +2211,8 @@ NextForest:
             ' A new type starts its own period table
             strCurrentPeriod = ""
             strCurrentType = .Item("Type")
-            ' This counter numbers the type sections (1., 2., ...), not the periods.
-            ixPeriod += 1
-            strReport = strReport & "<p><h2>" & ixPeriod & ". " & strCurrentType & "</h2><br>" & vbCrLf
+            ixSection += 1
+            strReport = strReport & "<p><h2>" & ixSection & ". " & strCurrentType & "</h2><br>" & vbCrLf
             ' Check if this gives rise to information from the 'Pronoun' table
             If tblPro IsNot Nothing Then
               contPro = tblPro.Select("Name='" & Replace(strCurrentType, "'", "''") & "'")
