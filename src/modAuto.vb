@@ -641,7 +641,7 @@ linkCreated:
     ''' <summary>
     ''' Head words of earlier source nodes, in document order. Cleared per file and per section, so
     ''' "mentioned before" never reaches across those boundaries. "-" may be stored, but the checks
-    ''' at 182 and 324 test for "-" first.
+    ''' in GetSrcFeatVectorSmall and GetSrcFeatVector test for "-" first.
     ''' </summary>
     Private colHeadBefore As StringColl
 
@@ -670,8 +670,8 @@ linkCreated:
                 Exit Function
             End If
             ' The eTree case needs the enclosing forest for its Location. Without one, the result
-            ' is empty. Each opening bracket here is closed by the matching case at 57, so both
-            ' Select blocks must list the same names.
+            ' is empty. Each opening bracket here is closed by the matching case of the Select after
+            ' the child loop, so both Select blocks must list the same names.
             Select Case ndxThis.Name
                 Case "eTree"
                     If Not GetForestNode(ndxThis, ndxRef) Then
@@ -826,7 +826,7 @@ linkCreated:
             End If
             arSrcFeat(4) = GetFeature(ndxThis, "NP", "NPtype")
             If arSrcFeat(4) = "" Then arSrcFeat(4) = "-"
-            ' Feature 5 is read before this node's head is stored at 187. It therefore says
+            ' Feature 5 is read before this node's head is stored below. It therefore says
             ' whether the same head occurred in an earlier node of this file or section. If the
             ' store came first, every lexical head would count as seen.
             If strHead = "-" OrElse Not colHeadBefore.Exists(strHead) Then
@@ -2623,7 +2623,7 @@ linkCreated:
     ''' <summary>
     ''' Counts every NP that ChunkWalk puts on the source stack.
     ''' </summary>
-    Dim loc_dblNPcount As Integer
+    Dim loc_intNPcount As Integer
 
     Dim loc_colNPstack As StringColl
 
@@ -2651,7 +2651,7 @@ linkCreated:
         Dim strMessage As String = ""
         Dim strSyncat As String = ""
         Dim strState As String = ""
-        Dim dblSrcId As Integer
+        Dim intSrcId As Integer
         Dim ndxAnt As XmlNode
         Dim bIsDefPost As Boolean = False
         Dim bHasSource As Boolean = False
@@ -2711,7 +2711,7 @@ linkCreated:
                         If AddCorefLink(ndxThis, ndxAnt, "User-Differ", strRefState,
                                             "(Locally determined lfd/d-rel/another)", Nothing, "",
                                             "Locally determined lfd/d-rel/another", False) = False Then
-                            Logging("modAuto/ResolveLocally: unable to connect locally from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
+                            Logging("modAuto/ResolveLocally: unable to connect locally from " & intSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
                             Return False
                         End If
 
@@ -2737,7 +2737,7 @@ linkCreated:
                             AddToStack(ndxThis, tblAntStack)
                             RemoveFromStack(tblSrcStack, ndxThis)
                         Else
-                            Logging("modAuto/ResolveLocally: unable to connect anchoredNP from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
+                            Logging("modAuto/ResolveLocally: unable to connect anchoredNP from " & intSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
                             Return False
                         End If
 
@@ -2749,7 +2749,7 @@ linkCreated:
                             AddToStack(ndxThis, tblAntStack)
                             RemoveFromStack(tblSrcStack, ndxThis)
                         Else
-                            Logging("modAuto/ResolveLocally: unable to connect a definite post-modified NP from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
+                            Logging("modAuto/ResolveLocally: unable to connect a definite post-modified NP from " & intSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
                             Return False
                         End If
 
@@ -2761,7 +2761,7 @@ linkCreated:
 
                         'possessive pronoun
                     Case "posspro"
-                        dblSrcId = ndxThis.Attributes.GetNamedItem("Id").Value
+                        intSrcId = ndxThis.Attributes.GetNamedItem("Id").Value
 
                         If GetPossProAnt(ndxThis, ndxAnt) = False Then Exit Select
 
@@ -2777,7 +2777,7 @@ linkCreated:
                             If AddCorefLink(ndxThis, ndxAnt, "AutoLocal", "Identity",
                                                 "(Locally determined reflexive)", Nothing, "",
                                                 "Locally determined reflexive", False) = False Then
-                                Logging("modAuto/ResolveLocally: unable to connect locally from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
+                                Logging("modAuto/ResolveLocally: unable to connect locally from " & intSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
                                 Return False
                             End If
                         End If
@@ -2812,7 +2812,7 @@ linkCreated:
                             If AddCorefLink(ndxThis, ndxAnt, "AutoLocal", "Identity",
                                                 "(Locally determined appositive)", Nothing, "",
                                                 "Locally determined apposition", False) = False Then
-                                Logging("modAuto/ResolveLocally: unable to make apposition connection from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
+                                Logging("modAuto/ResolveLocally: unable to make apposition connection from " & intSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
                                 Return False
                             End If
                         End If
@@ -2821,11 +2821,11 @@ linkCreated:
 
                     Case "reflexive"
                         loc_bLocalRefl = True
-                        dblSrcId = ndxThis.Attributes.GetNamedItem("Id").Value
+                        intSrcId = ndxThis.Attributes.GetNamedItem("Id").Value
 
                         'get the antecedent: the subject of the IP
                         If GetIpSubjectNode(ndxThis, ndxAnt) = False Then
-                            Logging("modAuto/ResolveLocally: unable to determine the subject of " & dblSrcId, True)
+                            Logging("modAuto/ResolveLocally: unable to determine the subject of " & intSrcId, True)
                             Exit Select
                         End If
 
@@ -2834,7 +2834,7 @@ linkCreated:
                             If AddCorefLink(ndxThis, ndxAnt, "AutoLocal", "Identity",
                                                 "(Locally determined reflexive)", Nothing, "",
                                                 "Locally determined reflexive", False) = False Then
-                                Logging("modAuto/ResolveLocally: unable to connect locally from " & dblSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
+                                Logging("modAuto/ResolveLocally: unable to connect locally from " & intSrcId & " to " & ndxAnt.Attributes.GetNamedItem("Id").Value, True)
                                 Return False
                             End If
                         End If
@@ -2879,7 +2879,7 @@ linkCreated:
                         End Select
 
                         If bOK = False Then
-                            Logging("modAuto/ResolveLocally: unable to deal with " & strState & " complement Id=" & "" & dblSrcId,
+                            Logging("modAuto/ResolveLocally: unable to deal with " & strState & " complement Id=" & "" & intSrcId,
                                     True)
                             MsgBox("modAuto/ResolveLocally: cannot get a source stack reference to a constituent")
                             Return False
@@ -3038,7 +3038,7 @@ linkCreated:
                     End If
             End Select
 
-            ' RECURSEWork through children
+            ' Recurse: work through children
             ndxList = ndxThis.ChildNodes
             For i = 0 To ndxList.Count - 1
                 ndxItem = ndxList.Item(i)
@@ -3134,7 +3134,7 @@ linkCreated:
                 If DoLike(strtag, strNPsourceTypes) AndAlso Not DoLike(strtag, strNPnoSourceTypes) Then
 
                     'NP has a discourse referent
-                    loc_dblNPcount += 1
+                    loc_intNPcount += 1
                     loc_colNPstack.Add(ndxThis.Attributes.GetNamedItem("Id").Value, "")
 
                     'add the node to the source stack
@@ -3443,7 +3443,7 @@ linkCreated:
         tblConstraint = modXML.tdlSettings.Tables("Constraint")
         colHeadBefore = New StringColl
         loc_colNPstack = New StringColl
-        loc_dblNPcount = 0
+        loc_intNPcount = 0
         ' No node is selected
         loc_intSelNodeId = -1
         ' Clauses, and the clauses that may be antecedents themselves
