@@ -163,7 +163,7 @@ Partial Module modMain
   Public strMorphDictName As String = "MorphDictOE.xml" '--- default name morphology dictionary without path
 
   ' ----- The number of allowed features in the FeatureDict table --------------
-  Public intNumFeaturesAllowed As Integer = 24
+  Public intNumFeaturesAllowed As Integer = NUM_FEATURES_ALLOWED
   Public arPeriod() As String = {"MBE", "eModE", "ME", "OE"}
   Public strOEtaggedDir As String = "D:\Data files\Corpora\OE-tagged\corpus" ' Where the rocky roll-your-own OE-tagged files can be found
 
@@ -388,22 +388,22 @@ Partial Module modMain
         .PrimaryKey = New DataColumn() {.Columns("Name")}
       End With
       ' Make sure default values are there
-      If (modUtil.GetTableSetting(modXML.tdlSettings, "CheckCns", "").ToString = "") Then
+      If (modUtil.GetTableSetting(modXML.tdlSettings, "CheckCns", "") = "") Then
         modUtil.SetTableSetting(modXML.tdlSettings, "CheckCns", "True")
       End If
-      If (modUtil.GetTableSetting(modXML.tdlSettings, "CheckCat", "").ToString = "") Then
+      If (modUtil.GetTableSetting(modXML.tdlSettings, "CheckCat", "") = "") Then
         modUtil.SetTableSetting(modXML.tdlSettings, "CheckCat", "True")
       End If
-      If (modUtil.GetTableSetting(modXML.tdlSettings, "AbsMaxIPdist", "").ToString = "") Then
+      If (modUtil.GetTableSetting(modXML.tdlSettings, "AbsMaxIPdist", "") = "") Then
         ' 250 matches the recommendation in CheckSettings, so a fresh settings file passes its
         ' distance check.
         modUtil.SetTableSetting(modXML.tdlSettings, "AbsMaxIPdist", "250")
       End If
-      If (modUtil.GetTableSetting(modXML.tdlSettings, "LogBase", "").ToString = "") Then
+      If (modUtil.GetTableSetting(modXML.tdlSettings, "LogBase", "") = "") Then
         modUtil.SetTableSetting(modXML.tdlSettings, "LogBase", "2")
       End If
       ' Get the working directory
-      strWorkDir = If(modUtil.GetSettingValue("WorkDir"), "")
+      strWorkDir = modUtil.GetSettingValue("WorkDir")
       ' The fallback to the documents directory is saved at once, so the next start finds a valid
       ' WorkDir.
       If (strWorkDir = "") OrElse (Not Directory.Exists(strWorkDir)) Then
@@ -411,19 +411,19 @@ Partial Module modMain
         modUtil.SetTableSetting(modXML.tdlSettings, "WorkDir", strWorkDir)
         modXML.XmlSaveSettings(modUtil.strSetFile)
       End If
-      strCrpDir = If(modUtil.GetSettingValue("CrpDir"), "")
-      strPeriodFile = If(modUtil.GetSettingValue("PeriodDefinition"), "")
-      strChainDict = If(modUtil.GetSettingValue("ChainDictionary"), "")
-      strCrpLast = If(modUtil.GetSettingValue("CrpLast"), "")
-      strLastSyntaxLearn = If(modUtil.GetSettingValue("LastSyntaxLearn"), "")
-      strLastSyntaxUpdate = If(modUtil.GetSettingValue("LastSyntaxUpdate"), "")
-      strLastConvert = If(modUtil.GetSettingValue("LastConvertDir"), "")
-      strLastConvertDst = If(modUtil.GetSettingValue("LastConvertDirDst"), "")
-      strLastFoliaSrc = If(modUtil.GetSettingValue("LastFoliaSrc"), "")
-      strLastFoliaDst = If(modUtil.GetSettingValue("LastFoliaDst"), "")
-      strLastTagsetSrc = If(modUtil.GetSettingValue("LastTagsetSrc"), "")
-      strLastTagsetDst = If(modUtil.GetSettingValue("LastTagsetDst"), "")
-      strLastDepDir = If(modUtil.GetSettingValue("LastDepDir"), "")
+      strCrpDir = modUtil.GetSettingValue("CrpDir")
+      strPeriodFile = modUtil.GetSettingValue("PeriodDefinition")
+      strChainDict = modUtil.GetSettingValue("ChainDictionary")
+      strCrpLast = modUtil.GetSettingValue("CrpLast")
+      strLastSyntaxLearn = modUtil.GetSettingValue("LastSyntaxLearn")
+      strLastSyntaxUpdate = modUtil.GetSettingValue("LastSyntaxUpdate")
+      strLastConvert = modUtil.GetSettingValue("LastConvertDir")
+      strLastConvertDst = modUtil.GetSettingValue("LastConvertDirDst")
+      strLastFoliaSrc = modUtil.GetSettingValue("LastFoliaSrc")
+      strLastFoliaDst = modUtil.GetSettingValue("LastFoliaDst")
+      strLastTagsetSrc = modUtil.GetSettingValue("LastTagsetSrc")
+      strLastTagsetDst = modUtil.GetSettingValue("LastTagsetDst")
+      strLastDepDir = modUtil.GetSettingValue("LastDepDir")
       ' Show the most recent corpus file
       If (strCrpLast = "") Then
         My.Forms.frmMain.mnuCorpusRecent1.Visible = False
@@ -626,31 +626,6 @@ Partial Module modMain
     End Try
   End Function
 
-
-  ' ==========================================================================================
-  '
-
-  ' Global XML data.
-
-  ' ==========================================================================================
-  '   Constants and structures
-
-  ' Namespace of the treebank extensions
-
-  ' Categories
-
-  ' Periods
-
-  ' Internal id generation for <eTree> elements
-
-
-
-
-
-  ' An interrupt may be caused by reading an intermediate or other file
-
-  ' Period names
-
   ' ==========================================================================================
   ' Name:     MakeFeatDict
   ' Goal:     Add a feature to the dictionary
@@ -659,7 +634,7 @@ Partial Module modMain
   '
   ' ==========================================================================================
   Function MakeFeatDict(ByVal strCategory As String, Optional ByVal strFile As String = "") As Boolean
-    Dim strVern As String = ""
+    Dim strType As String = ""
     Dim strText As String = ""
     Dim strDelim As String = ""
     Try
@@ -738,7 +713,7 @@ Partial Module modMain
           Dim j As Integer, k As Integer
           For i = 0 To arSelect.Length - 1
             With arSelect(i)
-              strVern = .Item("Type")
+              strType = .Item("Type")
               ' Walk through list of possible periods
               For j = 0 To UBound(arPeriod)
                 ' Access the period and split it
@@ -748,7 +723,7 @@ Partial Module modMain
                   arItem = Split(.Item(arPeriod(j)), "|")
                   ' Walk through block of values throughout the period
                   For k = 0 To UBound(arItem)
-                    If AddFeatDict(strCategory, strVern, arPeriod(j), arItem(k)) = False Then Return False
+                    If AddFeatDict(strCategory, strType, arPeriod(j), arItem(k)) = False Then Return False
                   Next k
                 End If
               Next j
@@ -1048,8 +1023,7 @@ Partial Module modMain
   ' ==========================================================================================
   Sub Logging(ByVal strIn As String, Optional ByVal bDoStatus As Boolean = True)
     Try
-      Dim rtb As RichTextBox = frmMain.tbGenLog
-      With rtb
+      With frmMain.tbGenLog
         ' Add the string and a linefeed
         .AppendText(strIn & vbCrLf)
         ' End edit and scroll
@@ -1633,7 +1607,7 @@ Partial Module modMain
         Dim drowC(), drowSo() As DataRow
         Dim strOut As StringColl = New StringColl
         Dim intSlot, intClause, intCCTot As Integer
-        Dim dbEntropy, dbCCTotal, dbUsage As Double
+        Dim dbEntropy, dbUsage, dbFit As Double
         Dim colstrLabels As StringColl = New StringColl
 
         Try
@@ -1672,28 +1646,26 @@ Partial Module modMain
                 Else
                     dbEntropy = -1
                 End If
-                ' Share of all clauses that fill this slot. For example, 12 of 40 gives 30. This
-                ' is shown in the Usage column.
-                dbCCTotal = 100 * (CDbl(intCCTot) / CDbl(drowC.Length))
-                ' Shown in the Fit column. For example, Log(30 / 25) is about 0.18. When entropy
-                ' is -1, the ratio is not positive and Math.Log yields NaN, or -Infinity when the
-                ' share is 0.
-                dbUsage = Math.Log(dbCCTotal / dbEntropy)
+                ' Share of all clauses that fill this slot. For example, 12 of 40 gives 30.
+                dbUsage = 100 * (CDbl(intCCTot) / CDbl(drowC.Length))
+                ' For example, Log(30 / 25) is about 0.18. When entropy is -1, the ratio is not
+                ' positive and Math.Log yields NaN, or -Infinity when the share is 0.
+                dbFit = Math.Log(dbUsage / dbEntropy)
                 ' Each row contains its slot number, so AddUnique never drops a row here.
                 strOut.AddUnique("<tr><td>" &
                             intSlot & "</td><td>" & Format(dbEntropy, "0.00") & "</td><td>" &
-                            Format(dbCCTotal, "0.00") & "</td><td>" & Format(dbUsage, "0.00") & "</td></tr>", "")
+                            Format(dbUsage, "0.00") & "</td><td>" & Format(dbFit, "0.00") & "</td></tr>", "")
             Next intSlot
             strOut.Add("</table>", "") ' Close out the table
 
-            Return (CType(strOut, StringColl).Text)
+            Return strOut.Text
         Catch ex As Exception
             HandleErr("modMain/DoChartQuant error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
             Return ("")
         End Try
     End Function
     Private Function DoChartTable(ByRef intSlotNumber As Integer, ByVal intV1 As Integer, ByVal intV2 As Integer) As String
-        Dim i, J, x, intPct, intLineStart As Integer
+        Dim i, J, x, intPct, intClauseId As Integer
         Dim strText, strLabel As String
         Dim strOut As StringColl = New StringColl
 
@@ -1725,13 +1697,13 @@ Partial Module modMain
                 ' Clauses without constituent rows under the "Clause_Const" relation are left out
                 ' of the table.
                 If drowC(i).GetChildRows("Clause_Const").Length > 0 Then
-                    intLineStart = drowC(i)("ClauseId")
+                    intClauseId = drowC(i)("ClauseId")
                     ' Create vernacular constituent text line
                     strOut.Add("<tr><td>" & drowC(i)("LocId") & "</td>", "")
 
                     'Do the language first
                     For J = 1 To intSlotNumber
-                        drowSo = tdlChart.Tables("Const").Select("ClauseId=" & intLineStart &
+                        drowSo = tdlChart.Tables("Const").Select("ClauseId=" & intClauseId &
                                                                  " AND SlotNo='" & J & "'")
                         strText = ""
                         ' A single constituent shows only its text. Several show "(Label Text)"
@@ -1764,7 +1736,7 @@ Partial Module modMain
                         strOut.Add("<tr class=""bottom""><td><font color='red' size='1'>" & drowC(i)("Type") & "</font></td>", "")
                     End If
                     For J = 1 To intSlotNumber
-                        drowSo = tdlChart.Tables("Const").Select("ClauseId=" & intLineStart &
+                        drowSo = tdlChart.Tables("Const").Select("ClauseId=" & intClauseId &
                                                                  " AND SlotNo='" & J & "'")
                         ' The label text starts non-empty, so every label is preceded by a space.
                         strLabel = "<font color='blue' size='1'>"
@@ -1789,7 +1761,7 @@ Partial Module modMain
 
             strOut.Add("</table>", "")
 
-            Return (CType(strOut, StringColl).Text)
+            Return strOut.Text
         Catch ex As Exception
             HandleErr("modMain/DoChartTable error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
             Return ("")
@@ -3649,7 +3621,6 @@ Partial Module modMain
 
                     'check if it is any form of an adjective:
                     If strIn Like "ADJ*" Then Return "ADJ"
-                    If strIn Like "ADV*" Then Return "ADV"
                     If strIn Like "ADV*" Then Return "ADV"   'Adverbial
                     If strIn Like "HV*" Then Return "HV" 'Auxiliary Verb
                     If strIn Like "NEG*" Then Return "NEG"
@@ -3702,11 +3673,6 @@ Partial Module modMain
         End Try
     End Function   ' LabelMain
 
-
-  ' Translation
-
-  ' Progress
-  ' Corpus array
 
   ''' <summary>
   ''' Merges translations from pdxThis into pdxCurrentFile for the current translation language.
@@ -3773,10 +3739,10 @@ Partial Module modMain
                                ByRef strThisOrg As String, ByRef strThisTrn As String,
                                ByRef strNextOrg As String, ByRef strNextTrn As String) As String
 
-    Dim tloTrans = New StringColl, tloPsd = New StringColl, pdxThis As XmlNode
+    Dim tloOrg = New StringColl, tloTrn = New StringColl, pdxThis As XmlNode
     Dim strTrans As String = "", strPsd As String = "", strLine As String = ""
     Dim strThisTrans As String = ""
-    Dim strXml As String = "", strThisPsd As String = ""
+    Dim strOrgLine As String = "", strTrnLine As String = ""
     Dim parts(2) As String, intFirst As Integer, intLast As Integer, intPercentage As Integer
 
     Try
@@ -3802,29 +3768,29 @@ Partial Module modMain
           AddXmlChild(pdxThis, "div", "lang", strCurrentTransLang, "attribute", "seg", "", "child")
         End If
         strTrans = pdxThis.SelectSingleNode("./div[@lang='" & strCurrentTransLang & "']").InnerText
-        strXml = strLine & ": " & strPsd
-        strThisPsd = strLine & ": " & strTrans
+        strOrgLine = strLine & ": " & strPsd
+        strTrnLine = strLine & ": " & strTrans
         If n < intLine Then
-          tloTrans.Add(strXml, "")
-          tloPsd.Add(strThisPsd, "")
+          tloOrg.Add(strOrgLine, "")
+          tloTrn.Add(strTrnLine, "")
         ElseIf n = intLine Then
           ' AddLastTrans writes into this line, so it must be the line shown to the user.
           intLastTransLine = intLine    ' Remember the last line processed
           strThisTrans = strTrans
-          strThisOrg = strXml
-          strThisTrn = strThisPsd
-          strPrevOrg = tloTrans.Text
-          strPrevTrn = tloPsd.Text
+          strThisOrg = strOrgLine
+          strThisTrn = strTrnLine
+          strPrevOrg = tloOrg.Text
+          strPrevTrn = tloTrn.Text
           ' The buffer is emptied so that from here on it collects only the lines after intLine.
-          tloTrans.Clear()
-          tloPsd.Clear()
+          tloOrg.Clear()
+          tloTrn.Clear()
         Else
-          tloTrans.Add(strXml, "")
-          tloPsd.Add(strThisPsd, "")
+          tloOrg.Add(strOrgLine, "")
+          tloTrn.Add(strTrnLine, "")
         End If
       Next n
-      strNextOrg = tloTrans.Text
-      strNextTrn = tloPsd.Text
+      strNextOrg = tloOrg.Text
+      strNextTrn = tloTrn.Text
       Status("Translation ready", -1)
 
       Return strThisTrans
@@ -4225,19 +4191,19 @@ Partial Module modMain
   ''' sorts before "T9".
   ''' </summary>
   Private Function SortResultCompare(ByRef ndxCurr As XmlNode, ByRef ndxPrev As XmlNode) As Boolean
-    Dim bGtr As Boolean = False
+    Dim bBefore As Boolean = False
 
     Try
       If CInt(GetAttrValue(ndxCurr, "PeriodNo")) < CInt(GetAttrValue(ndxPrev, "PeriodNo")) Then
-        bGtr = True
+        bBefore = True
       ElseIf CInt(GetAttrValue(ndxCurr, "PeriodNo")) = CInt(GetAttrValue(ndxPrev, "PeriodNo")) Then
         If GetAttrValue(ndxCurr, "TextId") < GetAttrValue(ndxPrev, "TextId") Then
-          bGtr = True
+          bBefore = True
         ElseIf GetAttrValue(ndxCurr, "TextId") = GetAttrValue(ndxPrev, "TextId") Then
-          If CInt(GetAttrValue(ndxCurr, "forestId")) < CInt(GetAttrValue(ndxPrev, "forestId")) Then bGtr = True
+          If CInt(GetAttrValue(ndxCurr, "forestId")) < CInt(GetAttrValue(ndxPrev, "forestId")) Then bBefore = True
         End If
       End If
-      Return bGtr
+      Return bBefore
 
     Catch ex As Exception
       HandleErr("modMain/SortResultCompare error: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
@@ -4798,7 +4764,7 @@ Partial Module modMain
       Dim dtrChains() As DataRow = tdlRefChain.Tables("Chain").Select("", "ChainId ASC")
       Dim dtrItems() As DataRow
       'prev chain
-      Dim lPrevChain As Integer
+      Dim lSubRootId As Integer
       'remember root of this chain
       Dim lRootEtreeId As Integer
       'root of parent chain
@@ -4811,13 +4777,13 @@ Partial Module modMain
       Dim strCopy As String
       Dim lChainId As Integer
       Dim iTaken As Integer
-      Dim iLast As Integer
+      Dim iPerc As Integer
       Dim iItem As Integer
 
       For iTaken = 0 To dtrChains.Length - 1
         ' Progress for n chains; with 4 chains it reports 25, 50, 75 and 100.
-        iLast = (iTaken + 1) * 100 \ dtrChains.Length
-        Status("Overlap " & iLast, iLast)
+        iPerc = (iTaken + 1) * 100 \ dtrChains.Length
+        Status("Overlap " & iPerc, iPerc)
 
         lChainId = dtrChains(iTaken)("ChainId")
         lRootEtreeId = dtrChains(iTaken).Item("RootEtreeId")
@@ -4834,8 +4800,8 @@ Partial Module modMain
                 'yes, the order should be from low to high in dtrChains
                 'the lowest items now is the root node of the subordinate chain...
                 'get the chainlink from the subordinate chain's root node
-                lPrevChain = dtrHighItems(0).Item("eTreeId")
-                IdToNode(lPrevChain)
+                lSubRootId = dtrHighItems(0).Item("eTreeId")
+                IdToNode(lSubRootId)
                 'now get the corresponding node in the main chain: to be higher than the last copied chain item (lOverlapId) but lower than the lowest of the subordinate chain's root node
                 'get the item BELOW the current item (there MUST be a higher item with a higher eTreeId)
                 Dim iSub As Integer
@@ -4845,7 +4811,7 @@ Partial Module modMain
                   ' Takes the first main-chain item whose eTreeId exceeds the subordinate root,
                   ' which needs dtrItems in eTreeId ascending order. For main items 3, 8, 15 and
                   ' subordinate root 10, the main node is 15.
-                  If dtrItems(iSub).Item("eTreeId") > lPrevChain Then
+                  If dtrItems(iSub).Item("eTreeId") > lSubRootId Then
                     lOverlapId = dtrItems(iSub).Item("eTreeId")
                     Exit For
                   End If
@@ -4859,7 +4825,7 @@ Partial Module modMain
 
                     'get the corresponding node id's
                     nodHigh = IdToNode(lOverlapId)
-                    nodLow = IdToNode(lPrevChain)
+                    nodLow = IdToNode(lSubRootId)
 
                     'get the sentences where those eTrees are located in
                     strHigh = GetIpAncestor(nodHigh).Attributes("Label").Value
@@ -4890,7 +4856,7 @@ Partial Module modMain
 
                     'select the two corresponding nodes for manual resolving
                     SelectNode(IdToNode(lOverlapId), "source")
-                    SelectNode(IdToNode(lPrevChain), "target")
+                    SelectNode(IdToNode(lSubRootId), "target")
                     Status("Resolve overlap here, then restart overlap checking")
                     Return True
                   End If
@@ -4923,12 +4889,12 @@ Partial Module modMain
 
   Private Function MoreSpecific(strPgnNew As String, strPgnOld As String) As Boolean
     'purpose: return true if New improves Old
-    Dim strInPgnOld As String = ""
-    Dim strInGnum As String = ""
-    Dim strInPers As String = ""
-    Dim strInPgnNew As String = ""
-    Dim strInGnum2 As String = ""
-    Dim strInPers2 As String = ""
+    Dim strOldPerson As String = ""
+    Dim strOldGender As String = ""
+    Dim strOldNumber As String = ""
+    Dim strNewPerson As String = ""
+    Dim strNewGender As String = ""
+    Dim strNewNumber As String = ""
     'First get the values from both new and old
     'examples of data: 2p;;   unknown   ;;empty   ;;         ;;3fp;;3s;;3ms;;3p;3fp
     Try
@@ -4937,15 +4903,15 @@ Partial Module modMain
       ' A missing, "unknown" or "empty" old value is always improved on.
       If strPgnOld = "unknown" OrElse strPgnOld = "empty" OrElse strPgnOld = "" Then Return True
       'now get all parts of the data...
-      If Not SplitAgree(strPgnNew, strInPgnNew, strInGnum2, strInPers2) Then Return False
+      If Not SplitAgree(strPgnNew, strNewPerson, strNewGender, strNewNumber) Then Return False
       'reasonably similar
-      If Not SplitAgree(strPgnOld, strInPgnOld, strInGnum, strInPers) Then Return False
+      If Not SplitAgree(strPgnOld, strOldPerson, strOldGender, strOldNumber) Then Return False
 
       ' Otherwise the new value wins only when one of the parts SplitAgree returns for the old
       ' value is empty.
-      If strInPers = "" Then Return True
-      If strInGnum = "" Then Return True
-      If strInPgnOld = "" Then Return True
+      If strOldNumber = "" Then Return True
+      If strOldGender = "" Then Return True
+      If strOldPerson = "" Then Return True
       Return False
     Catch e As Exception
       'general error
@@ -5054,11 +5020,11 @@ Partial Module modMain
     Dim strIndex As String         ' One row of index text
     Dim intC, intR, intP As Integer
     Dim intNumRows As Integer = 0
-    Dim intStFr As Integer
-    Dim intStLen As Integer = 0
-    Dim intStPerC As Integer = 0
-    Dim intS1 As Integer = 0
-    Dim intPg, intCm As Integer
+    Dim intRowsDone As Integer
+    Dim intFrom As Integer = 0
+    Dim intUntil As Integer = 0
+    Dim intMaxColumn As Integer = 0
+    Dim intPerc, intIntervalRows As Integer
 
 
     Try
@@ -5122,23 +5088,23 @@ Partial Module modMain
       arThis = tdlThis.Tables("Stat").Select("Type='Interval'", "Column DESC")
       ' Highest column number. It throws when there are no Interval rows, and the function then
       ' returns False.
-      intS1 = arThis(0)("Column")
+      intMaxColumn = arThis(0)("Column")
       ' The loop below stops once every Interval row has been placed in a table row.
       intNumRows = tdlThis.Tables("Stat").Select("Type='Interval'").Length
 
-      intStFr = 0
-      intStLen = 1
-      intStPerC = 1
+      intRowsDone = 0
+      intFrom = 1
+      intUntil = 1
       ' If intLogBase is below 2, the intervals never grow past the stored ones and this loop does
       ' not end.
-      Do While intStFr < intNumRows
+      Do While intRowsDone < intNumRows
         ' Get this row from the current chain-length 
-        arThis = tdlThis.Tables("Stat").Select("Type='Interval' AND From >= " & intStLen & " AND Until <= " & intStPerC, "StatId ASC")
-        intCm = arThis.Length
-        colThis.Add("<tr><td>" & intStLen & "</td><td>" & intStPerC & "</td>", "")
+        arThis = tdlThis.Tables("Stat").Select("Type='Interval' AND From >= " & intFrom & " AND Until <= " & intUntil, "StatId ASC")
+        intIntervalRows = arThis.Length
+        colThis.Add("<tr><td>" & intFrom & "</td><td>" & intUntil & "</td>", "")
         ' Walk through all the columns in the row
         intP = 0
-        For intC = 1 To intS1
+        For intC = 1 To intMaxColumn
           ' intP moves only on a match, so rows in StatId order must also be in Column order. A
           ' column without a row gets dashes.
           If intP < arThis.Length AndAlso arThis(intP)("Column") = intC Then
@@ -5158,11 +5124,11 @@ Partial Module modMain
         colThis.Add("</tr>", "")
 
         ' Calculate the start and end of chainlengths
-        intStFr += intCm
+        intRowsDone += intIntervalRows
         ' Same interval rule as ChainStatSbj. With logbase 2 this gives 1-1, 2-2, 3-4, 5-8, 9-16.
         ' With logbase 10 it gives 1-1, 2-10, 11-100.
-        intStPerC *= intLogBase
-        intStLen = intStPerC \ intLogBase + 1
+        intUntil *= intLogBase
+        intFrom = intUntil \ intLogBase + 1
       Loop
 
       ' Close the table
@@ -5194,8 +5160,8 @@ Partial Module modMain
       arThis = tdlThis.Tables("Chain").Select("", "Len DESC, ChainId ASC")
       For intC = 0 To arThis.Length - 1
         ' Progress in percent, e.g. 50 chains and intC=24 gives 25*100\50 = 50.
-        intPg = (intC + 1) * 100 \ arThis.Length
-        Status("RefListHtml " & intPg, intPg)
+        intPerc = (intC + 1) * 100 \ arThis.Length
+        Status("RefListHtml " & intPerc, intPerc)
         ' Returning here leaves a partial report in colThis.
         If bInterrupt Then Return False
         ' Show one chain
@@ -5229,8 +5195,7 @@ Partial Module modMain
       ' Closing
       colThis.Add("</body></html>", "")
 
-      strIndex = "Ready"
-      Status(strIndex, -1)
+      Status("Ready", -1)
 
       ' Return positive result
       Return True
@@ -5246,8 +5211,8 @@ Partial Module modMain
     Dim arThis() As DataRow
     Dim intC As Integer
     Dim colBuffer As New StringColl
-    Dim nodLeaf As XmlNode
-    Dim nodText As String
+    Dim nodRoot As XmlNode
+    Dim strNodeText As String
 
     Try
       ' Check
@@ -5260,16 +5225,16 @@ Partial Module modMain
       For intC = 0 To arThis.Length - 1
         With arThis(intC)
           ' Get the root node from the text node
-          nodLeaf = GetRootNode(IdToNode(arThis(intC)("eTreeId")))
+          nodRoot = GetRootNode(IdToNode(arThis(intC)("eTreeId")))
           ' Convert to HTML
-          nodText = NodeText(nodLeaf, False)
+          strNodeText = NodeText(nodRoot, False)
           ' Add to collection
           colBuffer.Add("<tr><td>" & .Item("Loc") & "</td>" & _
                         "<td>" & .Item("ChainId") & "</td>" & _
                         "<td>" & .Item("PGN") & "</td>" & _
                         "<td>" & .Item("RefType") & "</td>" & _
                         "<td>" & .Item(CAT_NPTYPE) & "</td>" & _
-                        "<td>" & nodText & "</td></tr>", "")
+                        "<td>" & strNodeText & "</td></tr>", "")
         End With
       Next intC
       ' Closing
@@ -5291,7 +5256,7 @@ Partial Module modMain
   Private Function ChainStatSbj(ByRef tdlThis As DataSet, strFile As String, intColumn As Integer, strName As String, bTrace As Boolean) As Boolean
     ' Declarations
     Dim arThis() As DataRow
-    Dim intC, ndxLeaf As Integer
+    Dim intC, intChainId As Integer
     Dim intSumSbj As Integer = 0
     Dim intFrom, intUntil, intNumRows As Integer
     Dim intSbjCount, intRefCount, intLenCount As Integer
@@ -5315,18 +5280,18 @@ Partial Module modMain
         intRefCount = 0
         For intC = 0 To arThis.Length - 1
           intLenCount += arThis(intC)("Len")
-          ndxLeaf = arThis(intC)("ChainId")
+          intChainId = arThis(intC)("ChainId")
           ' With bTrace set, Trace items count as references and as subjects. Without it, they are
           ' left out of both.
           If bTrace Then
-            intRefCount += tdlThis.Tables("Item").Select("ChainId=" & ndxLeaf).Length
+            intRefCount += tdlThis.Tables("Item").Select("ChainId=" & intChainId).Length
           Else
-            intRefCount += tdlThis.Tables("Item").Select("ChainId=" & ndxLeaf & " AND NPtype<>'Trace'").Length
+            intRefCount += tdlThis.Tables("Item").Select("ChainId=" & intChainId & " AND NPtype<>'Trace'").Length
           End If
           If bTrace Then
-            intSbjCount += tdlThis.Tables("Item").Select("ChainId=" & ndxLeaf & " AND GrRole='Subject'").Length
+            intSbjCount += tdlThis.Tables("Item").Select("ChainId=" & intChainId & " AND GrRole='Subject'").Length
           Else
-            intSbjCount += tdlThis.Tables("Item").Select("ChainId=" & ndxLeaf & " AND GrRole='Subject' AND NPtype<>'Trace'").Length
+            intSbjCount += tdlThis.Tables("Item").Select("ChainId=" & intChainId & " AND GrRole='Subject' AND NPtype<>'Trace'").Length
           End If
         Next intC
         intSbjTotal += intSbjCount
@@ -5366,7 +5331,7 @@ Partial Module modMain
   Private Function ChainStatPro(ByRef tdlThis As DataSet, strFile As String, intColumn As Integer, strName As String) As Boolean
     ' Declarations
     Dim arThis() As DataRow
-    Dim intC, ndxLeaf As Integer
+    Dim intC, intChainId As Integer
     Dim intSumSbj As Integer = 0
     Dim intNumRef As Integer      ' The number of items in a chain that are not traces
     Dim intNumPro As Integer
@@ -5399,11 +5364,11 @@ Partial Module modMain
           intNumPro += arThis(intC)("Len")
 
           ' Determine what is a subject per chain
-          ndxLeaf = arThis(intC)("ChainId")
+          intChainId = arThis(intC)("ChainId")
           ' Then all the non-traces in total
-          intNumRef += tdlThis.Tables("Item").Select("ChainId=" & ndxLeaf & " AND NPtype<>'Trace'").Length
+          intNumRef += tdlThis.Tables("Item").Select("ChainId=" & intChainId & " AND NPtype<>'Trace'").Length
           ' Per chain, the count of non-trace and "pronominal" that could refer back
-          intProCount += tdlThis.Tables("Item").Select("ChainId=" & ndxLeaf & " AND (NPtype='Pro' OR NPtype='PossPro' OR NPtype='ZeroSbj' OR NPtype='Dem')").Length
+          intProCount += tdlThis.Tables("Item").Select("ChainId=" & intChainId & " AND (NPtype='Pro' OR NPtype='PossPro' OR NPtype='ZeroSbj' OR NPtype='Dem')").Length
         Next intC
 
         ' Add chainsize row
@@ -5633,7 +5598,7 @@ Partial Module modMain
         'Purpose:   Count switches in subject reference, only to forests in which subj pro occurs
         '           (strDomain = "chunk" / "forest" / "ipcls" / "ipmat" / "ipmat3" / "CountIpAll" / "CountIpMat" / "CountIpMat3")
         Dim dtbItem() As DataRow, strPGN As String
-        Dim i As Integer, intCurrent As Integer, intForestId As Integer
+        Dim i As Integer, intCurrent As Integer, intChainId As Integer
         Dim colSeen As StringColl, intMaxCount As Integer = 0
 
         colSeen = New StringColl()
@@ -5654,11 +5619,11 @@ Partial Module modMain
                             ' Units without a subject are skipped and do not reset intCurrent, so
                             ' each unit is compared with the previous one that had a subject.
                             ' intMaxId returns the highest id here.
-                            intForestId = dtbItem(0)("ChainId")
+                            intChainId = dtbItem(0)("ChainId")
                             If intCurrent < 0 Then
-                                intCurrent = intForestId
-                            ElseIf intCurrent <> intForestId Then
-                                intCurrent = intForestId ' switch
+                                intCurrent = intChainId
+                            ElseIf intCurrent <> intChainId Then
+                                intCurrent = intChainId ' switch
                                 intCount = intCount + 1
                             End If
                         End If
@@ -5669,11 +5634,11 @@ Partial Module modMain
                     For forestId = 1 To intMaxId
                         dtbItem = tdlThis.Tables("Item").Select("forestId=" & forestId & " AND GrRole='Subject'")
                         If dtbItem.Length > 0 Then
-                            intForestId = dtbItem(0)("ChainId")
+                            intChainId = dtbItem(0)("ChainId")
                             If intCurrent < 0 Then
-                                intCurrent = intForestId
-                            ElseIf intCurrent <> intForestId Then
-                                intCurrent = intForestId ' switch
+                                intCurrent = intChainId
+                            ElseIf intCurrent <> intChainId Then
+                                intCurrent = intChainId ' switch
                                 intCount = intCount + 1
                             End If
                         End If
@@ -5685,11 +5650,11 @@ Partial Module modMain
                         dtbItem = tdlThis.Tables("Item").Select("IPclsId=" & forestId & " AND GrRole='Subject'")
                         If dtbItem.Length > 0 Then
                             intMaxCount += 1
-                            intForestId = dtbItem(0)("ChainId")
+                            intChainId = dtbItem(0)("ChainId")
                             If intCurrent < 0 Then
-                                intCurrent = intForestId
-                            ElseIf intCurrent <> intForestId AndAlso intForestId >= 0 Then
-                                intCurrent = intForestId ' switch
+                                intCurrent = intChainId
+                            ElseIf intCurrent <> intChainId AndAlso intChainId >= 0 Then
+                                intCurrent = intChainId ' switch
                                 intCount = intCount + 1
                             End If
                         End If
@@ -5704,11 +5669,11 @@ Partial Module modMain
                         dtbItem = tdlThis.Tables("Item").Select("IPmatId=" & forestId & " AND GrRole='Subject'")
                         If dtbItem.Length > 0 Then
                             intMaxCount += 1
-                            intForestId = dtbItem(0)("ChainId")
+                            intChainId = dtbItem(0)("ChainId")
                             If intCurrent < 0 Then
-                                intCurrent = intForestId
-                            ElseIf intCurrent <> intForestId AndAlso intForestId >= 0 Then
-                                intCurrent = intForestId ' switch
+                                intCurrent = intChainId
+                            ElseIf intCurrent <> intChainId AndAlso intChainId >= 0 Then
+                                intCurrent = intChainId ' switch
                                 intCount = intCount + 1
                             End If
                         End If
@@ -5726,11 +5691,11 @@ Partial Module modMain
                             strPGN = dtbItem(0).GetParentRow("Chain_Item")("PGN").ToString
                             If strPGN <> "" AndAlso Left(strPGN, 1) = "3" Then
                                 intMaxCount += 1
-                                intForestId = dtbItem(0)("ChainId")
+                                intChainId = dtbItem(0)("ChainId")
                                 If intCurrent < 0 Then
-                                    intCurrent = intForestId
-                                ElseIf intCurrent <> intForestId AndAlso intForestId >= 0 Then
-                                    intCurrent = intForestId ' switch
+                                    intCurrent = intChainId
+                                ElseIf intCurrent <> intChainId AndAlso intChainId >= 0 Then
+                                    intCurrent = intChainId ' switch
                                     intCount = intCount + 1
                                 End If
                             End If
@@ -5741,8 +5706,8 @@ Partial Module modMain
                     dtbItem = tdlThis.Tables("Item").Select("GrRole='Subject'", "IPmatId DESC")
                     intMaxCount = dtbItem.Length
                     For i = 0 To dtbItem.Length - 1 ' each clause
-                        intForestId = dtbItem(i)("ChainId")
-                        If Not colSeen.Exists(intForestId) Then
+                        intChainId = dtbItem(i)("ChainId")
+                        If Not colSeen.Exists(intChainId) Then
                             ' Rows come sorted by IPmatId descending, so the flag lands on each
                             ' chain's first subject row in that order. intCount is the number of
                             ' distinct chains serving as subject; intMaxId is the number of
@@ -5759,8 +5724,8 @@ Partial Module modMain
                                                             "IPmatId DESC")
                     intMaxCount = dtbItem.Length
                     For i = 0 To dtbItem.Length - 1 ' each clause
-                        intForestId = dtbItem(i)("ChainId")
-                        If Not colSeen.Exists(intForestId) Then
+                        intChainId = dtbItem(i)("ChainId")
+                        If Not colSeen.Exists(intChainId) Then
                             colSeen.Add(dtbItem(i)("ChainId"), "")
                             dtbItem(i)("SbjRefMat") = "True"
                         End If
@@ -5772,10 +5737,10 @@ Partial Module modMain
                                                             "IPmatId DESC")
                     intMaxCount = 0
                     For i = 0 To dtbItem.Length - 1 ' each clause
-                        intForestId = dtbItem(i)("ChainId")
+                        intChainId = dtbItem(i)("ChainId")
                         strPGN = dtbItem(i).GetParentRow("Chain_Item")("PGN").ToString
                         If strPGN <> "" AndAlso Left(strPGN, 1) = "3" Then
-                            If Not colSeen.Exists(intForestId) Then
+                            If Not colSeen.Exists(intChainId) Then
                                 colSeen.Add(dtbItem(i)("ChainId"), "")
                                 dtbItem(i)("SbjRefMat3") = "True"
                             End If
@@ -6197,7 +6162,7 @@ Partial Module modMain
     ' Returns:      Success or not
     ' --------------------------------------------------------------------------------
     Dim XnForest As XmlNode = Nothing, xnlThis As XmlNodeList
-    Dim intI As Integer, intEndIndex As Integer
+    Dim intI As Integer, intEngIndex As Integer
 
     Try
       'Check input
@@ -6210,14 +6175,14 @@ Partial Module modMain
       ' Initialise the combobox
       With cboThis
         .Items.Clear()
-        intEndIndex = 0
+        intEngIndex = 0
         For intI = 0 To xnlThis.Count - 1
           .Items.Add(xnlThis(intI).Attributes("lang").Value)
           ' Is this English?
-          If xnlThis(intI).Attributes("lang").Value = "eng" Then intEndIndex = intI
+          If xnlThis(intI).Attributes("lang").Value = "eng" Then intEngIndex = intI
         Next intI
         ' Set the right index
-        If .Items.Count > 0 Then .SelectedIndex = intEndIndex
+        If .Items.Count > 0 Then .SelectedIndex = intEngIndex
       End With
 
       ' Return positively
