@@ -135,11 +135,11 @@ Public Class Timbl
       For intC = 1 To 10
         ' Fold intC uses bucket intC - 1 as its test set. A strFile of "x" gives x_1.test through
         ' x_10.test.
-        Dim strTextfile As String = strFile & "_" & intC & ".test"
+        Dim strTestfile As String = strFile & "_" & intC & ".test"
         Dim strTrainfile As String = strFile & "_" & intC & ".train"
 
         ' Create the test- and training-file text
-        Call WriteAllText(strTextfile, String.Join(vbLf, arLines(intC - 1)), System.Text.Encoding.UTF8)
+        Call WriteAllText(strTestfile, String.Join(vbLf, arLines(intC - 1)), System.Text.Encoding.UTF8)
         ' AppendAllText adds to an existing file. Without this delete, a rerun would stack new
         ' folds onto the old training data.
         If File.Exists(strTrainfile) Then Call Delete(strTrainfile)

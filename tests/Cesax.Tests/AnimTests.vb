@@ -1,5 +1,4 @@
 Imports Cesax
-Imports Lithium
 
 ' The animacy, category and period jobs of the Adapt menu, on a small text of the period eModE
 ' (by the period file of the tests) with one chain: "they" (Identity) > "The stones" (New); the

@@ -93,7 +93,7 @@ Public Class MedTests
     End Try
   End Function
 
-  ' Job 1, steps 2, 3, 4 and 7 (the other questions answered No)
+  ' MorphDictAdaptMed, steps 2, 3, 4 and 7 (the other questions answered No)
   <Fact>
   Public Sub AdaptMedSetsNumbersLinksAndForms()
     Dim Y As DialogResult = DialogResult.Yes, N As DialogResult = DialogResult.No
@@ -120,7 +120,7 @@ Public Class MedTests
     Assert.Equal(14, dsSaved.Tables("Morph").Rows.Count)
   End Sub
 
-  ' Job 1, step 5, step 6c and the copy of [Morph] to [VernPos]
+  ' MorphDictAdaptMed, step 5, step 6c and the copy of [Morph] to [VernPos]
   <Fact>
   Public Sub AdaptMedSpreadsNumbersAndCopiesMorph()
     Dim Y As DialogResult = DialogResult.Yes, N As DialogResult = DialogResult.No
@@ -138,7 +138,7 @@ Public Class MedTests
     Assert.Equal({"loven", "s=MED200"}, {dtrVp("l"), dtrVp("f")})
   End Sub
 
-  ' Job 2: one [VernPos] row for each form, tag and lemma of [Morph], linked to its [Morph] row
+  ' MorphDictCreateVernPos: one [VernPos] row for each form, tag and lemma of [Morph], linked to its [Morph] row
   <Fact>
   Public Sub CreateVernPosFromMorph()
     OpenDict()
@@ -153,7 +153,7 @@ Public Class MedTests
     Assert.Equal(14, dsSaved.Tables("VernPos").Rows.Count)
   End Sub
 
-  ' Job 3: the verbs of each text (subfolders too) get lemma and features; the texts are written
+  ' MorphSpreadVernPos: the verbs of each text (subfolders too) get lemma and features; the texts are written
   ' to the output folder and the input stays as it was
   <Fact>
   Public Sub SpreadVernPosOverTexts()
