@@ -740,20 +740,28 @@ Public Class frmMain
   Private Sub mnuCorefTraining_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorefTraining.Click
     Dim arFile() As String = AskTexts("Texts for the training data")
     Dim mbrSmall As MsgBoxResult
+    Dim strFile As String
 
     If (arFile Is Nothing) Then Exit Sub
     mbrSmall = MsgBox("The small feature vector (6 features)?" & vbCrLf & "(No: the full vector of 26)", MsgBoxStyle.YesNoCancel, "Training data")
     If (mbrSmall = MsgBoxResult.Cancel) Then Exit Sub
+    strFile = AskTrainingFile(Path.GetDirectoryName(arFile(0)))
+    If (strFile = "") Then Exit Sub
+    TabControl1.SelectedTab = tpLog
+    If Not modAuto.MakeTrainingData(arFile, mbrSmall = MsgBoxResult.Yes, strFile) Then Status("Training data: stopped (see the log)")
+  End Sub
+
+  ' The training data file the user names, starting in [strDir], or ""
+  Private Function AskTrainingFile(ByVal strDir As String) As String
     Using dlgSave As New SaveFileDialog
       dlgSave.Title = "Training data file (the candidate lines go beside it, with -coref)"
-      dlgSave.InitialDirectory = Path.GetDirectoryName(arFile(0))
+      dlgSave.InitialDirectory = strDir
       dlgSave.FileName = "training.csv"
       dlgSave.Filter = "Training data (*.csv)|*.csv|All files (*.*)|*.*"
-      If (dlgSave.ShowDialog() <> DialogResult.OK) Then Exit Sub
-      TabControl1.SelectedTab = tpLog
-      If Not modAuto.MakeTrainingData(arFile, mbrSmall = MsgBoxResult.Yes, dlgSave.FileName) Then Status("Training data: stopped (see the log)")
+      If (dlgSave.ShowDialog() = DialogResult.OK) Then Return dlgSave.FileName
     End Using
-  End Sub
+    Return ""
+  End Function
 
   ' ------------------------------------------------------------------------------------
   ' Name:   mnuCorefCollect_Click
@@ -763,12 +771,8 @@ Public Class frmMain
   ' ------------------------------------------------------------------------------------
   Private Sub mnuCorefCollect_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCorefCollect.Click
     If mnuCorefCollect.Checked AndAlso (modAuto.strTrainingFile = "") Then
-      Using dlgSave As New SaveFileDialog
-        dlgSave.Title = "Training data file (the candidate lines go beside it, with -coref)"
-        dlgSave.FileName = "training.csv"
-        dlgSave.Filter = "Training data (*.csv)|*.csv|All files (*.*)|*.*"
-        If (dlgSave.ShowDialog() = DialogResult.OK) Then modAuto.strTrainingFile = dlgSave.FileName Else mnuCorefCollect.Checked = False
-      End Using
+      modAuto.strTrainingFile = AskTrainingFile("")
+      If (modAuto.strTrainingFile = "") Then mnuCorefCollect.Checked = False
     End If
     modAuto.bTraining = mnuCorefCollect.Checked
   End Sub
